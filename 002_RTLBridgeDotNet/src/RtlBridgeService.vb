@@ -132,7 +132,7 @@ Friend Class RtlBridgeService
         ' The packet is the command id followed by the value as four bytes, most significant
         ' first. For example, a value of 2048000 (&H1F4000) is sent as 00 1F 40 00.
         Dim packet As Byte() = {id, CByte((value >> 24) And &HFF), CByte((value >> 16) And &HFF), CByte((value >> 8) And &HFF), CByte(value And &HFF)}
-        Await stream.WriteAsync(packet)
+        Await stream.WriteAsync(packet, 0, packet.Length)
     End Function
 
     Private Async Function ReceiveLoop(token As CancellationToken) As Task
@@ -145,7 +145,7 @@ Friend Class RtlBridgeService
             If Encoding.ASCII.GetString(header, 0, 4) <> "RTL0" Then Throw New System.IO.InvalidDataException("The RTL-TCP dongle header was not received.")
             Dim buf(65535) As Byte, count As Integer
             While Not token.IsCancellationRequested
-                count = Await stream.ReadAsync(buf.AsMemory(), token)
+                count = Await stream.ReadAsync(buf, 0, buf.Length, token)
                 ' A zero-byte read means the receiver closed the connection, and the loop ends
                 ' without a status message.
                 If count = 0 Then Exit While
@@ -167,7 +167,7 @@ Friend Class RtlBridgeService
         Try
             Dim client As TcpClient
             While Not token.IsCancellationRequested
-                client = Await listener.AcceptTcpClientAsync(token)
+                client = Await listener.AcceptTcpClientAsync()
                 SyncLock clients
                     clients.Add(client)
                 End SyncLock
@@ -185,7 +185,7 @@ Friend Class RtlBridgeService
         ' For example, "F 100000000|S 2048000|O 0|C 1024|".
         Dim text = $"F {s.CenterFrequencyHz}|S {s.SampleRate}|O {s.OffsetHz}|C {s.FftSize}|"
         Dim bytes = Encoding.ASCII.GetBytes(text)
-        Await stream.WriteAsync(bytes, token)
+        Await stream.WriteAsync(bytes, 0, bytes.Length, token)
     End Function
 
     Private Async Function Broadcast(values As UShort(), token As CancellationToken) As Task
@@ -207,7 +207,7 @@ Friend Class RtlBridgeService
         Dim snapshot = clients.ToArray()
         For Each client In snapshot
             Try
-                Await client.GetStream().WriteAsync(payload, token)
+                Await client.GetStream().WriteAsync(payload, 0, payload.Length, token)
             Catch
                 failed.Add(client)
             End Try
@@ -226,7 +226,7 @@ Friend Class RtlBridgeService
     Private Shared Async Function ReadExact(stream As System.IO.Stream, buffer As Byte(), token As CancellationToken) As Task
         Dim pos As Integer, count As Integer
         While pos < buffer.Length
-            count = Await stream.ReadAsync(buffer.AsMemory(pos), token)
+            count = Await stream.ReadAsync(buffer, pos, buffer.Length - pos, token)
             ' The stream ended before the buffer was filled.
             If count = 0 Then Throw New System.IO.EndOfStreamException()
             pos += count

@@ -106,7 +106,7 @@ Friend NotInheritable Class SkyPipeServer
 	Private Async Function AcceptLoopAsync(token As CancellationToken) As Task
 		Try
 			While token.IsCancellationRequested = False
-				Dim connectedClient = Await listener.AcceptTcpClientAsync(token)
+				Dim connectedClient = Await listener.AcceptTcpClientAsync()
 				Dim previousClient As TcpClient
 				SyncLock clientLock
 					' Only one client is served at a time. A new connection takes the slot, and
@@ -135,7 +135,7 @@ Friend NotInheritable Class SkyPipeServer
 			Dim stream = connectedClient.GetStream()
 
 			While token.IsCancellationRequested = False
-				Dim count = Await stream.ReadAsync(buffer.AsMemory(0, buffer.Length), token)
+				Dim count = Await stream.ReadAsync(buffer, 0, buffer.Length, token)
 				If count = 0 Then Exit While
 
 				For i = 0 To count - 1
@@ -210,6 +210,6 @@ Friend NotInheritable Class SkyPipeServer
 		Dim data(payload.Length) As Byte
 		Buffer.BlockCopy(payload, 0, data, 0, payload.Length)
 		data(data.Length - 1) = &HFF
-		Await target.GetStream().WriteAsync(data.AsMemory(), token)
+		Await target.GetStream().WriteAsync(data, 0, data.Length, token)
 	End Function
 End Class
