@@ -60,10 +60,10 @@ Public NotInheritable Class FitsFileImporter
                 Dim adcMax = CInt(HeaderInteger(primary, "ADCMAX", 65535L))
                 Dim notes = BuildSpsNotes(primary, channels, sweeps, lowFrequency, highFrequency, adcMax, receiverCount)
                 ' Latin-1 keeps ChrW(255) as one byte, and the header records this byte count.
-                Dim notesBytes = Encoding.Latin1.GetBytes(notes)
+                Dim notesBytes = Encoding.GetEncoding(28591).GetBytes(notes)
 
                 Using output As New FileStream(spsPath, FileMode.Create, FileAccess.Write, FileShare.None, 1048576, FileOptions.SequentialScan),
-                      writer As New BinaryWriter(output, Encoding.Latin1, True)
+                      writer As New BinaryWriter(output, Encoding.GetEncoding(28591), True)
                     WriteSpsHeader(writer, primary, startTime, finishTime, channels, notesBytes.Length, adcMax)
                     writer.Write(notesBytes)
 
@@ -239,8 +239,10 @@ Public NotInheritable Class FitsFileImporter
 
     Private Shared Sub WriteFixed(writer As BinaryWriter, value As String, length As Integer)
         Dim fixedValue(length - 1) As Byte
-        Array.Fill(fixedValue, CByte(32))
-        Dim bytes = Encoding.Latin1.GetBytes(If(value, ""))
+        For index = 0 To fixedValue.Length - 1
+            fixedValue(index) = CByte(32)
+        Next
+        Dim bytes = Encoding.GetEncoding(28591).GetBytes(If(value, ""))
         Array.Copy(bytes, fixedValue, Math.Min(bytes.Length, fixedValue.Length))
         writer.Write(fixedValue)
     End Sub
@@ -260,7 +262,7 @@ Public NotInheritable Class FitsFileImporter
         Dim value As Double
         ' Accepts Fortran D exponents, so "1.5D3" parses as 1500. Unparsable values give the
         ' default.
-        Return If(Double.TryParse(HeaderValue(header, keyword).Replace("D", "E", StringComparison.OrdinalIgnoreCase),
+        Return If(Double.TryParse(Text.RegularExpressions.Regex.Replace(HeaderValue(header, keyword), "D", "E", Text.RegularExpressions.RegexOptions.IgnoreCase),
                                   NumberStyles.Float, CultureInfo.InvariantCulture, value), value, defaultValue)
     End Function
 

@@ -99,10 +99,10 @@ Partial Public Class Form1
             Try
                 ' Progress is created here on the UI thread, so its callbacks run on that thread
                 ' and may touch the progress bar.
-                Dim progress As New Progress(Of Integer)(AddressOf ShowSpsSaveProgress)
+                Dim progress As New Progress(Of Integer)(AddressOf UpdateProgressBar)
                 ' Passing the token to Task.Run as well means a cancel before the work starts
                 ' skips it and still ends in the OperationCanceledException handler.
-                Await Task.Run(Sub() SpsFileWriter.Save(currentFile, outputPath, crop, progress, cancellation.Token), cancellation.Token)
+                Await Task.Run(Sub() SpsFileWriter.SaveCrop(currentFile, crop, outputPath, progress, cancellation.Token), cancellation.Token)
 
                 ' Reads the new file back and compares sweep and channel counts with the crop; a
                 ' mismatch lands in the general error handler.
@@ -159,10 +159,10 @@ Partial Public Class Form1
                     ' the options dialog is not used for the export itself.
                     Dim selectedCrop = If(dialog.Options.ExportVisiblePortion,
                         SpsFileWriter.CalculateCrop(currentFile, display.CurrentLogicalView()), Nothing)
-                    Dim progress As New Progress(Of Integer)(AddressOf ShowCsvExportProgress)
+                    Dim progress As New Progress(Of Integer)(AddressOf UpdateProgressBar)
                     ' The export runs off the UI thread; the returned counts feed the status text
                     ' and the log.
-                    Dim result = Await Task.Run(Function() CsvExporter.Export(currentFile, saveDialog.FileName, selectedCrop, dialog.Options, progress, cancellation.Token), cancellation.Token)
+                    Dim result = Await Task.Run(Function() CsvExporter.Export(currentFile, selectedCrop, saveDialog.FileName, dialog.Options, progress, cancellation.Token), cancellation.Token)
                     coordinates.Text = $"CSV export complete: {result.SweepsWritten:N0} sweeps."
                     Add2Log($"CSV exported: {saveDialog.FileName}; {result.SweepsWritten:N0} sweeps, {result.BytesWritten:N0} bytes.")
                 Catch ex As OperationCanceledException

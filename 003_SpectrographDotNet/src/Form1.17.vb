@@ -58,7 +58,7 @@ Partial Public Class Form1
             coordinates.Text = "Exporting " & Path.GetFileName(exportSaveDialog.FileName) & "…"
             ' The progress callback runs on the UI thread, where this Progress instance is
             ' created.
-            Dim progress As IProgress(Of Integer) = New Progress(Of Integer)(AddressOf UpdateExportProgress)
+            Dim progress As IProgress(Of Integer) = New Progress(Of Integer)(AddressOf UpdateProgressBar)
 
             Try
                 ' If the token is already cancelled, the task never starts and the await throws

@@ -34,7 +34,7 @@ Partial Public Class Form1
             ' the scan work off the Forms thread while the display controls update
             ' here on the UI thread.
             Dim renderData = Await Task.Run(
-                Function() SpsFileReader.PrepareRenderData(rebuildFile, displayWidth, True, 0))
+                Function() SpsFileReader.ReadFullViewData(rebuildFile, displayWidth, Nothing, Nothing))
             ' A file loaded during the scan has already set its own view, so this stale result is
             ' dropped.
             If currentFile IsNot rebuildFile Then Return
@@ -132,9 +132,9 @@ Partial Public Class Form1
                 ' overwrite each other's cache file.
                 Dim spsPath = IO.Path.Combine(spsDirectory, $"{Guid.NewGuid():N}.sps")
                 Try
-                    Dim reportProgress = New Progress(Of Integer)(AddressOf OnFileReadProgress)
+                    Dim reportProgress = New Progress(Of Integer)(AddressOf UpdateProgressBar)
                     Await Task.Run(Sub()
-                                       FitsFileReader.ConvertToSps(openFile.FileName,
+                                       FitsFileImporter.ConvertToSps(openFile.FileName,
                                                                    spsPath,
                                                                    reportProgress,
                                                                    token)
@@ -172,7 +172,7 @@ Partial Public Class Form1
         ' progress bar already cleared.
         Dim recoveredSourceFile As SpsFile = Nothing
         Try
-            Dim data = Await Task.Run(Function() SpsFileReader.Read(filePath), cancellation.Token)
+            Dim data = Await Task.Run(Function() SpsFileReader.Inspect(filePath), cancellation.Token)
             ' An SPS file opened directly keeps an empty original path.
             data.OriginalFilePath = If(originalPath, "")
             ' Preparing renderables and signal data could turn into a long-running
@@ -180,13 +180,15 @@ Partial Public Class Form1
             ' To capture progress information, a Progress object is needed for the
             ' background Function to place updates. Its ProgressChanged event will
             ' receive progress reports on the UI thread. (See ProgressChanged event.)
-            Dim reportProgress = New Progress(Of Integer)(AddressOf OnFileReadProgress)
+            Dim reportProgress = New Progress(Of Integer)(AddressOf UpdateProgressBar)
 
-            Dim renderData = Await Task.Run(Function() SpsFileReader.PrepareRenderData(data,
+            Dim renderData = Await Task.Run(Function() SpsFileReader.ReadFullViewData(data,
                                                                                       display.ClientSize.Width,
                                                                                       progress:=reportProgress,
-                                                                                      token:=cancellation.Token),
+                                                                                      cancellationToken:=cancellation.Token),
                                             cancellation.Token)
+            ' ReadFullViewData stops its reports at 90; the read is complete here.
+            UpdateProgressBar(100)
 
             ' View state changes only after both background stages succeed. A failed or cancelled
             ' load leaves the previous spectrogram in place.

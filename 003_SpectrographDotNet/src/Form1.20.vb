@@ -128,7 +128,7 @@ Partial Public Class Form1
         ' Example: with 1000 sweeps and a count of 100, selected sweep 10 gives first 0, and
         ' selected sweep 990 gives first 900.
         Dim first As Long = Math.Max(0L, Math.Min(sourceFile.SweepCount - referenceCount, selectedSweep - referenceCount \ 2))
-        Dim referenceData As SpsRenderData = Await Task.Run(Function() SweepNormalizer.BuildAverage(sourceFile, first, referenceCount, Nothing))
+        Dim referenceData As SpsRenderData = Await Task.Run(Function() SpsFileReader.ReadRangeData(sourceFile, first, referenceCount, CInt(referenceCount), Nothing))
         ' Another file may have been loaded during the await, so its result is discarded rather
         ' than applied to the wrong file.
         If currentFile IsNot sourceFile Then Return False

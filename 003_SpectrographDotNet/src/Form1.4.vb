@@ -173,7 +173,7 @@ Partial Public Class Form1
             .FileName = suggestedName
         }
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
-            Using writer As New StreamWriter(dialog.FileName, False, Text.Encoding.UTF8)
+            Using writer As New StreamWriter(dialog.FileName, False, System.Text.Encoding.UTF8)
                 ' Clamped to 1 so a single-channel preamble does not divide by zero; that one row
                 ' gets HighFrequencyHz.
                 Dim denominator As Integer = Math.Max(1, result.Preamble.ChannelCount - 1)
@@ -329,7 +329,7 @@ Partial Public Class Form1
             autoCalibrationTracePath = EnsureUniqueFilePath(Path.Combine(traceDirectory, fileName))
             ' The header is written first because every later row is appended; an empty path means
             ' tracing is off.
-            File.WriteAllText(autoCalibrationTracePath, "RecordType,UTC,Measurement,Stage,AttenuationDb,Offset,Gain,Step,TemperatureK,ADC,SlopeFromPrevious,Note" & Environment.NewLine, Text.Encoding.UTF8)
+            File.WriteAllText(autoCalibrationTracePath, "RecordType,UTC,Measurement,Stage,AttenuationDb,Offset,Gain,Step,TemperatureK,ADC,SlopeFromPrevious,Note" & Environment.NewLine, System.Text.Encoding.UTF8)
             AppendAutomaticTraceAction("Automatic calibration trace started.")
             Add2Log("Automatic calibration trace: " & autoCalibrationTracePath)
         Catch ex As Exception
@@ -401,7 +401,7 @@ Partial Public Class Form1
                 note
             }
             Dim line As String = String.Join(",", values.Select(Function(value) CsvField(value))) & Environment.NewLine
-            File.AppendAllText(autoCalibrationTracePath, line, Text.Encoding.UTF8)
+            File.AppendAllText(autoCalibrationTracePath, line, System.Text.Encoding.UTF8)
         Catch ex As Exception
             Add2Log("Unable to append automatic calibration trace: " & ex.Message)
             ' Clearing the path after a failed write turns off all later trace rows, and the trace

@@ -50,7 +50,7 @@ Partial Public Class Form1
         ' dropped silently, and a repeated key keeps its last value. Keys match
         ' case-insensitively.
         For Each item In response.Split("|"c)
-            Dim parts = item.Split("="c, 2)
+            Dim parts = item.Split({"="c}, 2)
             Dim value As Double
             If parts.Length = 2 AndAlso Double.TryParse(parts(1), NumberStyles.Float, CultureInfo.InvariantCulture, value) Then
                 settings(parts(0)) = value
@@ -486,14 +486,11 @@ Partial Public Class Form1
             .WindowStyle = If(hidden, ProcessWindowStyle.Hidden, ProcessWindowStyle.Normal)
         }
         If arguments IsNot Nothing Then
-            For Each argument In arguments
-                ' Blank arguments are skipped.
-                If Not String.IsNullOrWhiteSpace(argument) Then startInfo.ArgumentList.Add(argument)
-            Next
+            ' Blank arguments are skipped; arguments containing spaces are quoted.
+            startInfo.Arguments = String.Join(" ", arguments.Where(Function(item) Not String.IsNullOrWhiteSpace(item)).Select(Function(item) If(item.Contains(" "c), """" & item & """", item)))
         End If
         Process.Start(startInfo)
-        ' Arguments containing spaces are quoted in the log only, for readability.
-        Add2Log($"{displayName} receiver process started: {executable}{If(startInfo.ArgumentList.Count <> 0, " " & String.Join(" ", startInfo.ArgumentList.Select(Function(item) If(item.Contains(" "c), """" & item & """", item))), "")}")
+        Add2Log($"{displayName} receiver process started: {executable}{If(String.IsNullOrEmpty(startInfo.Arguments), "", " " & startInfo.Arguments)}")
     End Sub
 
     ''' <summary>Ensures the SDRPlay service maintenance folder exists and populates it from the installed service folder.</summary>

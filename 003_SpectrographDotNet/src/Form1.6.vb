@@ -526,14 +526,16 @@ Partial Public Class Form1
                                   polarization1 As String, polarization2 As String) As String
         ' Placeholders match in any letter case. Missing values become empty text. Line breaks
         ' become spaces so each banner stays on one line.
-        Return If(template, "").Replace("<ANT>", If(antenna, ""),
-    StringComparison.OrdinalIgnoreCase).Replace("<POL1>", If(polarization1, ""),
-    StringComparison.OrdinalIgnoreCase).Replace("<POL2>", If(polarization2, ""),
-    StringComparison.OrdinalIgnoreCase).Replace("<LOC>", If(location, ""),
-    StringComparison.OrdinalIgnoreCase).Replace("<DATE>", startTime.ToString("yyyy-MM-dd HH:mm:ss 'UTC'"),
-    StringComparison.OrdinalIgnoreCase).Replace("<NOTES>", If(notes, ""),
-    StringComparison.OrdinalIgnoreCase).Replace("<JIS>", If(appOptions.JisShowInBanner, latestJisText, ""),
-    StringComparison.OrdinalIgnoreCase).Replace(vbCr, " ").Replace(vbLf, " ").Trim()
+        Dim expand = Function(banner As String, placeholder As String, value As String) System.Text.RegularExpressions.Regex.Replace(banner, placeholder, If(value, "").Replace("$", "$$"),
+    System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        Dim expanded = expand(If(template, ""), "<ANT>", antenna)
+        expanded = expand(expanded, "<POL1>", polarization1)
+        expanded = expand(expanded, "<POL2>", polarization2)
+        expanded = expand(expanded, "<LOC>", location)
+        expanded = expand(expanded, "<DATE>", startTime.ToString("yyyy-MM-dd HH:mm:ss 'UTC'"))
+        expanded = expand(expanded, "<NOTES>", notes)
+        expanded = expand(expanded, "<JIS>", If(appOptions.JisShowInBanner, latestJisText, ""))
+        Return expanded.Replace(vbCr, " ").Replace(vbLf, " ").Trim()
     End Function
 
     Private Sub UpdateDisplayedBanner()

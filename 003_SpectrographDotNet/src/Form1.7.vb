@@ -330,8 +330,8 @@ Partial Public Class Form1
         coordinates.Text = message
         ' This matches on message text. "Live SPS write error" and "Error closing live SPS file"
         ' both re-enable Start.
-        If message.Contains("disconnected", StringComparison.OrdinalIgnoreCase) OrElse
-           message.Contains("error", StringComparison.OrdinalIgnoreCase) Then
+        If message.IndexOf("disconnected", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
+           message.IndexOf("error", StringComparison.OrdinalIgnoreCase) >= 0 Then
             localRadioStartButton.Text = "Start" : localRadioStartButton.Enabled = True
         End If
     End Sub

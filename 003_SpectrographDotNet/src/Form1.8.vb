@@ -288,7 +288,7 @@ Partial Public Class Form1
                                         ' Corners are normalised because the drag can go in any
                                         ' direction, and the stored start corner also anchors the
                                         ' label.
-                                        e.Graphics.DrawRectangle(pen, RectangleF.FromLTRB(Math.Min(start.X, end_.X), Math.Min(start.Y, end_.Y), Math.Max(start.X, end_.X), Math.Max(start.Y, end_.Y)))
+                                        e.Graphics.DrawRectangle(pen, Math.Min(start.X, end_.X), Math.Min(start.Y, end_.Y), Math.Abs(end_.X - start.X), Math.Abs(end_.Y - start.Y))
                                         DrawAnnotationText(e.Graphics, annotation.Text, start, annotationFont, brush, shadow)
                                     End If
                                 Else
@@ -308,7 +308,7 @@ Partial Public Class Form1
                             If annotationMode = AnnotationInteraction.DrawSlope Then
                                 e.Graphics.DrawLine(pen, start, end_)
                             Else
-                                e.Graphics.DrawRectangle(pen, RectangleF.FromLTRB(Math.Min(start.X, end_.X), Math.Min(start.Y, end_.Y), Math.Max(start.X, end_.X), Math.Max(start.Y, end_.Y)))
+                                e.Graphics.DrawRectangle(pen, Math.Min(start.X, end_.X), Math.Min(start.Y, end_.Y), Math.Abs(end_.X - start.X), Math.Abs(end_.Y - start.Y))
                             End If
                         End If
                     End Using

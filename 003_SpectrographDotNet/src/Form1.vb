@@ -325,7 +325,7 @@ Partial Public Class Form1
         If clientOnlyInstance Then
             ConfigureClientOnlyInstance()
             ' Shown fires only the first time the form is displayed.
-            AddHandler MyBase.Shown, Sub(sender, e) ho()
+            AddHandler MyBase.Shown, Sub(sender, e) ShowRemoteServerDirectory()
             Add2Log("Client Only window opened.")
             Return
         End If

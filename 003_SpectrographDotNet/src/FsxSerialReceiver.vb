@@ -241,7 +241,7 @@ Public NotInheritable Class FsxSerialReceiver
         Dim filled As Integer = 0
 
         While filled < frame.Length
-            Dim count As Integer = Await port.BaseStream.ReadAsync(frame.AsMemory(filled, frame.Length - filled), token)
+            Dim count As Integer = Await port.BaseStream.ReadAsync(frame, filled, frame.Length - filled, token)
             ' A zero-byte read means the stream has ended.
             If count = 0 Then Throw New EndOfStreamException("The FSX serial port closed.")
             filled += count

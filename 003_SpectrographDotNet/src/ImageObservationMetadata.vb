@@ -259,7 +259,7 @@ Public NotInheritable Class ImageObservationMetadata
   Private Shared Function ScanForLegacyComment(bytes As Byte()) As String
     ' Latin-1 maps each byte to exactly one character, so string indexes equal byte offsets and
     ' no byte fails to decode.
-    Dim binaryText As String = Encoding.Latin1.GetString(bytes)
+    Dim binaryText As String = Encoding.GetEncoding(28591).GetString(bytes)
     Dim start As Integer = binaryText.IndexOf("CALDATRA", StringComparison.OrdinalIgnoreCase)
     If start < 0 Then Return Nothing
     ' Text is kept only through the END: line. START comes before END in Create's layout, so

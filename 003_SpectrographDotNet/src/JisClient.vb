@@ -151,7 +151,7 @@ Public NotInheritable Class JisClient
         If stream Is Nothing Then Throw New InvalidOperationException("JIS is not connected.")
         ' No line terminator is added, so the caller supplies any the server needs.
         Dim bytes = Encoding.ASCII.GetBytes(command)
-        Await stream.WriteAsync(bytes.AsMemory())
+        Await stream.WriteAsync(bytes, 0, bytes.Length)
         Await stream.FlushAsync()
     End Function
 
@@ -160,7 +160,9 @@ Public NotInheritable Class JisClient
             Try
                 Using client As New TcpClient() With {.NoDelay = True}
                     RaiseEvent StatusChanged($"Connecting to Radio Jupiter Pro JIS at {host}:{port}…")
-                    Await client.ConnectAsync(host, port, token)
+                    Using token.Register(Sub() client.Close())
+                        Await client.ConnectAsync(host, port)
+                    End Using
                     RaiseEvent StatusChanged($"Radio Jupiter Pro JIS connected at {host}:{port}.")
                     Using stream = client.GetStream()
                         SyncLock connectionLock
@@ -194,7 +196,7 @@ Public NotInheritable Class JisClient
         Dim buffer(8191) As Byte
         While Not token.IsCancellationRequested
             Dim block As New IO.MemoryStream()
-            Dim count = Await stream.ReadAsync(buffer.AsMemory(), token)
+            Dim count = Await stream.ReadAsync(buffer, 0, buffer.Length, token)
             ' A zero-byte read means the server closed the socket. Throwing sends RunAsync through
             ' its status message and 5-second retry.
             If count = 0 Then Throw New IO.EndOfStreamException("JIS closed the connection.")
@@ -203,7 +205,7 @@ Public NotInheritable Class JisClient
             ' one DataReceived. A block split by a longer gap raises two events.
             Await Task.Delay(60, token)
             While stream.DataAvailable
-                count = Await stream.ReadAsync(buffer.AsMemory(), token)
+                count = Await stream.ReadAsync(buffer, 0, buffer.Length, token)
                 If count = 0 Then Throw New IO.EndOfStreamException("JIS closed the connection.")
                 block.Write(buffer, 0, count)
                 Await Task.Delay(60, token)

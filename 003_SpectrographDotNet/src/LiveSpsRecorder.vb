@@ -43,7 +43,7 @@ Public NotInheritable Class LiveSpsRecorder
         Me.lastFinishTime = startTime
 
         Dim layout As NotesLayout = BuildNotes(preamble, options, observationNotes, colorGain1, colorOffset1, colorGain2, colorOffset2)
-        Dim encodedNotes = Text.Encoding.Latin1.GetBytes(layout.Text)
+        Dim encodedNotes = Text.Encoding.GetEncoding(28591).GetBytes(layout.Text)
         For Each pair In layout.Fields
             ' Layout offsets count from the start of the notes text, and 156 is the header size
             ' before it (10+8+8+8+8+8+8+2+10+20+20+40+2+4). This relies on Latin-1 writing one
@@ -53,7 +53,7 @@ Public NotInheritable Class LiveSpsRecorder
         ' CreateNew throws if the file exists, so a recording is never overwritten. FileShare.Read
         ' lets viewers open the file while it grows.
         Me.stream = New FileStream(filePath, FileMode.CreateNew, FileAccess.ReadWrite, FileShare.Read, 1024 * 1024, FileOptions.SequentialScan)
-        Me.writer = New BinaryWriter(Me.stream, Text.Encoding.Latin1, leaveOpen:=True)
+        Me.writer = New BinaryWriter(Me.stream, Text.Encoding.GetEncoding(28591), leaveOpen:=True)
 
         WriteFixedString(Me.writer, "2.9", 10)
         Me.writer.Write(startTime.ToOADate())
@@ -246,7 +246,7 @@ Public NotInheritable Class LiveSpsRecorder
     End Function
 
     Private Shared Sub WriteFixedString(output As BinaryWriter, value As String, length As Integer)
-        Dim encoded = Text.Encoding.Latin1.GetBytes(If(value, ""))
+        Dim encoded = Text.Encoding.GetEncoding(28591).GetBytes(If(value, ""))
         Dim buffer(length - 1) As Byte
         For index = 0 To length - 1
             ' Truncates to the length and pads the rest with spaces (32).

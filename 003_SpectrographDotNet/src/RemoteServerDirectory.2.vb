@@ -34,7 +34,7 @@ Public Class RemoteServerDirectory
 
         ' Break tags split only in these exact spellings. CRLF is removed first so that a
         ' record wrapped across lines rejoins.
-        Dim records As String() = response.Replace("iGETSERVERLIST =", "", StringComparison.OrdinalIgnoreCase).Replace(vbCrLf, "").Split(New String() {"<br>", "<br/>", "<br />"}, StringSplitOptions.RemoveEmptyEntries)
+        Dim records As String() = Text.RegularExpressions.Regex.Replace(response, Text.RegularExpressions.Regex.Escape("iGETSERVERLIST ="), "", Text.RegularExpressions.RegexOptions.IgnoreCase).Replace(vbCrLf, "").Split(New String() {"<br>", "<br/>", "<br />"}, StringSplitOptions.RemoveEmptyEntries)
 
         For Each record As String In records
             Dim parts As String() = record.Trim().Split("|"c)
@@ -82,7 +82,7 @@ Public Class RemoteServerDirectory
     ''' </summary>
     Public Async Function GetPublishedServersAsync(directoryUrl As String, cancellationToken As Threading.CancellationToken) As Task(Of List(Of RemoteServerInfo))
         Using response As HttpResponseMessage = Await client.GetAsync(directoryUrl, HttpCompletionOption.ResponseContentRead, cancellationToken)
-            Dim text As String = Await response.Content.ReadAsStringAsync(cancellationToken)
+            Dim text As String = Await response.Content.ReadAsStringAsync()
 
             ' A non-success status throws before parsing, so an error body is never read as a
             ' server list.

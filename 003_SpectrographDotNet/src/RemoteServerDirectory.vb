@@ -35,7 +35,7 @@ Public NotInheritable Class PrivateServerList
             Dim name As String = "Private server"
             Dim endpoint As String = line
             ' Only the first bar splits name from endpoint. Any later bars stay in the endpoint.
-            Dim parts() As String = line.Split("|"c, 2)
+            Dim parts() As String = line.Split({"|"c}, 2)
             If parts.Length = 2 Then
                 name = parts(0).Trim
                 endpoint = parts(1).Trim

@@ -257,7 +257,7 @@ Public NotInheritable Class RssLegacyServer
     Private Async Sub AcceptLoopAsync(activeListener As TcpListener, token As CancellationToken)
         Try
             While Not token.IsCancellationRequested
-                Dim candidate = Await activeListener.AcceptTcpClientAsync(token)
+                Dim candidate = Await activeListener.AcceptTcpClientAsync()
                 ' Disables send coalescing so small command frames go out without delay.
                 candidate.NoDelay = True
                 Dim endpointText = If(candidate.Client.RemoteEndPoint?.ToString(), "unknown endpoint")
@@ -297,6 +297,7 @@ Public NotInheritable Class RssLegacyServer
             End While
         Catch ex As OperationCanceledException When token.IsCancellationRequested
         Catch ex As SocketException When token.IsCancellationRequested
+        Catch ex As ObjectDisposedException When token.IsCancellationRequested
         Catch ex As Exception
             RaiseEvent StatusChanged("RSS server accept error: " & ex.Message)
         End Try
@@ -308,7 +309,7 @@ Public NotInheritable Class RssLegacyServer
             Dim incoming(1023) As Byte
             Dim stream = client.Connection.GetStream()
             While Not token.IsCancellationRequested
-                Dim count = Await stream.ReadAsync(incoming.AsMemory(), token)
+                Dim count = Await stream.ReadAsync(incoming, 0, incoming.Length, token)
                 ' A zero-byte read means the peer closed the connection.
                 If count = 0 Then Exit While
             End While
@@ -361,10 +362,10 @@ Public NotInheritable Class RssLegacyServer
         }
 
         Using stream As New MemoryStream()
-            For Each command In commands
+            For Each command As String In commands
                 ' Latin1 writes one byte per character. Characters above U+00FF are replaced
                 ' rather than widened.
-                Dim framed = Frame(&HFC, Encoding.Latin1.GetBytes(command))
+                Dim framed = Frame(&HFC, Encoding.GetEncoding(28591).GetBytes(command))
                 stream.Write(framed, 0, framed.Length)
             Next
             ' All commands go out in one write under one SendGate hold, so no sweep frame can land
@@ -375,13 +376,13 @@ Public NotInheritable Class RssLegacyServer
     End Function
 
     Private Async Function SendCommandAsync(client As ConnectedClient, command As String) As Task
-        Await SendPacketAsync(client, Frame(&HFC, Encoding.Latin1.GetBytes(command)))
+        Await SendPacketAsync(client, Frame(&HFC, Encoding.GetEncoding(28591).GetBytes(command)))
     End Function
 
     Private Async Function SendCommandsAsync(client As ConnectedClient, commands As IEnumerable(Of String)) As Task
         Using stream As New MemoryStream()
-            For Each command In commands
-                Dim framed = Frame(&HFC, Encoding.Latin1.GetBytes(command))
+            For Each command As String In commands
+                Dim framed = Frame(&HFC, Encoding.GetEncoding(28591).GetBytes(command))
                 stream.Write(framed, 0, framed.Length)
             Next
             Await SendPacketAsync(client, stream.ToArray())
@@ -394,7 +395,7 @@ Public NotInheritable Class RssLegacyServer
             ' being awaited and would otherwise interleave their bytes.
             Await client.SendGate.WaitAsync()
             Try
-                Await client.Connection.GetStream().WriteAsync(packet)
+                Await client.Connection.GetStream().WriteAsync(packet, 0, packet.Length)
             Finally
                 client.SendGate.Release()
             End Try

@@ -33,7 +33,7 @@ Public NotInheritable Class RssRemoteClient : Implements IDisposable
         preambleSent = False
         RaiseEvent StatusChanged($"Connecting to remote RSS server {host}:{port}…")
         Try
-            Await tcpClient.ConnectAsync(host, port, cancellation.Token)
+            Await tcpClient.ConnectAsync(host, port)
             RaiseEvent StatusChanged($"Connected to {host}:{port}; receiving server metadata…")
             ' The receive loop is not awaited here. Its failures surface through StatusChanged and
             ' ConnectionClosed, not through this call.
@@ -73,13 +73,13 @@ Public NotInheritable Class RssRemoteClient : Implements IDisposable
         Try
             Using stream As NetworkStream = connection.GetStream
                 Do While Not token.IsCancellationRequested
-                    Dim received As Integer = Await stream.ReadAsync(buffer.AsMemory(0, buffer.Length), token)
+                    Dim received As Integer = Await stream.ReadAsync(buffer, 0, buffer.Length, token)
                     ' A zero-byte read means the server shut the connection down, and this
                     ' exception sends that through the error status.
                     If received = 0 Then Throw New IO.EndOfStreamException("The remote RSS server closed the connection.")
                     For Each frame In decoder.Append(buffer, received)
                         If frame.Kind = LegacyRssFrameKind.Command Then
-                            Dim text As String = Encoding.Latin1.GetString(frame.Payload)
+                            Dim text As String = Encoding.GetEncoding(28591).GetString(frame.Payload)
                             Dim code As Integer
                             If text.Length >= 4 AndAlso Integer.TryParse(text.Substring(0, 4), code) Then
                                 Dim value As String = text.Substring(4)
@@ -225,7 +225,7 @@ Public NotInheritable Class RssRemoteClient : Implements IDisposable
     End Function
 
     Private Shared Async Function SendCommandAsync(stream As NetworkStream, command As String, token As CancellationToken) As Task
-        Dim payload() As Byte = Encoding.Latin1.GetBytes(command)
+        Dim payload() As Byte = Encoding.GetEncoding(28591).GetBytes(command)
         ' The packet is a 4-byte header, the payload and a 2-byte trailer. The upper bound of
         ' payload.Length + 5 gives a length of payload.Length + 6, so a 7-byte command makes a
         ' 13-byte packet.
@@ -237,7 +237,7 @@ Public NotInheritable Class RssRemoteClient : Implements IDisposable
         Buffer.BlockCopy(payload, 0, packet, 4, payload.Length)
         packet(packet.Length - 2) = &HFF
         packet(packet.Length - 1) = &HFF
-        Await stream.WriteAsync(packet, token)
+        Await stream.WriteAsync(packet, 0, packet.Length, token)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -115,7 +115,7 @@ Public NotInheritable Class RssTcpClient
         RaiseEvent StatusChanged($"Connecting to {host}:{port}…")
 
         Try
-            Await client.ConnectAsync(host, port, cancellation.Token)
+            Await client.ConnectAsync(host, port)
             RaiseEvent StatusChanged($"Connected to {host}:{port}; waiting for preamble…")
             ' The receive loop is not awaited. It handles its own errors and reports them through
             ' StatusChanged and ConnectionClosed.
@@ -207,7 +207,7 @@ Public NotInheritable Class RssTcpClient
             ' control reply.
             Await controlSendGate.WaitAsync()
             Try
-                Await stream.WriteAsync(payload.AsMemory(0, payload.Length))
+                Await stream.WriteAsync(payload, 0, payload.Length)
                 Await stream.FlushAsync()
             Finally
                 controlSendGate.Release()
@@ -455,7 +455,7 @@ Public NotInheritable Class RssTcpClient
         ' full. A return of 0 means the server closed.
         While offset < buffer.Length
             Dim bytesRead As Integer =
-                Await stream.ReadAsync(buffer.AsMemory(offset), token)
+                Await stream.ReadAsync(buffer, offset, buffer.Length - offset, token)
             If bytesRead = 0 Then
                 Throw New EndOfStreamException("The RSS server closed the connection.")
             End If
@@ -469,9 +469,9 @@ Public NotInheritable Class RssTcpClient
     ''' </summary>
     Public Shared Function ParsePreamble(rawText As String) As RssPreamble
         Dim fields As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-        For Each field As String In rawText.Split("|"c, StringSplitOptions.RemoveEmptyEntries)
+        For Each field As String In rawText.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim pieces() As String =
-                field.Trim().Split(" "c, 2, StringSplitOptions.RemoveEmptyEntries)
+                field.Trim().Split({" "c}, 2, StringSplitOptions.RemoveEmptyEntries)
             If pieces.Length = 2 Then
                 fields(pieces(0)) = pieces(1)
             End If

@@ -71,8 +71,8 @@ Public NotInheritable Class SdrPlayControlForm
     Private Sub ReadSettings(response As String)
         ' The bridge replies with "|"-separated KEY=value fields; unknown keys leave the boxes
         ' unchanged.
-        For Each field As String In response.Split("|"c, StringSplitOptions.None)
-            Dim pair() As String = field.Split("="c, 2, StringSplitOptions.None)
+        For Each field As String In response.Split({"|"c}, StringSplitOptions.None)
+            Dim pair() As String = field.Split({"="c}, 2, StringSplitOptions.None)
             Dim value As Decimal = 0
             ' Fields without "=" or with a non-numeric value are skipped; the split limit of 2
             ' keeps any later "=" inside the value.

@@ -47,12 +47,12 @@ Public NotInheritable Class SkyPipeFileExporter
                                  "EXPORTED FREQUENCY " & selectedLabel & ChrW(255) &
                                  "CHL0 " & selectedLabel & ChrW(255) &
                                  "*]]*"
-        Dim metadataBytes() As Byte = Encoding.Latin1.GetBytes(metadata)
+        Dim metadataBytes() As Byte = Encoding.GetEncoding(28591).GetBytes(metadata)
 
         Using output As New FileStream(outputPath, FileMode.Create, FileAccess.Write, FileShare.None, 1024 * 1024)
             ' The writer leaves the stream open and the outer Using closes it. Fields are written
             ' little-endian.
-            Using writer As New BinaryWriter(output, Encoding.Latin1, True)
+            Using writer As New BinaryWriter(output, Encoding.GetEncoding(28591), True)
                 ' Field order and the fixed widths make up the header layout.
                 WriteFixed(writer, info.Header.Version, 10)
                 writer.Write(info.Header.StartTime.ToOADate())
@@ -106,8 +106,10 @@ Public NotInheritable Class SkyPipeFileExporter
     Private Shared Sub WriteFixed(writer As BinaryWriter, value As String, length As Integer)
         Dim bytes(length - 1) As Byte
         ' Shorter text is padded with spaces, and longer text is cut to the field length.
-        Array.Fill(bytes, CByte(AscW(" "c)))
-        Dim source() As Byte = Encoding.Latin1.GetBytes(If(value, ""))
+        For index = 0 To bytes.Length - 1
+            bytes(index) = CByte(AscW(" "c))
+        Next
+        Dim source() As Byte = Encoding.GetEncoding(28591).GetBytes(If(value, ""))
         Array.Copy(source, bytes, Math.Min(source.Length, bytes.Length))
         writer.Write(bytes)
     End Sub

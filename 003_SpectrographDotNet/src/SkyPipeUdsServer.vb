@@ -74,7 +74,7 @@ Public NotInheritable Class SkyPipeUdsServer
         ' ChrW(255) into a single 0xFF byte.
         Dim response = "#0 " & value.ToString("0.######", CultureInfo.InvariantCulture) & ChrW(255) & "^^3001" & ChrW(255)
 
-        SendAsync(activeClient, Encoding.Latin1.GetBytes(response))
+        SendAsync(activeClient, Encoding.GetEncoding(28591).GetBytes(response))
     End Sub
 
     Private Sub ProcessCommand(ByVal connection As TcpClient, ByVal commandText As String)
@@ -86,9 +86,9 @@ Public NotInheritable Class SkyPipeUdsServer
 
         Select Case command.Substring(0, 4).ToUpperInvariant
             Case "GETC"
-                SendAsync(connection, Encoding.Latin1.GetBytes("^^20131" & ChrW(255)))
+                SendAsync(connection, Encoding.GetEncoding(28591).GetBytes("^^20131" & ChrW(255)))
             Case "STAT"
-                SendAsync(connection, Encoding.Latin1.GetBytes("^^1001" & ChrW(255)))
+                SendAsync(connection, Encoding.GetEncoding(28591).GetBytes("^^1001" & ChrW(255)))
             Case "INIT", "PUSH", "POLL"
                 RaiseEvent StatusChanged("SkyPipe " & command.Substring(0, 4).ToUpperInvariant & " request received.")
             Case Else
@@ -130,7 +130,7 @@ Public NotInheritable Class SkyPipeUdsServer
         Try
             Do While Not token.IsCancellationRequested
 
-                Dim newClient = Await listener.AcceptTcpClientAsync(token)
+                Dim newClient = Await listener.AcceptTcpClientAsync()
                 ' Only one client is served at a time. A new connection replaces the current one,
                 ' and the old one is disposed, which ends its read loop.
                 Dim oldClient = Interlocked.Exchange(client, newClient)
@@ -142,6 +142,10 @@ Public NotInheritable Class SkyPipeUdsServer
             Loop
 
         Catch ex As OperationCanceledException When token.IsCancellationRequested
+
+        Catch ex As ObjectDisposedException When token.IsCancellationRequested
+
+        Catch ex As SocketException When token.IsCancellationRequested
 
         Catch ex As Exception
             RaiseEvent StatusChanged("SkyPipe UDS listener error: " & ex.Message)
@@ -159,7 +163,7 @@ Public NotInheritable Class SkyPipeUdsServer
             stream = connection.GetStream
             Do While Not token.IsCancellationRequested
 
-                read = Await stream.ReadAsync(buffer.AsMemory(0, buffer.Length), token)
+                read = Await stream.ReadAsync(buffer, 0, buffer.Length, token)
 
                 If read = 0 Then
                     Exit Do
@@ -168,7 +172,7 @@ Public NotInheritable Class SkyPipeUdsServer
                 For index = 0 To read - 1
                     ' Byte 255 ends each command, the same terminator used on outgoing messages.
                     If buffer(index) = 255 Then
-                        ProcessCommand(connection, Encoding.Latin1.GetString(pending.ToArray))
+                        ProcessCommand(connection, Encoding.GetEncoding(28591).GetString(pending.ToArray))
                         pending.Clear()
                     ElseIf pending.Count < buffer.Length Then
                         pending.Add(buffer(index))
@@ -202,7 +206,7 @@ Public NotInheritable Class SkyPipeUdsServer
             Await sendGate.WaitAsync
             Try
                 If Not connection.Connected Then Exit Sub
-                Await connection.GetStream.WriteAsync(packet)
+                Await connection.GetStream.WriteAsync(packet, 0, packet.Length)
             Finally
                 sendGate.Release
             End Try

@@ -74,8 +74,8 @@ Public NotInheritable Class SpectrographSettings
 		Directory.CreateDirectory(Path.GetDirectoryName(filePath))
 		' Writes a temporary file and then replaces the target, so an interrupted write never
 		' truncates it. The process id keeps temporary names distinct between processes.
-		Dim temporaryPath As String = filePath & "." & Environment.ProcessId.ToString(Globalization.CultureInfo.InvariantCulture) & ".tmp"
+		Dim temporaryPath As String = filePath & "." & Process.GetCurrentProcess().Id.ToString(Globalization.CultureInfo.InvariantCulture) & ".tmp"
 		File.WriteAllText(temporaryPath, JsonSerializer.Serialize(options, jsonOptions))
-		File.Move(temporaryPath, filePath, True)
+		If File.Exists(filePath) Then File.Replace(temporaryPath, filePath, Nothing) Else File.Move(temporaryPath, filePath)
 	End Sub
 End Class

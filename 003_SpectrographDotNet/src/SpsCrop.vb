@@ -96,7 +96,7 @@ Public NotInheritable Class SpsFileWriter
     newMetadata = UpdateMetadata(newMetadata, "HIF", CInt(crop.HighFrequencyHz).ToString(Globalization.CultureInfo.InvariantCulture))
     newMetadata = UpdateMetadata(newMetadata, "LOWF", CInt(crop.LowFrequencyHz).ToString(Globalization.CultureInfo.InvariantCulture))
     ' Latin1 gives one byte per character, so this length is the one the header records.
-    Dim noteBytes() As Byte = Encoding.Latin1.GetBytes(newMetadata)
+    Dim noteBytes() As Byte = Encoding.GetEncoding(28591).GetBytes(newMetadata)
 
     Dim sweepBytes(0 To info.SweepSize - 1) As Byte
     Dim bytesPerChannel As Integer = info.ReceiverCount * 2
@@ -105,7 +105,7 @@ Public NotInheritable Class SpsFileWriter
                                         FileShare.Read, 1024 * 1024, FileOptions.SequentialScan)
       Using outputStream As New FileStream(outputPath, FileMode.Create, FileAccess.Write,
                                            FileShare.None, 1024 * 1024, FileOptions.SequentialScan)
-        Using writer As New BinaryWriter(outputStream, Encoding.Latin1, True)
+        Using writer As New BinaryWriter(outputStream, Encoding.GetEncoding(28591), True)
           ' The header's note length must equal the byte count written immediately after it.
           WriteHeader(writer, info.Header, startTime, finishTime, crop.ChannelCount, noteBytes.Length)
           writer.Write(noteBytes)
@@ -158,7 +158,7 @@ Public NotInheritable Class SpsFileWriter
   ''' as all spaces.
   ''' </summary>
   Private Shared Sub WriteFixedString(writer As BinaryWriter, value As String, length As Integer)
-    Dim bytes() As Byte = Encoding.Latin1.GetBytes(If(value, ""))
+    Dim bytes() As Byte = Encoding.GetEncoding(28591).GetBytes(If(value, ""))
     Dim fixedBytes(0 To length - 1) As Byte
     For i As Integer = 0 To Math.Min(length, bytes.Length) - 1
       fixedBytes(i) = bytes(i)

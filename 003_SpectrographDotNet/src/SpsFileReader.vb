@@ -26,7 +26,7 @@ Public NotInheritable Class SpsFileReader
     ''' </summary>
     Public Shared Function Inspect(filePath As String) As SpsFile
         Using stream As New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite, 65536, FileOptions.SequentialScan)
-            Using reader As New BinaryReader(stream, Encoding.Latin1, leaveOpen:=True)
+            Using reader As New BinaryReader(stream, Encoding.GetEncoding(28591), leaveOpen:=True)
                 Dim result As New SpsFile With {.FilePath = filePath}
                 Dim header As New SpsHeader With {
                     .Version = ReadFixedString(reader, 10),
@@ -53,7 +53,7 @@ Public NotInheritable Class SpsFileReader
                     Throw New InvalidDataException("The SPS notes length is invalid.")
                 End If
                 result.Header = header
-                result.Notes = Encoding.Latin1.GetString(reader.ReadBytes(header.NoteLength)).TrimEnd(ChrW(0))
+                result.Notes = Encoding.GetEncoding(28591).GetString(reader.ReadBytes(header.NoteLength)).TrimEnd(ChrW(0))
                 result.Metadata = ExtractMetadata(result.Notes)
                 Dim dualReceiverValue As String = ReadMetadataValue(result.Metadata, "DUALSPECFILE")
                 ' Only TRUE or T, ignoring case, marks a two-receiver file. A missing key gives
@@ -107,8 +107,8 @@ Public NotInheritable Class SpsFileReader
             stream.Position = info.DataOffset
             Dim globalSweep As Long = 0L
             For column As Integer = 0 To renderedWidth - 1
-                Array.Clear(receiverSums)
-                If info.ReceiverCount = 2 Then Array.Clear(secondReceiverSums)
+                Array.Clear(receiverSums, 0, receiverSums.Length)
+                If info.ReceiverCount = 2 Then Array.Clear(secondReceiverSums, 0, secondReceiverSums.Length)
                 Dim sweepsInColumn As Integer = CInt(Math.Min(CLng(sweepsPerColumn), info.SweepCount - globalSweep))
                 Dim sampleCount As Integer = 0
                 For verticalSample As Integer = 1 To sweepsInColumn
@@ -199,8 +199,8 @@ Public NotInheritable Class SpsFileReader
             SeekToSweep(stream, info, firstSweep)
             Dim relativeSweep As Long = 0
             For column As Integer = 0 To renderedWidth - 1
-                Array.Clear(receiverSums)
-                If info.ReceiverCount = 2 Then Array.Clear(secondSums)
+                Array.Clear(receiverSums, 0, receiverSums.Length)
+                If info.ReceiverCount = 2 Then Array.Clear(secondSums, 0, secondSums.Length)
                 Dim columnSampleCount As Integer = CInt(Math.Min(CLng(sampleCount), readCount - relativeSweep))
                 For sample As Integer = 1 To columnSampleCount
                     cancellationToken.ThrowIfCancellationRequested()
@@ -538,7 +538,7 @@ Public NotInheritable Class SpsFileReader
     End Function
     Private Shared Function ReadFixedString(reader As BinaryReader, length As Integer) As String
         ' Fixed-width Latin-1 fields, with NUL or space padding trimmed from both ends.
-        Return Encoding.Latin1.GetString(reader.ReadBytes(length)).Trim(ChrW(0), " "c)
+        Return Encoding.GetEncoding(28591).GetString(reader.ReadBytes(length)).Trim(ChrW(0), " "c)
     End Function
 
     Private Shared Function ReadVbDate(reader As BinaryReader) As Date
