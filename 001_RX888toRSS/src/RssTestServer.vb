@@ -119,7 +119,7 @@ Friend NotInheritable Class RssTestServer
                 Next
                 packet(packet.Length - 2) = &HFE
                 packet(packet.Length - 1) = &HFE
-                Array.Clear(sum)
+                Array.Clear(sum, 0, sum.Length)
                 spectrumCount = 0
                 ' The queue is bounded at 4, so TryAdd drops the packet rather than stalling
                 ' acquisition when the sender falls behind.
@@ -146,13 +146,15 @@ Friend NotInheritable Class RssTestServer
         ' Preamble re-reads the settings on each connection.
         Dim plan = Rx888OperatingSettings.CreateExportPlan()
         listener.Start()
+        ' Stopping the listener is what ends a pending accept when the token is cancelled.
+        Dim stopOnCancel = cancellationToken.Register(Sub() listener.Stop())
         Try
             While Not cancellationToken.IsCancellationRequested
                 progress?.Report($"Waiting for RSS on 127.0.0.1:{Port}...")
                 Dim client As TcpClient
                 Try
-                    client = Await listener.AcceptTcpClientAsync(cancellationToken)
-                Catch ex As OperationCanceledException When cancellationToken.IsCancellationRequested
+                    client = Await listener.AcceptTcpClientAsync()
+                Catch ex As Exception When cancellationToken.IsCancellationRequested
                     Exit While
                 End Try
                 ' The next client is accepted only after this one finishes, so later connections
@@ -164,6 +166,7 @@ Friend NotInheritable Class RssTestServer
                 End Using
             End While
         Finally
+            stopOnCancel.Dispose()
             listener.Stop()
         End Try
     End Function
@@ -247,7 +250,7 @@ Friend NotInheritable Class RssTestServer
                                                      cancellationToken As Threading.CancellationToken) As Task
         Await sendGate.WaitAsync(cancellationToken)
         Try
-            Await stream.WriteAsync(bytes.AsMemory(), cancellationToken)
+            Await stream.WriteAsync(bytes, 0, bytes.Length, cancellationToken)
             Await stream.FlushAsync(cancellationToken)
         Finally
             sendGate.Release()
@@ -260,7 +263,7 @@ Friend NotInheritable Class RssTestServer
         Dim input As New StringBuilder()
         Dim data(511) As Byte
         Do Until cancellationToken.IsCancellationRequested
-            Dim count As Integer = Await stream.ReadAsync(data.AsMemory(), cancellationToken)
+            Dim count As Integer = Await stream.ReadAsync(data, 0, data.Length, cancellationToken)
             If count <= 0 Then Exit Do
             input.Append(Encoding.ASCII.GetString(data, 0, count))
             Do

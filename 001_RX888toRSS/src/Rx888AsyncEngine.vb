@@ -23,4 +23,35 @@ Friend Module Rx888AsyncEngine
         End Function
     End Class
 
+    ''' <summary>
+    ''' Keeps QueueSize transfers of BufferSize bytes in flight on endpoint 0x81 for the given time.
+    ''' The StreamSession configures and starts the device, and stops it when disposed.
+    ''' </summary>
+    Friend Function RunThroughputTest(duration As TimeSpan) As TestResult
+        Dim result As New TestResult()
+        Using session As New Rx888RawCapture.StreamSession()
+            session.Endpoint.TimeOut = 1000
+            Dim bytes, successes, failures As Long
+            Dim timer = Stopwatch.StartNew()
+            Dim transfers = Enumerable.Range(0, QueueSize).Select(Function(slot) Task.Run(Sub()
+                Dim buffer(BufferSize - 1) As Byte
+                While timer.Elapsed < duration
+                    Dim length = buffer.Length
+                    If session.Endpoint.XferData(buffer, length) Then
+                        Threading.Interlocked.Add(bytes, length)
+                        Threading.Interlocked.Increment(successes)
+                    Else
+                        Threading.Interlocked.Increment(failures)
+                    End If
+                End While
+            End Sub)).ToArray()
+            Task.WaitAll(transfers)
+            result.ElapsedSeconds = timer.Elapsed.TotalSeconds
+            result.BytesTransferred = bytes
+            result.SuccessfulTransfers = successes
+            result.FailedTransfers = failures
+        End Using
+        Return result
+    End Function
+
 End Module
