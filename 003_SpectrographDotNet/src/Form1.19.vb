@@ -55,7 +55,7 @@ Partial Public Class Form1
             Dim lowFrequency = If(rebuildFile.LowFrequencyHz > 0, rebuildFile.LowFrequencyHz / 1000000, 0)
             Dim highFrequency = If(rebuildFile.HighFrequencyHz > 0, rebuildFile.HighFrequencyHz / 1000000, rebuildFile.Header.Channels)
             display.Scale(0, highFrequency, rebuildFile.SweepCount, lowFrequency)
-            frequencyAxis.SetRange(CSng(highFrequency), CSng(lowFrequency))
+            frequencyAxis.SetRange(lowFrequency, highFrequency)
             timeAxis.SetRange(rebuildFile.Header.StartTime, rebuildFile.Header.FinishTime)
             UpdateMetadataSummary(rebuildFile, renderData)
             coordinates.Text = $"Full view rebuilt: {renderData.SweepsPerColumn:N0} sweeps/pixel."
