@@ -13,14 +13,13 @@ Friend Class AboutForm
         MinimizeBox = False
         ShowInTaskbar = False
         StartPosition = FormStartPosition.CenterParent
-        ClientSize = New Size(400, 130)
+        ClientSize = New Size(300, 130)
         Dim lblName As New Label With {.AutoSize = True, .Location = New Point(20, 18),
             .Font = New Font("Segoe UI", 12.0F, FontStyle.Bold), .Text = "RX888toRSS"}
         Dim lblVersion As New Label With {.AutoSize = True, .Location = New Point(20, 50),
-            .Text = $"Version {assemblyVersion.Major}.{assemblyVersion.Minor}.{assemblyVersion.Build}{Environment.NewLine}" &
-                "RX888 MkII to Radio-Sky Spectrograph Bridge"}
+            .Text = $"Version {assemblyVersion.Major}.{assemblyVersion.Minor}.{assemblyVersion.Build}"}
         Dim btnOk As New Button With {.Text = "OK", .DialogResult = DialogResult.OK,
-            .Location = New Point(300, 88), .Size = New Size(80, 28)}
+            .Location = New Point(200, 88), .Size = New Size(80, 28)}
         Controls.AddRange(New Control() {lblName, lblVersion, btnOk})
         AcceptButton = btnOk
 
