@@ -3,7 +3,8 @@
 # Needs DISPLAY (an X server such as Xvfb) for the tests that make controls.
 set -uo pipefail
 cd "$(dirname "$0")/.."
-dotnet build RadioSpectrum.sln -nologo -v:q || { echo "0 passed, 1 failed"; exit 1; }
+gcc -shared -fPIC -O2 -o stubs/setupapi/libsetupapi.so stubs/setupapi/setupapi.c &&
+  dotnet build RadioSpectrum.sln -nologo -v:q || { echo "0 passed, 1 failed"; exit 1; }
 runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 passed=0 failed=0
 for dll in tests/*/bin/Debug/net48/*.Tests.dll; do
