@@ -4,11 +4,12 @@
 set -uo pipefail
 cd "$(dirname "$0")/.."
 gcc -shared -fPIC -O2 -o stubs/setupapi/libsetupapi.so stubs/setupapi/setupapi.c &&
+  gcc -shared -fPIC -O2 -o stubs/ptyshim/libptyshim.so stubs/ptyshim/ptyshim.c -ldl &&
   dotnet build RadioSpectrum.sln -nologo -v:q || { echo "0 passed, 1 failed"; exit 1; }
 runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 passed=0 failed=0
 for dll in tests/*/bin/Debug/net48/*.Tests.dll; do
-  out=$(MONO_IOMAP=all mono "$runner" "$dll" -noshadow 2>&1); echo "$out"
+  out=$(MONO_IOMAP=all timeout 1200 mono "$runner" "$dll" -noshadow 2>&1); echo "$out"
   summary=$(grep -E 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+' <<<"$out" | tail -1)
   if [ -z "$summary" ]; then failed=$((failed + 1)); continue; fi
   read -r total errors fails skipped < <(sed -E 's/.*Total: ([0-9]+), Errors: ([0-9]+), Failed: ([0-9]+), Skipped: ([0-9]+).*/\1 \2 \3 \4/' <<<"$summary")
