@@ -867,8 +867,9 @@ Public Class OptionsForm
         calibrationComPortControl.Items.Clear()
 
         Dim portNames As String()
+        ' Mono opens "COM<n>" in the working folder, so links named so there are listed too.
         Try
-            portNames = SerialPort.GetPortNames().OrderBy(Function(name) PortSortNumber(name)).ThenBy(Function(name) name, StringComparer.OrdinalIgnoreCase).ToArray()
+            portNames = SerialPort.GetPortNames().Concat(Directory.GetFiles(Environment.CurrentDirectory, "COM*").Select(AddressOf Path.GetFileName)).OrderBy(Function(name) PortSortNumber(name)).ThenBy(Function(name) name, StringComparer.OrdinalIgnoreCase).ToArray()
         Catch
             portNames = Array.Empty(Of String)()
         End Try
