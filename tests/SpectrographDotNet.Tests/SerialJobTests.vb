@@ -39,6 +39,74 @@ Public Class SerialJobTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CalibratorRunsTheManualSequenceSavesCalFileAndTakesCommands()
+        Using rig As New Rig()
+            Dim calibrator = rig.StandIn("Calibrator", rig.Pair(8))
+            Using form = Rig.OpenWith(New SpectrographOptions With {.ReceiverName = "SDRPlay", .SdrPlayPort = 28808, .SdrPlayConfigFile = rig.SdrPlay()})
+                ' The calibrator's port is chosen on Settings > Calibration, where COM8 is listed.
+                Ui.Answering(Sub() Ui.Menu(form, "Settings"), Sub(settings)
+                                                                   Ui.Field(Of ComboBox)(settings, "calibrationComPortControl").SelectedItem = "COM8"
+                                                                   Ui.Control(Of Button)(settings, "OK").PerformClick()
+                                                               End Sub)
+                Dim options = Ui.Field(Of SpectrographOptions)(form, "appOptions")
+                Assert.Equal(8, options.CalibrationComPort)
+                options.CalibrationStepDurationSeconds = 1
+                Dim window = Rig.StartAndOpenCalibrator(form)
+                Dim spsPath = Ui.Field(Of LiveSpsRecorder)(form, "liveRecorder").FilePath
+                Dim calPath = Path.ChangeExtension(spsPath, Nothing) & "-Cal.csv"
+                Ui.Field(Of Button)(window, "_startButton").PerformClick()
+                Ui.WaitFor(Function() Ui.Field(Of Label)(window, "_statusLabel").Text.EndsWith("Saved " & Path.GetFileName(calPath) & "."), 60)
+                ' The ADC value rises with the noise temperature of each step, 6.1 KK to 100 MK.
+                Dim levels = File.ReadLines(calPath).Skip(2).Select(Function(line) line.Split(","c)).GroupBy(Function(fields) Val(fields(2))).
+                    OrderBy(Function(group) group.Key).Select(Function(group) group.Average(Function(fields) Val(fields(3)))).ToArray()
+                Assert.Equal(15, levels.Length)
+                Assert.True(levels.Zip(levels.Skip(1), Function(colder, hotter) hotter > colder).All(Function(rises) rises))
+                Ui.Field(Of Button)(window, "_makeDefaultButton").PerformClick()
+                Dim defaultFile = SpectrographSettings.Load().DefaultCalibrationFile
+                Assert.True(File.Exists(defaultFile) AndAlso defaultFile.EndsWith("Default-Cal.csv"))
+                Ui.Answering(Sub() Ui.Field(Of ToolStripMenuItem)(window, "_loadFileMenuItem").PerformClick(), Sub(dialog) Ui.ChooseFile(dialog, calPath))
+                Assert.Equal("Loaded 15 calibration points from " & Path.GetFileName(calPath) & ".", Ui.Field(Of Label)(window, "_statusLabel").Text)
+                ' A double-clicked step, a typed command and Cancel reach the calibrator.
+                Ui.Invoke(Ui.Field(Of Label)(window, "_stepLed10"), "OnDoubleClick", EventArgs.Empty)
+                Ui.Field(Of TextBox)(window, "_commandText").Text = "M3"
+                Ui.Field(Of Button)(window, "_sendCommandButton").PerformClick()
+                Ui.Field(Of Button)(window, "_cancelCalibrationButton").PerformClick()
+                Ui.WaitFor(Function() rig.Output(calibrator).Contains("Received: C"))
+                Assert.Equal({"M0.0", "L0", "S1", "N15", "M3", "C"}, rig.Output(calibrator).Split({vbLf}, StringSplitOptions.None).Where(Function(line) line.StartsWith("Received: ")).Select(Function(line) line.Substring(10).Trim()))
+                window.Close()
+                Rig.StopReceiver(form)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AutoTuneConvergesAndSavesTheSdrPlay2RssConfiguration()
+        Using rig As New Rig()
+            rig.StandIn("Calibrator", rig.Pair(8))
+            Dim config = rig.SdrPlay()
+            Using form = Rig.OpenWith(New SpectrographOptions With {.ReceiverName = "SDRPlay", .SdrPlayPort = 28808, .SdrPlayConfigFile = config, .CalibrationComPort = 8, .CalibrationStepDurationSeconds = 1})
+                Dim window = Rig.StartAndOpenCalibrator(form)
+                Dim report = ""
+                Ui.Answering(Sub()
+                                 Ui.Field(Of Button)(window, "_autoCalibrationButton").PerformClick()
+                                 Ui.WaitFor(Function() report.Length > 0, 180)
+                             End Sub,
+                             Sub(dialog)
+                                 report = Ui.Field(Of TextBox)(dialog, "reportText").Text
+                                 Ui.Control(Of Button)(dialog, "Save SDRPlay2RSS Configuration").PerformClick()
+                             End Sub)
+                Assert.Contains("Offset, lower slope, and compression checks passed.", report)
+                ' The stand-in's level is maximum × GAIN × (L + OFFSET); the tuned gain spreads 6.1 KK to 100 MK over the ADC range.
+                Ui.WaitFor(Function() Ui.LogText().Contains("SDRPlay2RSS configuration saved after automatic calibration."))
+                Dim gain = Val(Text.RegularExpressions.Regex.Match(File.ReadAllText(config), "GAIN=(\S+)").Groups(1).Value)
+                Assert.InRange(gain, 2.2, 2.5)
+                window.Close()
+                Rig.StopReceiver(form)
+            End Using
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>
@@ -76,6 +144,14 @@ Friend NotInheritable Class Rig
         Return Launch("mono", $"""{Path.Combine(root, "stubs", name, "bin", "Debug", "net48", name & ".exe")}"" {arguments}")
     End Function
 
+    ''' <summary>Starts the SDRPlay2RSS stand-in on 127.0.0.1:28808 and returns its configuration file.</summary>
+    Friend Function SdrPlay() As String
+        Dim config = Path.Combine(Folder, "sdrplay.config")
+        File.WriteAllText(config, "Port=28808" & vbLf)
+        StandIn("SDRPlay2RSS", $"-run ""{config}""")
+        Return config
+    End Function
+
     Private Function Launch(program As String, arguments As String) As Process
         Dim info As New ProcessStartInfo(program, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         ' The calibrator stand-in keeps its noise output there and the SDRPlay2RSS stand-in reads it.
@@ -110,6 +186,16 @@ Friend NotInheritable Class Rig
         form.Show()
         Application.DoEvents()
         Return form
+    End Function
+
+    ''' <summary>Presses Start, waits for the live recording and opens Calibrate > Open Calibrator.</summary>
+    Friend Shared Function StartAndOpenCalibrator(form As Form1) As FormCalibrator
+        Ui.Field(Of Button)(form, "localRadioStartButton").PerformClick()
+        Ui.WaitFor(Function() Ui.Field(Of LiveSpsRecorder)(form, "liveRecorder") IsNot Nothing)
+        Ui.Menu(form, "Calibrate", "Open Calibrator")
+        Dim window = Application.OpenForms.OfType(Of FormCalibrator)().Single()
+        Ui.WaitFor(Function() Ui.Field(Of Label)(window, "_firmwareValue").Text = "v 1.0")
+        Return window
     End Function
 
     ''' <summary>Presses Stop and declines the FITS export it offers.</summary>
