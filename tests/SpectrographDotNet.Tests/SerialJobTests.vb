@@ -107,6 +107,90 @@ Public Class SerialJobTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub MistakenPortsAreReportedAndTheWindowsStayUsable()
+        Using rig As New Rig(), form = Rig.OpenWith(New SpectrographOptions With {.ReceiverName = "FSX-12 bit", .SerialComPort = 8, .CalibrationComPort = 8})
+            ' The receiver on the calibrator's port, then on a port with no receiver behind it.
+            Dim pty = rig.Pair(7)
+            For Each expected In {"COM8 is assigned to both the FSX receiver and calibrator. Select different ports.", "No FSX detection response was received from COM7."}
+                Dim message = ""
+                Dim captions = Ui.Answering(Sub() Ui.Field(Of Button)(form, "localRadioStartButton").PerformClick(),
+                                            Sub(box)
+                                                message = Ui.Field(Of String)(box, "msgbox_text")
+                                                Ui.Dismiss(box)
+                                            End Sub)
+                Assert.Equal({"Receiver Startup Error"}, captions)
+                Assert.Equal(expected, message)
+                Assert.Equal("Start", Ui.Field(Of Button)(form, "localRadioStartButton").Text)
+                Ui.Field(Of SpectrographOptions)(form, "appOptions").SerialComPort = 7
+            Next
+            ' No COM8 here: the calibrator window opens all the same and reports what cannot be sent.
+            Ui.Menu(form, "Calibrate", "Open Calibrator")
+            Dim window = Application.OpenForms.OfType(Of FormCalibrator)().Single()
+            Dim status = Ui.Field(Of ToolStripStatusLabel)(form, "coordinates")
+            Assert.StartsWith("Unable to open calibrator serial port: ", status.Text)
+            Ui.Field(Of Button)(window, "_startButton").PerformClick()
+            Ui.WaitFor(Function() status.Text = "Unable to start calibrator: The calibrator serial port is not open.")
+            Ui.Field(Of Button)(window, "_cancelCalibrationButton").PerformClick()
+            Assert.True(window.Visible AndAlso Ui.Field(Of Button)(window, "_startButton").Enabled)
+            window.Close()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FsxSendsItsSettingsLowByteFirstAndEndsTheSessionWhenFramingIsLost()
+        Using rig As New Rig(), form = Rig.OpenWith(New SpectrographOptions With {.ReceiverName = "FSX-12 bit", .SerialComPort = 7, .CalibrationComPort = 8,
+                                                     .FsxLowerFrequencyMHz = 10, .FsxUpperFrequencyMHz = 30, .FsxChannelCount = 400, .FsxSweepDelay = 256})
+            Dim devicePath = rig.Pair(7)
+            Dim messages As New List(Of String)
+            AddHandler Ui.Field(Of FsxSerialReceiver)(form, "fsxReceiver").StatusChanged, Sub(message) messages.Add(message)
+            Dim received As New List(Of Byte)
+            Dim device = Task.Run(Sub()
+                                      Using input As New FileStream(devicePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite, 1),
+                                            output As New FileStream(devicePath, FileMode.Open, FileAccess.Write, FileShare.ReadWrite, 1)
+                                          Do
+                                              received.Add(CByte(input.ReadByte()))
+                                              If received.Last() = &H22 Then output.WriteByte(&H22) : output.Flush()
+                                          Loop Until received.Last() = &H8A
+                                          ' One whole sweep of 400 readings, then one whose closing FE FE is missing.
+                                          Dim frame(801) As Byte
+                                          frame(800) = &HFE : frame(801) = &HFE
+                                          output.Write(frame, 0, 802)
+                                          frame(801) = 0
+                                          output.Write(frame, 0, 802)
+                                          output.Write({&HFE, &HFE}, 0, 2)
+                                          output.Flush()
+                                      End Using
+                                  End Sub)
+            Ui.Answering(Sub()
+                             Ui.Field(Of Button)(form, "localRadioStartButton").PerformClick()
+                             Ui.WaitFor(Function() messages.Contains("FSX receive error: An FSX sweep lost framing; resynchronized at FE FE."))
+                         End Sub, Sub(window) Ui.Control(Of Button)(window, "No").PerformClick())
+            Ui.WaitFor(Function() Ui.LogText().Contains("Observation ended; 1 sweeps saved"))
+            Assert.Equal("Start", Ui.Field(Of Button)(form, "localRadioStartButton").Text)
+            ' 400 channels go out as 90 01, the negated 0.05 MHz step word as AA CB ED FF, a delay of 256 as 01 01 (a zero byte is sent as 1), then one receiver.
+            Dim sent = String.Join(" ", received.Select(Function(value) value.ToString("X2")))
+            Assert.Contains("83 90 01 84 AA CB ED FF", sent)
+            Assert.Contains("8E 01 01 1D 45", sent)
+            device.Wait()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CalibratorLinesStepTheManualSequenceOnlyOnTheirMarkers()
+        Using window As New FormCalibrator()
+            window.Show()
+            window.IgnoreRelayModeResponse()
+            Ui.Field(Of Button)(window, "_startButton").PerformClick()
+            ' The relay-mode reply is swallowed, MinAttn and 163 dB are no start marker, a repeated line is no new step.
+            For Each line In {("Relay OFF, latching", -1), ("MinAttn = 63.0 dB", -1), ("Attn 163 dB", -1), ("Attn 63.0 dB", 0), ("Attn 63.0 dB", 0), ("Attn 42 dB", 1), ("Calibration complete", -1)}
+                window.CalibratorLineReceived(line.Item1)
+                Assert.Equal(line.Item2, Ui.Field(Of Integer)(window, "activeStep"))
+            Next
+            Assert.False(Ui.Field(Of Boolean)(window, "calibrationSequenceWaiting"))
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>
