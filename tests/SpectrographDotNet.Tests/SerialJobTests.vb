@@ -28,7 +28,7 @@ Public Class SerialJobTests
                 Assert.Equal(ColorPalette.Argb(last(1)(199 - row * 200 \ image.Height), 4095), image.GetPixel(image.Width - 1, row).ToArgb())
             End Using
             Assert.Contains("Sweeping 18-28 MHz, 200 channels, 2 receiver(s)", rig.Output(device))
-            Assert.Contains("Sweeping stopped.", rig.Output(device))
+            Ui.WaitFor(Function() rig.Output(device).Contains("Sweeping stopped."))
             ' The recording holds both receivers; each shows the stand-in's carriers at the same channels.
             Dim info = SpsFileReader.Inspect(spsPath)
             Assert.Equal(2, info.ReceiverCount)
@@ -114,7 +114,10 @@ Public Class SerialJobTests
             Dim pty = rig.Pair(7)
             For Each expected In {"COM8 is assigned to both the FSX receiver and calibrator. Select different ports.", "No FSX detection response was received from COM7."}
                 Dim message = ""
-                Dim captions = Ui.Answering(Sub() Ui.Field(Of Button)(form, "localRadioStartButton").PerformClick(),
+                Dim captions = Ui.Answering(Sub()
+                                                Ui.Field(Of Button)(form, "localRadioStartButton").PerformClick()
+                                                Ui.WaitFor(Function() message.Length > 0)
+                                            End Sub,
                                             Sub(box)
                                                 message = Ui.Field(Of String)(box, "msgbox_text")
                                                 Ui.Dismiss(box)
