@@ -44,6 +44,12 @@ Public Class LegacyRssFrameDecoder
             ' Without a terminator the frame stays buffered until more bytes arrive.
             If terminator < 0 Then Exit Do
             Dim payloadCount As Integer = terminator - 4
+            ' Sweep values are whole 16-bit words, so an odd count means the first FF was the low
+            ' byte of the last value (4095 is 0F FF) and the terminator starts one byte later.
+            If kind = LegacyRssFrameKind.Sweep AndAlso payloadCount Mod 2 = 1 Then
+                terminator += 1 : payloadCount += 1
+                If pending.Count < terminator + 2 Then Exit Do
+            End If
             ' A payloadCount of 0 declares payload(-1), an empty array.
             Dim payload(payloadCount - 1) As Byte
             If payloadCount > 0 Then pending.CopyTo(4, payload, 0, payloadCount)
