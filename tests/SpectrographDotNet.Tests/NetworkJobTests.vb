@@ -121,6 +121,72 @@ Public Class NetworkJobTests
 
 End Class
 
+''' <summary>Rules the network jobs rest on.</summary>
+Public Class NetworkRuleTests
+
+    <Fact>
+    Public Sub TwoReceiverSweepsReachTheClientAsSent()
+        ' The server sends receiver code 5 for two receivers and interleaves them per channel,
+        ' highest channel first; the client must read both back in ascending order.
+        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+        Using server As New RssLegacyServer(), client As New RssRemoteClient()
+            server.StartAsync(29721).Wait()
+            server.SetObservation(New RssPreamble With {.CenterFrequencyHz = 25000000.0, .SpanHz = 10000000.0, .ChannelCount = 3, .ReceiverCount = 2, .MaximumValue = 4095},
+                                  New SpectrographOptions(), "", "")
+            Dim preamble As RssPreamble = Nothing, received As RssSweepEventArgs = Nothing
+            AddHandler client.PreambleReceived, Sub(value, metadata) preamble = value
+            AddHandler client.SweepReceived, Sub(sender, e) received = e
+            Dim connecting = client.ConnectAsync("127.0.0.1", 29721, "")
+            Ui.WaitFor(Function() connecting.IsCompleted AndAlso preamble IsNot Nothing)
+            Dim sent = {New UShort() {1, 2, 4095}, New UShort() {255, 65279, 6}}
+            server.BroadcastSweep(New RssSweepEventArgs(1, sent))
+            Ui.WaitFor(Function() received IsNot Nothing)
+            Assert.Equal(2, preamble.ReceiverCount)
+            Assert.Equal(20000000.0, preamble.LowFrequencyHz)
+            Assert.Equal(sent, received.ReceiverValues)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ServerTheDirectoryDroppedLogsInAgainOnItsNextRefresh()
+        Using directory As New DirectoryStandIn(29724, expirySeconds:=1), source As New RssSource(29725), form = Net.Open(New SpectrographOptions With {
+                .ReceiverName = "Network Stream", .NetworkStreamPort = 29725, .ServerPort = 29726, .ObservatoryName = "Test Hill",
+                .MakeServerPublic = True, .ServerPublicAddress = "127.0.0.1", .ServerDirectoryUrl = directory.Url})
+            Ui.Menu(form, "Mode", "Server")
+            Ui.Field(Of Button)(form, "localRadioStartButton").PerformClick()
+            Ui.WaitFor(Function() directory.Output.Contains("registered successfully"))
+            Ui.Field(Of Windows.Forms.Timer)(form, "serverPublishTimer").Interval = 1500
+            Ui.WaitFor(Function() directory.Output.Contains("is not registered"))
+            Ui.WaitFor(Function() directory.Output.Split({"registered successfully"}, StringSplitOptions.None).Length = 3)
+            Assert.Contains("Test Hill", New WebClient().DownloadString(directory.Url))
+            Assert.DoesNotContain("Server publication failed", Ui.LogText())
+            Ui.Menu(form, "Mode", "Stand Alone")
+            Net.StopLive(form)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ServerListsKeepOneEntryPerAddressAndSkipWhatIsNotAServer()
+        Dim published = RemoteServerDirectory.ParsePublishedResponse(
+            "iGETSERVERLIST =1700000000|10.0.0.1|3627|One|First<br/>1700000001|10.0.0.1|3627|Again|Repeat<br />" & vbCrLf &
+            "1700000002|10.0.0.2|0|Bad|Port<br>x|10.0.0.3|3628|Three|No time|51.5|-0.1<br>")
+        Assert.Equal({"One 10.0.0.1:3627", "Three 10.0.0.3:3628"}, published.Select(Function(server) server.Name & " " & server.Address))
+        Assert.Null(published(1).PublishedAtUtc)
+        Assert.Equal(51.5, published(1).Latitude)
+
+        Dim options As New SpectrographOptions With {.DataDirectory = Path.Combine(Ui.Scratch, "lists-" & Guid.NewGuid().ToString("N"))}
+        Dim typed As RemoteServerInfo = Nothing
+        For Each wrong In {"host", ":8888", "host:", "host:65536", "host:x"}
+            Assert.False(PrivateServerList.TryParseAddress(wrong, typed))
+        Next
+        Assert.True(PrivateServerList.TryParseAddress(" tcp://Rss.Example:8888 ", typed))
+        PrivateServerList.Add(options, typed)
+        PrivateServerList.Add(options, New RemoteServerInfo With {.Host = "rss.example", .Port = 8888})
+        Assert.Equal({"Rss.Example|Rss.Example:8888"}, PrivateServerList.Load(options).Select(Function(server) server.Name & "|" & server.Address))
+    End Sub
+
+End Class
+
 ''' <summary>Opens the window on given settings and drives its network jobs.</summary>
 Friend NotInheritable Class Net
 
@@ -237,10 +303,10 @@ Friend NotInheritable Class DirectoryStandIn
     Private ReadOnly lines As New StringBuilder()
     Public ReadOnly Url As String
 
-    Public Sub New(port As Integer)
+    Public Sub New(port As Integer, Optional expirySeconds As Integer = 600)
         Url = $"http://127.0.0.1:{port}/cgi-bin/specpipe.cgi"
         Dim exe = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "ServerDirectory", "bin", "Debug", "net48", "ServerDirectory.exe"))
-        running = New Process With {.StartInfo = New ProcessStartInfo("mono", $"""{exe}"" {port}") With {.UseShellExecute = False, .RedirectStandardOutput = True}}
+        running = New Process With {.StartInfo = New ProcessStartInfo("mono", $"""{exe}"" {port} {expirySeconds}") With {.UseShellExecute = False, .RedirectStandardOutput = True}}
         AddHandler running.OutputDataReceived, Sub(sender, e)
                                                    SyncLock lines
                                                        lines.AppendLine(e.Data)
