@@ -38,13 +38,16 @@ Friend Class RtlBridgeService
         ' announced the old channel count. The processing fields are copied into s only on this
         ' path.
         If fftChanged Then
-            s.FftSize = settings.FftSize
-            s.Averages = settings.Averages
-            s.RemoveSpikes = settings.RemoveSpikes
-            s.DcBlocker = settings.DcBlocker
-            s.SpikeMultiple = settings.SpikeMultiple
-            s.DataScale = settings.DataScale
-            processor = New SpectrumProcessor(s)
+            ' The running processor reads s.FftSize, so the swap waits for its current chunk.
+            SyncLock s
+                s.FftSize = settings.FftSize
+                s.Averages = settings.Averages
+                s.RemoveSpikes = settings.RemoveSpikes
+                s.DcBlocker = settings.DcBlocker
+                s.SpikeMultiple = settings.SpikeMultiple
+                s.DataScale = settings.DataScale
+                processor = New SpectrumProcessor(s)
+            End SyncLock
             DisconnectRssClients()
             RaiseEvent StatusChanged($"FFT changed to {s.FftSize} channels; RSS clients must reconnect for the new channel count.")
         Else
@@ -151,7 +154,11 @@ Friend Class RtlBridgeService
                 If count = 0 Then Exit While
                 ' One read can produce zero or more frames. Each frame is broadcast before the
                 ' next read, so slow listeners delay reception.
-                For Each item In processor.AddSamples(buf, count)
+                Dim lines As List(Of UShort())
+                SyncLock s
+                    lines = processor.AddSamples(buf, count)
+                End SyncLock
+                For Each item In lines
                     MeasureOutputPeriod()
                     RaiseEvent SpectrumReady(item, processor.LowFrequencyHz, processor.HighFrequencyHz)
                     Await Broadcast(item, token)
@@ -168,10 +175,11 @@ Friend Class RtlBridgeService
             Dim client As TcpClient
             While Not token.IsCancellationRequested
                 client = Await listener.AcceptTcpClientAsync()
+                ' Listed only after its preamble, so no sweep can reach it first.
+                Await SendPreamble(client.GetStream(), token)
                 SyncLock clients
                     clients.Add(client)
                 End SyncLock
-                Await SendPreamble(client.GetStream(), token)
                 RaiseEvent ClientCountChanged(clients.Count)
             End While
         Catch ex As OperationCanceledException
@@ -189,6 +197,9 @@ Friend Class RtlBridgeService
     End Function
 
     Private Async Function Broadcast(values As UShort(), token As CancellationToken) As Task
+        ' A line finished before an FFT change would reach clients whose preamble announced the
+        ' new count.
+        If values.Length <> s.FftSize Then Return
         ' The upper bound is values.Length * 2 + 1, so the payload has two bytes per value plus
         ' two terminator bytes. For example, 1024 values give 2050 bytes.
         Dim payload(values.Length * 2 + 1) As Byte
@@ -204,7 +215,10 @@ Friend Class RtlBridgeService
         payload(payload.Length - 1) = &HFE
         Dim failed As New List(Of TcpClient)
         ' Writes go to a copy of the list because SyncLock cannot contain an Await.
-        Dim snapshot = clients.ToArray()
+        Dim snapshot As TcpClient()
+        SyncLock clients
+            snapshot = clients.ToArray()
+        End SyncLock
         For Each client In snapshot
             Try
                 Await client.GetStream().WriteAsync(payload, 0, payload.Length, token)
