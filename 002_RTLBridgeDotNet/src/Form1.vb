@@ -31,7 +31,7 @@ Friend Class Form1
     Friend ReadOnly lblOutput As New Label() With {.Dock = DockStyle.Bottom, .Height = 20}
     Private WithEvents bridge As RtlBridgeService
     Private WithEvents skyPipe As New SkyPipeServer()
-    Private WithEvents scopeTimer As New System.Windows.Forms.Timer() With {.Interval = 100}
+    Private WithEvents scopeTimer As New System.Windows.Forms.Timer() With {.Interval = 100, .Enabled = True}
     Private latestLine As Tuple(Of UShort(), Double, Double)
     Private clientCount As Integer, periodSeconds As Double
 
@@ -90,17 +90,19 @@ Friend Class Form1
 
     ' StopAsync resumes on this thread, so the window waits for it without blocking, then closes.
     Private Async Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
-        If bridge Is Nothing Then Return
-        e.Cancel = True
-        scopeTimer.Stop()
-        Await StopBridge()
-        skyPipe.Dispose()
-        Close()
+        If bridge IsNot Nothing Then
+            e.Cancel = True
+            Await StopBridge()
+            Close()
+        Else
+            scopeTimer.Stop()
+            skyPipe.Dispose()
+        End If
     End Sub
 
-    Private Sub ReceiverChanged(sender As Object, e As EventArgs) Handles txtRtlHost.TextChanged, nudRtlPort.ValueChanged, nudRssPort.ValueChanged,
-            nudCenter.ValueChanged, nudOffset.ValueChanged, nudSampleRate.ValueChanged, nudGain.ValueChanged, chkTunerAgc.CheckedChanged,
-            chkRtlAgc.CheckedChanged, cmbFftSize.SelectedIndexChanged
+    ' A new FFT size goes this way too: only ApplyReceiverSettings rebuilds the processor.
+    Private Sub ReceiverChanged(sender As Object, e As EventArgs) Handles nudCenter.ValueChanged, nudOffset.ValueChanged,
+            nudSampleRate.ValueChanged, nudGain.ValueChanged, chkTunerAgc.CheckedChanged, chkRtlAgc.CheckedChanged, cmbFftSize.SelectedIndexChanged
         bridge?.ApplyReceiverSettings(ReadSettings())
     End Sub
 
@@ -151,9 +153,5 @@ Friend Class Form1
         Dim omittedBins = 2 * Math.Max(4, CInt(Math.Ceiling(fftSize * 0.01))) + 1
         scope.OmittedCentralBandwidthHz = If(chkRemoveSpikes.Checked, omittedBins * (line.Item3 - line.Item2) / fftSize, 0)
         scope.SetSpectrum(line.Item1, line.Item2, line.Item3, 32767)
-    End Sub
-
-    Private Sub Form1_Shown(sender As Object, e As EventArgs) Handles Me.Shown
-        scopeTimer.Start()
     End Sub
 End Class
