@@ -45,9 +45,9 @@ Partial Public Class Form1
         ' whichever thread completes the capture.
         Dim completion As New TaskCompletionSource(Of CorrectionCaptureResult)(TaskCreationOptions.RunContinuationsAsynchronously)
         SyncLock correctionCaptureGate
-            ' Each receiver channel gets its own one-element sum array (a VB upper bound of 0).
+            ' Each receiver gets a sum array with one element per channel of the preamble.
             ' The sums, count, start time and completion are set together under the lock.
-            correctionCaptureSums = Enumerable.Range(0, livePreamble.ReceiverCount).Select(Function(unused) New Double(0) {}).ToArray()
+            correctionCaptureSums = Enumerable.Range(0, livePreamble.ReceiverCount).Select(Function(unused) New Double(livePreamble.ChannelCount - 1) {}).ToArray()
             correctionCaptureSweeps = 0
             correctionCaptureStartedUtc = DateTime.UtcNow
             correctionCaptureCompletion = completion

@@ -586,9 +586,10 @@ Partial Public Class Form1
                 Next
             Next
         Next
-        ' The values are raw sums, not averages, and only the first two receivers are used.
-        normalization1 = totals(0).Select(Function(value) CSng(value)).ToArray()
-        normalization2 = If(channels > 1, totals(1).Select(Function(value) CSng(value)).ToArray(), Nothing)
+        ' The values are per-channel averages, as Render subtracts them from each row, and only the
+        ' first two receivers are used.
+        normalization1 = totals(0).Select(Function(value) CSng(value / normals.Length)).ToArray()
+        normalization2 = If(channels > 1, totals(1).Select(Function(value) CSng(value / normals.Length)).ToArray(), Nothing)
         coordinates.Text = $"Normalization established from the latest {normals.Length:N0} live sweep(s)."
         Return True
     End Function

@@ -51,6 +51,8 @@ Public NotInheritable Class SdrPlayControlForm
         statusLabel.Text = "Connect RSSDN to SDRPlay2RSS, then click Query."
         statusLabel.AutoEllipsis = True
         Controls.Add(statusLabel)
+        ' Docking runs from the back of the z-order, so the label must be in front to fill what the panels leave.
+        statusLabel.BringToFront()
     End Sub
 
     Private Shared Sub AddField(table As TableLayoutPanel, row As Integer, caption As String, editor As Control)
