@@ -157,6 +157,7 @@ Public NotInheritable Class JisClient
 
     Private Async Function RunAsync(token As Threading.CancellationToken) As Task
         While Not token.IsCancellationRequested
+            Dim ownStream As NetworkStream = Nothing
             Try
                 Using client As New TcpClient() With {.NoDelay = True}
                     RaiseEvent StatusChanged($"Connecting to Radio Jupiter Pro JIS at {host}:{port}…")
@@ -167,6 +168,7 @@ Public NotInheritable Class JisClient
                     Using stream = client.GetStream()
                         SyncLock connectionLock
                             activeStream = stream
+                            ownStream = stream
                         End SyncLock
                         Await ListenForPushedDataAsync(stream, token)
                     End Using
@@ -177,9 +179,9 @@ Public NotInheritable Class JisClient
                 RaiseEvent StatusChanged("Radio Jupiter Pro JIS connection: " & ex.Message)
             Finally
                 ' Clearing the stream here makes IsConnected false and SendCommandAsync throw
-                ' during the reconnect wait.
+                ' during the reconnect wait; a newer connection's stream is left alone.
                 SyncLock connectionLock
-                    activeStream = Nothing
+                    If activeStream Is ownStream Then activeStream = Nothing
                 End SyncLock
             End Try
 
