@@ -94,6 +94,28 @@ Public Class LiveJobTests
     End Sub
 
     <Fact>
+    Public Sub RtlBridgeStartsTheBridgeOnRtlTcpAndRecords()
+        ' The bridge's window starts with rtl_tcp at 127.0.0.1:1234 and its RSS output on 8888.
+        Live.StartStub("RtlTcp", "1234")
+        Dim form = Live.Open(Sub(options)
+                                 options.ReceiverName = "RTL Bridge" : options.RadioBridgePort = 8888
+                                 options.RadioBridgePath = Path.Combine(Live.Root, "002_RTLBridgeDotNet", "src", "bin", "Debug", "net48", "RTLBridgeDotNet.exe")
+                             End Sub)
+        Try
+            Live.StartRecording(form)
+            ' 1024 channels over the 2.048 MHz around 100 MHz.
+            Dim preamble = Ui.Field(Of RssPreamble)(form, "livePreamble")
+            Assert.Equal({1024.0, 98976000.0, 101024000.0}, {preamble.ChannelCount, preamble.LowFrequencyHz, preamble.HighFrequencyHz})
+            Dim spsPath = Live.Recorder(form).FilePath
+            Assert.Contains("/Hill-RTLBridge/", spsPath)
+            Live.StopAnswering(form, "No")
+            Assert.True(Live.SavedSweeps(spsPath) >= 10)
+        Finally
+            Live.Finish(form)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Rx888MkIIStartsRX888toRSSAndRecordsItsLiveRss()
         Environment.SetEnvironmentVariable("RX888_STATE", "operational")
         Dim form = Live.Open(Sub(options)
@@ -412,7 +434,7 @@ Friend Module Live
 
     ''' <summary>N of the session log's "Observation ended; N sweeps saved: spsPath".</summary>
     Friend Function SavedSweeps(spsPath As String) As Integer
-        Return Integer.Parse(Regex.Match(Ui.LogText(), "Observation ended; (\d+) sweeps saved: " & Regex.Escape(spsPath)).Groups(1).Value)
+        Return Integer.Parse(Regex.Match(Ui.LogText(), "Observation ended; (\S+) sweeps saved: " & Regex.Escape(spsPath)).Groups(1).Value, Globalization.NumberStyles.AllowThousands)
     End Function
 
     ''' <summary>The mean reading of the newest sweep.</summary>
