@@ -9,7 +9,8 @@ Imports SpectrographDotNet
 ''' <summary>
 ''' One test per live job of the spectrograph: each receiver it starts over TCP (with its real part or
 ''' stand-in from stubs/), recording, Stop, and the live services; then the rules they rest on.
-''' Ports: 27001-27010, and 8888 where RX888toRSS fixes it.
+''' Ports: 27001-27010, and 1234 and 8888 where 002's window and RX888toRSS fix them. Needs xdotool
+''' (to press RX888toRSS's Start Live RSS) and an SNTP server on 127.0.0.1 (chronyd).
 ''' </summary>
 Public Class LiveJobTests
 
@@ -206,7 +207,7 @@ Public Class LiveJobTests
         Live.StartStub("SDRPlay2RSS", "-run " & Live.SdrPlayConfig(27001))
         Dim form = Live.Open(Sub(options)
                                  options.NetworkStreamPort = 27001 : options.ScheduleEnabled = True
-                                 options.ScheduleStart = Date.UtcNow.AddSeconds(3) : options.ScheduleEnd = Date.UtcNow.AddSeconds(6)
+                                 options.ScheduleStart = Date.UtcNow.AddSeconds(4) : options.ScheduleEnd = Date.UtcNow.AddSeconds(7)
                              End Sub)
         Try
             Dim status = Ui.Field(Of ToolStripStatusLabel)(form, "scheduleStatus")
