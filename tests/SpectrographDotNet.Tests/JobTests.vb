@@ -91,7 +91,9 @@ Public Class JobTests
         Using form = Ui.OpenOn(Ui.WriteSps(1))
             Dim chart = Ui.Field(Of VB6PictureBox)(form, "display")
             Dim point = chart.LogicalToClientPoint(400, 22.5)
-            Ui.Mouse(chart, "MouseMove", CInt(point.X), CInt(point.Y), MouseButtons.None)
+            ' The X server's own pointer events are handled first, so they can't overwrite the readout.
+            Application.DoEvents()
+            Ui.Invoke(chart, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, CInt(point.X), CInt(point.Y), 0))
             ' 22.5 MHz is channel 50 of 200 over 20 to 30 MHz, whose value is 600 + 8 × 50.
             Assert.Matches("^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d +22\.5\d* MHz +Sweep 40\d +Raw 1000(\.0)?$", Ui.Field(Of ToolStripStatusLabel)(form, "coordinates").Text)
         End Using
