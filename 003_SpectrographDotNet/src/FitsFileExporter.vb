@@ -1,4 +1,4 @@
-Imports System.Globalization
+﻿Imports System.Globalization
 Imports System.IO
 Imports System.Text
 
@@ -45,7 +45,7 @@ Public NotInheritable Class FitsFileExporter
         If primary Then
             cards.Add(LogicalCard("SIMPLE", True, "conforms to FITS standard"))
         Else
-            cards.Add(StringCard("XTENSION", "IMAGE", "image extension"))
+            cards.Add(StringCard("XTENSION", "IMAGE   ", "image extension"))
         End If
         cards.Add(IntegerCard("BITPIX", 16, "signed storage with BZERO for unsigned ADC"))
         cards.Add(IntegerCard("NAXIS", 2))
@@ -98,7 +98,7 @@ Public NotInheritable Class FitsFileExporter
         AddStringIfPresent(cards, "LOCATION", info.Header.Location)
         cards.Add(FloatCard("SITELAT", info.Header.Latitude))
         cards.Add(FloatCard("SITELONG", info.Header.Longitude))
-        cards.Add(StringCard("INSTRUME", MetadataValue(info.Metadata, "RECEIVER")))
+        cards.Add(StringCard("INSTRUME", MetadataValue(info.Metadata, "RECEIVERNAME")))
         cards.Add(StringCard("CREATOR", "CaldaTra Spectrograph .NET"))
         Dim originalFileName As String = If(String.IsNullOrWhiteSpace(info.OriginalFilePath), info.FilePath, info.OriginalFilePath)
         cards.Add(StringCard("SPSFILE", Path.GetFileName(originalFileName)))
@@ -156,13 +156,13 @@ Public NotInheritable Class FitsFileExporter
             Dim bytes = Encoding.ASCII.GetBytes(If(card.Length > 80, card.Substring(0, 80), card.PadRight(80)))
             output.Write(bytes, 0, bytes.Length)
         Next
-        PadToFitsBlock(output)
+        PadToFitsBlock(output, 32)
     End Sub
 
-    Private Shared Sub PadToFitsBlock(output As Stream)
+    Private Shared Sub PadToFitsBlock(output As Stream, Optional fill As Byte = 0)
         Dim remainder As Integer = CInt(output.Position Mod FitsBlockSize)
         If remainder = 0 Then Return
-        Dim padding(FitsBlockSize - remainder - 1) As Byte
+        Dim padding = Enumerable.Repeat(fill, FitsBlockSize - remainder).ToArray()
         output.Write(padding, 0, padding.Length)
     End Sub
 

@@ -210,7 +210,7 @@ Public NotInheritable Class FitsFileImporter
             "ADCRES" & adcMax.ToString(CultureInfo.InvariantCulture),
             "DUALSPECFILE" & If(receiverCount = 2, "TRUE", "FALSE")}
         Dim receiver = HeaderValue(header, "INSTRUME")
-        If receiver.Length > 0 Then items.Add("RECEIVER" & receiver)
+        If receiver.Length > 0 Then items.Add("RECEIVERNAME" & receiver)
         Return prefix & "*[[*" & String.Join(ChrW(255), items) & "*]]*"
     End Function
 
@@ -270,7 +270,7 @@ Public NotInheritable Class FitsFileImporter
         Dim value As Date
         If Date.TryParse(HeaderValue(header, keyword), CultureInfo.InvariantCulture,
                          DateTimeStyles.AllowLeadingWhite Or DateTimeStyles.AllowTrailingWhite Or
-                         DateTimeStyles.AllowInnerWhite Or DateTimeStyles.AssumeUniversal, value) Then Return value
+                         DateTimeStyles.AllowInnerWhite Or DateTimeStyles.AssumeUniversal Or DateTimeStyles.AdjustToUniversal, value) Then Return value
         ' The SPS header needs both times, so neither may default.
         Throw New InvalidDataException("The FITS " & keyword & " value is missing or invalid.")
     End Function
