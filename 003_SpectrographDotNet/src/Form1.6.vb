@@ -185,6 +185,7 @@ Partial Public Class Form1
             chartLayout.Refresh()   ' synchronous repaint resolves any stale pixel content
             Using image As New Bitmap(chartLayout.ClientSize.Width, chartLayout.ClientSize.Height, Imaging.PixelFormat.Format32bppArgb)
                 chartLayout.DrawToBitmap(image, chartLayout.ClientRectangle)
+                DrawChildControls(chartLayout, image, Point.Empty)
                 image.Save(filePath, Imaging.ImageFormat.Png)
             End Using
             ' Metadata is only written when there is SPS data to describe it; with neither a
@@ -200,6 +201,18 @@ Partial Public Class Form1
         Finally
             cameraButton.Visible = True
         End Try
+    End Sub
+
+    ' Mono's DrawToBitmap on a container draws none of its children, so each visible child is
+    ' drawn over it at its own place, the back-most first.
+    Private Shared Sub DrawChildControls(parent As Control, image As Bitmap, origin As Point)
+        For index = parent.Controls.Count - 1 To 0 Step -1
+            Dim child = parent.Controls(index)
+            If Not child.Visible Then Continue For
+            Dim bounds As New Rectangle(origin + New Size(child.Location), child.Size)
+            child.DrawToBitmap(image, bounds)
+            DrawChildControls(child, image, bounds.Location)
+        Next
     End Sub
 
     Private Shared Function CreateCameraIcon() As Bitmap
