@@ -42,6 +42,7 @@ Partial Public Class Form1
             currentRenderData = renderData
             currentRenderFirstSweep = 0
             currentRenderSweepCount = rebuildFile.SweepCount
+            renderDataFirstSweep = 0 : renderDataSweepCount = rebuildFile.SweepCount
             ' SelectedIndex is -1 when nothing is selected, which maps to receiver 1. The result
             ' is 1-based and indexes gains and offsets at n - 1.
             Dim receiverNumber = Math.Max(1, receiverChoice.SelectedIndex + 1)
@@ -196,6 +197,7 @@ Partial Public Class Form1
             currentRenderData = renderData
             currentRenderFirstSweep = 0
             currentRenderSweepCount = data.SweepCount
+            renderDataFirstSweep = 0 : renderDataSweepCount = data.SweepCount
             normalizationEnabled = False
             normalization1 = Nothing
             normalization2 = Nothing

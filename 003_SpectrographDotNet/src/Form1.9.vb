@@ -94,10 +94,10 @@ Partial Public Class Form1
         ' channel 100.
         channel = CInt((frequencyMhz - lowMhz) / Math.Max(0.0000001R, highMhz - lowMhz) * (renderData.Height - 1))
         channel = Math.Max(0, Math.Min(renderData.Height - 1, channel))
-        Dim sweepCount = Math.Max(1L, currentRenderSweepCount)
+        Dim sweepCount = Math.Max(1L, renderDataSweepCount)
         ' The column is the sweep's fraction of the rendered window scaled to the bitmap width.
         ' For example, first sweep 1000, 500 sweeps, width 250 and x 1100 give column 50.
-        Dim sour = CInt(Math.Floor((logicalX - currentRenderFirstSweep) / sweepCount * renderData.Width))
+        Dim sour = CInt(Math.Floor((logicalX - renderDataFirstSweep) / sweepCount * renderData.Width))
         sour = Math.Max(0, Math.Min(renderData.Width - 1, sour))
         ' Receiver 2 is used only when it is selected and present; otherwise receiver 1.
         Dim source = If(receiverChoice.SelectedIndex = 1 AndAlso renderData.Receiver2 IsNot Nothing,

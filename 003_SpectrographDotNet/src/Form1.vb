@@ -149,6 +149,8 @@ Partial Public Class Form1
     Private currentRenderData As SpsRenderData
     Private currentRenderFirstSweep As Long
     Private currentRenderSweepCount As Long
+    ' The sweeps currentRenderData covers; a zoom changes the view above but not these.
+    Private renderDataFirstSweep, renderDataSweepCount As Long
     Private correction1() As Single
     Private correction2() As Single
     Private normalization1() As Single
