@@ -238,12 +238,13 @@ Public Class AnnotationEditorForm
 
     Private Sub DeleteRows(ByVal sender As Object, ByVal e As EventArgs)
         ' The new-row placeholder cannot be removed, so it is filtered out. Removing rows from the
-        ' highest index down keeps the indices of the rows still waiting from shifting. Each
-        ' removal also drops the item from the bound rows list.
+        ' highest index down keeps the indices of the rows still waiting from shifting. Each item
+        ' is removed from the bound rows list, which drops its grid row; Mono's Rows.RemoveAt would
+        ' drop the grid row only, and Save would bring the item back.
         Dim selectedRows = grid.SelectedRows.Cast(Of DataGridViewRow)().
             Where(Function(item) Not item.IsNewRow).OrderByDescending(Function(item) item.Index)
         For Each row In selectedRows
-            grid.Rows.RemoveAt(row.Index)
+            rows.Remove(CType(row.DataBoundItem, AnnotationRow))
         Next
     End Sub
 
