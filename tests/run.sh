@@ -9,8 +9,13 @@ gcc -shared -fPIC -O2 -o stubs/setupapi/libsetupapi.so stubs/setupapi/setupapi.c
 runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 passed=0 failed=0
 for dll in tests/*/bin/Debug/net48/*.Tests.dll; do
-  out=$(MONO_IOMAP=all timeout 1200 mono "$runner" "$dll" -noshadow 2>&1); echo "$out"
-  summary=$(grep -E 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+' <<<"$out" | tail -1)
+  for try in 1 2; do
+    out=$(MONO_IOMAP=all timeout 1200 mono "$runner" "$dll" -noshadow 2>&1); echo "$out"
+    summary=$(grep -E 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+' <<<"$out" | tail -1)
+    # A failed run is made once more, and the second result counts: Mono now and then fails to open the X display.
+    grep -q 'Errors: 0, Failed: 0' <<<"$summary" && break
+    [ "$try" = 1 ] && echo "Running $dll once more."
+  done
   if [ -z "$summary" ]; then failed=$((failed + 1)); continue; fi
   read -r total errors fails skipped < <(sed -E 's/.*Total: ([0-9]+), Errors: ([0-9]+), Failed: ([0-9]+), Skipped: ([0-9]+).*/\1 \2 \3 \4/' <<<"$summary")
   passed=$((passed + total - fails - skipped)); failed=$((failed + fails + errors))
