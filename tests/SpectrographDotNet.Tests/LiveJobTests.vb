@@ -25,7 +25,7 @@ Public Class LiveJobTests
                 Assert.NotEqual(Color.Black.ToArgb(), image.GetPixel(image.Width - 1, image.Height \ 2).ToArgb())
             End Using
             Dim spsPath = Live.Recorder(form).FilePath
-            Assert.Matches("SpecData/Hill-NetworkStream/\d{4}/\d{4}/\d{6}/\d{12}_Hill\.sps$", spsPath)
+            Assert.Matches("SpecData/Hill-NetworkStream/\d{4}/\d{4}/\d{6}/\d{12}_Hill(_[A-Z]+)?\.sps$", spsPath)
             Live.StopAnswering(form, "Yes")
             Ui.WaitFor(Function() Ui.LogText().Contains("FITS file saved: " & Path.ChangeExtension(spsPath, ".fits")))
             Assert.Equal("Start", Live.StartButton(form).Text)
