@@ -10,7 +10,7 @@ runner=~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.ex
 passed=0 failed=0
 for dll in tests/*/bin/Debug/net48/*.Tests.dll; do
   for try in 1 2; do
-    out=$(MONO_IOMAP=all LD_PRELOAD="$PWD/stubs/ptyshim/libptyshim.so" timeout 1200 mono "$runner" "$dll" -noshadow 2>&1); echo "$out"
+    out=$(MONO_IOMAP=all LD_PRELOAD="$PWD/stubs/ptyshim/libptyshim.so" timeout 900 mono "$runner" "$dll" -noshadow 2>&1); echo "$out"
     summary=$(grep -E 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+' <<<"$out" | tail -1)
     # A failed run is made once more, and the second result counts: Mono now and then fails to open the X display.
     grep -q 'Errors: 0, Failed: 0' <<<"$summary" && break

@@ -96,10 +96,12 @@ Friend Module Ui
 
     ''' <summary>
     ''' Runs the action; each window it opens is handed to answer (which closes it) as soon as it
-    ''' shows, until the given number of windows came. Returns their captions.
+    ''' shows, until the given number of windows came. Returns their captions. A window still open
+    ''' two seconds after its answer is answered again (Mono's file dialogs now and then miss the first).
     ''' </summary>
     Friend Function Answering(action As Action, answer As Action(Of Form), Optional windows As Integer = 1) As List(Of String)
         Dim before = Application.OpenForms.Cast(Of Form)().ToList()
+        Dim answered As New Dictionary(Of Form, Date)
         Dim captions As New List(Of String)
         Dim busy = False
         Using poll As New Windows.Forms.Timer With {.Interval = 100}
@@ -107,8 +109,12 @@ Friend Module Ui
                                       If busy Then Return
                                       busy = True
                                       For Each window In Application.OpenForms.Cast(Of Form)().Except(before).Where(Function(candidate) candidate.Visible).ToList()
-                                          before.Add(window)
-                                          captions.Add(window.Text)
+                                          If Not answered.ContainsKey(window) Then
+                                              captions.Add(window.Text)
+                                          ElseIf (Date.UtcNow - answered(window)).TotalSeconds < 2 Then
+                                              Continue For
+                                          End If
+                                          answered(window) = Date.UtcNow
                                           answer(window)
                                       Next
                                       busy = False
