@@ -349,7 +349,7 @@ Partial Class Form1
         ' 
         lblStatus.AutoSize = True
         lblStatus.Font = New Font("Segoe UI", 11F, FontStyle.Bold)
-        lblStatus.Location = New Point(24, 324)
+        lblStatus.Location = New Point(24, 230)
         lblStatus.Name = "lblStatus"
         lblStatus.Size = New Size(88, 20)
         lblStatus.TabIndex = 2
@@ -357,7 +357,7 @@ Partial Class Form1
         ' 
         ' txtDetails
         ' 
-        txtDetails.Location = New Point(24, 354)
+        txtDetails.Location = New Point(24, 260)
         txtDetails.Multiline = True
         txtDetails.Name = "txtDetails"
         txtDetails.ReadOnly = True

@@ -67,6 +67,10 @@ Public Class JobTests
 
     <Fact>
     Public Sub ShowTestButtonsShowsThemAndTheSpectrumAndGrowsTheWindow()
+        ' The window as designed, before its settings are applied, holds the details box.
+        Using designed As New Form1()
+            Assert.InRange(designed.txtDetails.Bottom, 0, designed.ClientSize.Height)
+        End Using
         Using form = Ui.Open("operational")
             Assert.False(form.btnReadSamples.Visible)
             Assert.Equal(370, form.ClientSize.Height)
