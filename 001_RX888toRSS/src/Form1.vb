@@ -275,6 +275,8 @@ Public Class Form1
         Handles cmbInputMode.SelectedIndexChanged
 
         Dim tunerMode = cmbInputMode.SelectedIndex = 1
+        ' Read before the maxima change: lowering them to 32 clamps both values to 32.
+        Dim stopAboveDirect = nudStopFrequency.Value > 32
         ' Tuner input reaches 1700 MHz; direct input is limited to 32 MHz.
         nudStartFrequency.Maximum = If(tunerMode, 1700, 32)
         nudStopFrequency.Maximum = If(tunerMode, 1700, 32)
@@ -283,7 +285,7 @@ Public Class Form1
         If tunerMode AndAlso (nudStartFrequency.Value < 32 OrElse nudStopFrequency.Value <= 32) Then
             nudStartFrequency.Value = 100
             nudStopFrequency.Value = 108
-        ElseIf Not tunerMode AndAlso nudStopFrequency.Value > 32 Then
+        ElseIf Not tunerMode AndAlso stopAboveDirect Then
             nudStartFrequency.Value = 6
             nudStopFrequency.Value = 13.984375D
         End If

@@ -62,6 +62,9 @@ Public Class JobTests
             Assert.Equal(7.5D, restarted.nudAttenuation.Value)
             Assert.Equal(0, restarted.cmbOutputBits.SelectedIndex)
             Assert.Equal(-1200D, restarted.nudOutputOffset.Value)
+            ' Back to direct input, the tuner band gives way to the direct input's default band.
+            restarted.cmbInputMode.SelectedIndex = 0
+            Assert.Equal({6D, 13.984375D}, {restarted.nudStartFrequency.Value, restarted.nudStopFrequency.Value})
         End Using
     End Sub
 
