@@ -201,9 +201,11 @@ Friend NotInheritable Class RssTestServer
                             Dim fatalError As Exception = Nothing
                             Try
                                 Dim sent As Long = 0
-                                Do Until controlCancellation.IsCancellationRequested
+                                Do Until controlCancellation.IsCancellationRequested OrElse acquisition.IsCompleted
                                     ' The 100 ms timeout keeps the loop checking for cancellation
-                                    ' instead of blocking indefinitely on an empty queue.
+                                    ' and for the end of acquisition, whose fault is rethrown when
+                                    ' it is awaited below, instead of blocking indefinitely on an
+                                    ' empty queue.
                                     Dim packet As Byte() = Await Task.Run(Function()
                                                                               Dim value() As Byte = Nothing
                                                                               If buffers.TryTake(value, 100) Then Return value

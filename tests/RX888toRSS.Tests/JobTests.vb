@@ -168,6 +168,23 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub LiveRssWithoutTheReceiverFailsOnceAClientConnects()
+        Dim form = Ui.Open("absent")
+        Try
+            form.btnTestRss.PerformClick()
+            Ui.WaitFor(Function() form.lblStatus.Text.StartsWith("Waiting for RSS"))
+            Using client As New TcpClient("127.0.0.1", 8888)
+                Ui.Receive(client.GetStream(), 42)
+                Ui.WaitFor(Function() form.lblStatus.Text = "Live RSS server failed")
+            End Using
+            Assert.Equal("The operational RX888 (04B4:00F1) was not found.", form.txtDetails.Text)
+            Assert.Equal("Start Live RSS", form.btnTestRss.Text)
+        Finally
+            form.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub RssControlCommandsAreAnsweredOverTheLiveConnection()
         Dim form = Ui.Open("operational")
         Try
