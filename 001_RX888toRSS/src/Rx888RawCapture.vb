@@ -8,8 +8,8 @@ Friend Module Rx888RawCapture
 
     Friend Sub ApplyLiveAttenuation()
         Dim session As StreamSession
-        ' Only the reference is read under the gate. The attenuation write runs outside it, so it
-        ' may reach a session that is being disposed at that moment.
+        ' Only the reference is read under the gate. A session disposed after that is caught by
+        ' ApplyAttenuation, which checks and writes under the same device lock as Dispose.
         SyncLock liveSessionGate : session = liveSession : End SyncLock
         If session Is Nothing Then
             Throw New InvalidOperationException("The RX888 live capture is not running.")
@@ -234,10 +234,17 @@ Friend Module Rx888RawCapture
                 devices.Dispose()
                 Throw New InvalidOperationException("RX888 bulk input endpoint 0x81 was not found.")
             End If
-            SendCommand(device, StopFx3, 0)
-            Configure64MhzSampleClock(device)
-            ConfigureInput(device)
-            SendCommand(device, StartFx3, 0)
+            Try
+                SendCommand(device, StopFx3, 0)
+                Configure64MhzSampleClock(device)
+                ConfigureInput(device)
+                SendCommand(device, StartFx3, 0)
+            Catch
+                ' No session is handed out, so the FX3 is stopped and the list released here.
+                Try : SendCommand(device, StopFx3, 0) : Catch : End Try
+                devices.Dispose()
+                Throw
+            End Try
             ' The session is registered only after streaming has started, so ApplyLiveAttenuation
             ' never sees a half-configured session.
             SyncLock liveSessionGate : liveSession = Me : End SyncLock
@@ -245,11 +252,11 @@ Friend Module Rx888RawCapture
 
         ''' <summary>
         ''' Only attenuation is re-sent. VGA and tuning keep their start-up values. Locking the
-        ''' device serialises concurrent calls to this method.
+        ''' device serialises concurrent calls to this method and orders them with Dispose.
         ''' </summary>
         Friend Sub ApplyAttenuation()
-            If disposed Then Throw New ObjectDisposedException("StreamSession")
             SyncLock device
+                If disposed Then Throw New ObjectDisposedException("StreamSession")
                 If Rx888OperatingSettings.InputMode = Rx888OperatingSettings.ReceiverInputMode.Tuner Then
                     SendArgument(device, R82xxAttenuation, CType(Math.Min(28, CInt(Rx888OperatingSettings.AttenuationSteps \ 2)), UInt16))
                 Else
@@ -272,8 +279,9 @@ Friend Module Rx888RawCapture
         Public Sub Dispose() Implements IDisposable.Dispose
             If disposed Then Return
             ' The flag is set before the stop command, so a failed stop still leaves the session
-            ' disposed.
-            disposed = True
+            ' disposed. Setting it under the device lock lets an attenuation write in progress end
+            ' first, and any later one sees the flag.
+            SyncLock device : disposed = True : End SyncLock
             SyncLock liveSessionGate
                 ' This clears the slot only if it still holds this session, so disposing an older
                 ' session cannot unregister a newer one.
