@@ -143,8 +143,10 @@ Partial Public Class Form1
         normalizeSweepLabel.AutoSize = True
         normalizeSweepLabel.Margin = New Padding(3, 10, 3, 0)
         normalizeSweepLabel.Visible = False
+        panel.Controls.Add(normalizeSweepCountControl)
         panel.Controls.Add(normalizeSweepLabel)
-        ' Called after the label is added so its starting visibility matches the normalize state.
+        ' Called after the spin box and label are added so their starting visibility matches the
+        ' normalize state.
         UpdateNormalizeControlsVisibility()
 
         AddHandler receiverChoice.SelectedIndexChanged, AddressOf ReceiverChanged

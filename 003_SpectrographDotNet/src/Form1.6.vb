@@ -51,7 +51,7 @@ Partial Public Class Form1
         If endTime = startTime Then
             windowStart = If(now.TimeOfDay >= startTime, now.Date.Add(startTime), now.Date.AddDays(-1).Add(startTime))
             windowEnd = windowStart.AddDays(1)
-            nextStart = windowStart
+            nextStart = windowStart.AddDays(1)
             Return True
         End If
         ' From here on the window wraps midnight. With 22:00 to 06:00 at 23:00, the window runs
@@ -124,64 +124,64 @@ Partial Public Class Form1
         Dim metadataStartUtc = recordedAtUtc
         Dim metadataFinishUtc = recordedAtUtc.AddMilliseconds(1)
 
-        If liveRecorder IsNot Nothing Then
-            Dim recorder = liveRecorder
-            targetDirectory = Path.GetDirectoryName(recorder.FilePath)
-            ' Flushes pending sweeps so the header read back by Inspect covers what has been
-            ' written so far.
-            recorder.FlushSnapshot()
-            spsForMetadata = SpsFileReader.Inspect(recorder.FilePath)
+        Try
+            If liveRecorder IsNot Nothing Then
+                Dim recorder = liveRecorder
+                targetDirectory = Path.GetDirectoryName(recorder.FilePath)
+                ' Flushes pending sweeps so the header read back by Inspect covers what has been
+                ' written so far.
+                recorder.FlushSnapshot()
+                spsForMetadata = SpsFileReader.Inspect(recorder.FilePath)
 
-            ' A loaded file takes precedence over the recording for the time span. The span
-            ' follows the visible crop, not the whole file.
-            If currentFile IsNot Nothing Then
+                ' A loaded file takes precedence over the recording for the time span. The span
+                ' follows the visible crop, not the whole file.
+                If currentFile IsNot Nothing Then
+                    Dim crop = SpsFileWriter.CalculateCrop(currentFile, display.CurrentLogicalView())
+                    metadataStartUtc = CropStartTime(crop)
+                    metadataFinishUtc = CropEndTime(crop)
+                    spsForMetadata = currentFile
+                ElseIf liveTimes.Count > 0 Then
+                    ' Peek is the oldest queued sweep time and Last the newest.
+                    metadataStartUtc = liveTimes.Peek()
+                    metadataFinishUtc = liveTimes.Last()
+                    ' A single sweep gives equal times; finish is pushed 1 ms later so it always stays
+                    ' after start.
+                    If metadataFinishUtc <= metadataStartUtc Then metadataFinishUtc = metadataStartUtc.AddMilliseconds(1)
+                Else
+                    metadataStartUtc = spsForMetadata.Header.StartTime
+                    metadataFinishUtc = spsForMetadata.Header.FinishTime
+                End If
+            ElseIf currentFile IsNot Nothing Then
+                ' The snapshot goes next to the file the user opened, when that path is known, rather
+                ' than to a working copy.
+                targetDirectory = Path.GetDirectoryName(If(String.IsNullOrWhiteSpace(currentFile.OriginalFilePath), currentFile.FilePath, currentFile.OriginalFilePath))
                 Dim crop = SpsFileWriter.CalculateCrop(currentFile, display.CurrentLogicalView())
                 metadataStartUtc = CropStartTime(crop)
                 metadataFinishUtc = CropEndTime(crop)
                 spsForMetadata = currentFile
-            ElseIf liveTimes.Count > 0 Then
-                ' Peek is the oldest queued sweep time and Last the newest.
-                metadataStartUtc = liveTimes.Peek()
-                metadataFinishUtc = liveTimes.Last()
-                ' A single sweep gives equal times; finish is pushed 1 ms later so it always stays
-                ' after start.
-                If metadataFinishUtc <= metadataStartUtc Then metadataFinishUtc = metadataStartUtc.AddMilliseconds(1)
             Else
-                metadataStartUtc = spsForMetadata.Header.StartTime
-                metadataFinishUtc = spsForMetadata.Header.FinishTime
+                targetDirectory = RssDataLayout.ObservationDirectory(appOptions, recordedAtUtc, appOptions.ObservatoryName, appOptions.ReceiverName)
             End If
-        ElseIf currentFile IsNot Nothing Then
-            ' The snapshot goes next to the file the user opened, when that path is known, rather
-            ' than to a working copy.
-            targetDirectory = Path.GetDirectoryName(If(String.IsNullOrWhiteSpace(currentFile.OriginalFilePath), currentFile.FilePath, currentFile.OriginalFilePath))
-            Dim crop = SpsFileWriter.CalculateCrop(currentFile, display.CurrentLogicalView())
-            metadataStartUtc = CropStartTime(crop)
-            metadataFinishUtc = CropEndTime(crop)
-            spsForMetadata = currentFile
-        Else
-            targetDirectory = RssDataLayout.ObservationDirectory(appOptions, recordedAtUtc, appOptions.ObservatoryName, appOptions.ReceiverName)
-        End If
-        Directory.CreateDirectory(targetDirectory)
-        Dim fileName As String
-        ' Loaded files are named from their observation start; live or empty charts are named from
-        ' the save time, e.g. 250314093005_Observatory.png.
-        If liveRecorder Is Nothing AndAlso currentFile IsNot Nothing Then
-            fileName = BuildObservationFileName(metadataStartUtc, ".png")
-        Else
-            fileName = recordedAtUtc.ToString("yyMMddHHmmss", CultureInfo.InvariantCulture)
-            Dim observatory = SanitizeFilePart(appOptions.ObservatoryName)
-            If appOptions.AppendObservatoryName AndAlso observatory.Length > 0 AndAlso Not observatory.Equals("unknown", StringComparison.OrdinalIgnoreCase) Then
-                fileName += "_" & observatory
+            Directory.CreateDirectory(targetDirectory)
+            Dim fileName As String
+            ' Loaded files are named from their observation start; live or empty charts are named from
+            ' the save time, e.g. 250314093005_Observatory.png.
+            If liveRecorder Is Nothing AndAlso currentFile IsNot Nothing Then
+                fileName = BuildObservationFileName(metadataStartUtc, ".png")
+            Else
+                fileName = recordedAtUtc.ToString("yyMMddHHmmss", CultureInfo.InvariantCulture)
+                Dim observatory = SanitizeFilePart(appOptions.ObservatoryName)
+                If appOptions.AppendObservatoryName AndAlso observatory.Length > 0 AndAlso Not observatory.Equals("unknown", StringComparison.OrdinalIgnoreCase) Then
+                    fileName += "_" & observatory
+                End If
+                fileName += ".png"
             End If
-            fileName += ".png"
-        End If
-        Dim filePath = EnsureUniqueFilePath(Path.Combine(targetDirectory, fileName))
+            Dim filePath = EnsureUniqueFilePath(Path.Combine(targetDirectory, fileName))
 
-        ' Hidden so the camera button does not appear in the captured image; the Finally block
-        ' always restores it.
-        cameraButton.Visible = False
+            ' Hidden so the camera button does not appear in the captured image; the Finally block
+            ' always restores it.
+            cameraButton.Visible = False
 
-        Try
             chartLayout.Refresh()   ' synchronous repaint resolves any stale pixel content
             Using image As New Bitmap(chartLayout.ClientSize.Width, chartLayout.ClientSize.Height, Imaging.PixelFormat.Format32bppArgb)
                 chartLayout.DrawToBitmap(image, chartLayout.ClientRectangle)
@@ -378,6 +378,7 @@ Partial Public Class Form1
         Try
             ' Any previous recording is closed before a new file is started.
             liveRecorder?.Dispose()
+            liveRecorder = Nothing
             liveSessionStart = Date.UtcNow
             Dim liveSpsFilePath = BuildLiveSpsPath(liveSessionStart, recordingOptions)
             liveRecorder = New LiveSpsRecorder(liveSpsFilePath, preamble, recordingOptions,

@@ -549,6 +549,7 @@ Partial Public Class Form1
     Private Sub UpdateNormalizeControlsVisibility()
         Dim visible = appOptions.ShowNormalizeControls
         normalizeButton.Visible = visible
+        normalizeSweepCountControl.Visible = visible
         normalizeSweepLabel.Visible = visible AndAlso currentFile IsNot Nothing AndAlso liveRecorder Is Nothing
         ' Hiding the controls also turns normalization off, so it cannot stay active with no
         ' visible switch.

@@ -119,6 +119,31 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub NormalizeSweepCountShowsInThePanelWithItsSwitch()
+        Using form = Ui.OpenOn(Ui.WriteSps(1))
+            Dim count = Ui.Field(Of NumericUpDown)(form, "normalizeSweepCountControl")
+            Assert.Same(form, count.FindForm())
+            Assert.True(count.Visible)
+            Dim options = SpectrographSettings.Load()
+            options.ShowNormalizeControls = False
+            SpectrographSettings.Save(options)
+            Assert.False(count.Visible)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SnapshotWhoseFolderCannotBeMadeShowsTheError()
+        Using form = Ui.Open()
+            Dim options = SpectrographSettings.Load()
+            options.DataDirectory = Path.Combine(Ui.Scratch, "a file, not a folder")
+            File.WriteAllText(options.DataDirectory, "")
+            SpectrographSettings.Save(options)
+            Dim captions = Ui.Answering(Sub() Ui.Field(Of Button)(form, "cameraButton").PerformClick(), AddressOf Ui.Dismiss)
+            Assert.Equal({"Snapshot Error"}, captions)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ViewMetadataRestoreWindowSizeAndAbout()
         Dim spsPath = Ui.WriteSps(1)
         Using form = Ui.OpenOn(spsPath)
