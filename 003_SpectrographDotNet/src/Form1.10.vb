@@ -93,6 +93,7 @@ Partial Public Class Form1
             cancellation?.Cancel()
             cancellation?.Dispose()
             cancellation = New CancellationTokenSource()
+            Dim token = cancellation.Token
             progressBar.Value = 0
             progressBar.Visible = True
             UseWaitCursor = True
@@ -102,7 +103,7 @@ Partial Public Class Form1
                 Dim progress As New Progress(Of Integer)(AddressOf UpdateProgressBar)
                 ' Passing the token to Task.Run as well means a cancel before the work starts
                 ' skips it and still ends in the OperationCanceledException handler.
-                Await Task.Run(Sub() SpsFileWriter.SaveCrop(currentFile, crop, outputPath, progress, cancellation.Token), cancellation.Token)
+                Await Task.Run(Sub() SpsFileWriter.SaveCrop(currentFile, crop, outputPath, progress, token), token)
 
                 ' Reads the new file back and compares sweep and channel counts with the crop; a
                 ' mismatch lands in the general error handler.
@@ -118,10 +119,9 @@ Partial Public Class Form1
             Catch ex As Exception
                 MessageBox.Show(Me, ex.Message, "SPS Save Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Finally
-                ' Runs after success, cancel or error, so the cursor and progress bar are always
-                ' restored.
-                UseWaitCursor = False
-                progressBar.Visible = False
+                ' Runs after success, cancel or error, so the cursor and progress bar are restored,
+                ' except after a cancel by a newer save or export, which now shows them.
+                If Not token.IsCancellationRequested Then UseWaitCursor = False : progressBar.Visible = False
             End Try
         End Using
 
@@ -151,6 +151,7 @@ Partial Public Class Form1
                 cancellation?.Cancel()
                 cancellation?.Dispose()
                 cancellation = New CancellationTokenSource()
+                Dim token = cancellation.Token
                 progressBar.Value = 0
                 progressBar.Visible = True
                 UseWaitCursor = True
@@ -162,7 +163,7 @@ Partial Public Class Form1
                     Dim progress As New Progress(Of Integer)(AddressOf UpdateProgressBar)
                     ' The export runs off the UI thread; the returned counts feed the status text
                     ' and the log.
-                    Dim result = Await Task.Run(Function() CsvExporter.Export(currentFile, selectedCrop, saveDialog.FileName, dialog.Options, progress, cancellation.Token), cancellation.Token)
+                    Dim result = Await Task.Run(Function() CsvExporter.Export(currentFile, selectedCrop, saveDialog.FileName, dialog.Options, progress, token), token)
                     coordinates.Text = $"CSV export complete: {result.SweepsWritten:N0} sweeps."
                     Add2Log($"CSV exported: {saveDialog.FileName}; {result.SweepsWritten:N0} sweeps, {result.BytesWritten:N0} bytes.")
                 Catch ex As OperationCanceledException
@@ -170,8 +171,7 @@ Partial Public Class Form1
                 Catch ex As Exception
                     MessageBox.Show(Me, ex.Message, "CSV Export Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Finally
-                    UseWaitCursor = False
-                    progressBar.Visible = False
+                    If Not token.IsCancellationRequested Then UseWaitCursor = False : progressBar.Visible = False
                 End Try
             End Using
         End Using

@@ -226,13 +226,16 @@ Partial Public Class Form1
         ' original settings are restored here instead.
         If operationException IsNot Nothing Then
             autoCalibrationActive = False
-            ' A failed restore is swallowed so the stop message and log entry are still shown.
+            ' A failed restore is caught so the stop message and log entry are still shown, and the
+            ' log tells whether the original settings came back.
+            Dim restoreResult = "original settings restored."
             Try
                 Await ApplySdrPlayControlSettingsAsync(autoOriginalAttenuation, autoOriginalOffset, autoOriginalGain)
-            Catch
+            Catch restoreException As Exception
+                restoreResult = "original settings could not be restored: " & restoreException.Message
             End Try
             calibratorWindow?.SetAutomaticCalibrationState(False, "Automatic calibration stopped: " & operationException.Message)
-            Add2Log("Automatic SDRPlay calibration failed; original settings restored. " & operationException.Message)
+            Add2Log("Automatic SDRPlay calibration failed; " & restoreResult & " " & operationException.Message)
         End If
     End Sub
 

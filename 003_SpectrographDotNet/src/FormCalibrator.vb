@@ -137,10 +137,11 @@ Public Class FormCalibrator
         SyncLock sampleGate
             sampleTotal += average
             sampleCount += 1
-            ' The per-channel totals restart at zero whenever the sweep width differs from the
-            ' previous sweep.
+            ' The per-channel totals, the total and the count restart with this sweep whenever the
+            ' sweep width differs from the previous sweep.
             If sampleChannelTotals Is Nothing OrElse sampleChannelTotals.Length <> values.Length Then
                 ReDim sampleChannelTotals(0 To values.Length - 1)
+                sampleTotal = average : sampleCount = 1
             End If
             For index As Integer = 0 To values.Length - 1
                 sampleChannelTotals(index) += values(index)
