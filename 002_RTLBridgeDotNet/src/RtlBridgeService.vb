@@ -176,7 +176,13 @@ Friend Class RtlBridgeService
             While Not token.IsCancellationRequested
                 client = Await listener.AcceptTcpClientAsync()
                 ' Listed only after its preamble, so no sweep can reach it first.
-                Await SendPreamble(client.GetStream(), token)
+                Try
+                    Await SendPreamble(client.GetStream(), token)
+                Catch ex As System.IO.IOException
+                    ' A listener that dropped before its preamble is let go; the loop serves the next.
+                    client.Dispose()
+                    Continue While
+                End Try
                 SyncLock clients
                     clients.Add(client)
                 End SyncLock

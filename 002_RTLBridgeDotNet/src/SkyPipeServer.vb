@@ -46,7 +46,9 @@ Friend NotInheritable Class SkyPipeServer
 			Throw New InvalidOperationException($"SkyPipe port {port} is already in use on {address}. Choose another Connection Port or close the program using it.", ex)
 		End Try
 
-		Task.Run(Function() AcceptLoopAsync(cancellation.Token))
+		' The token is taken now: a Stop or Start before the task runs replaces the field.
+		Dim token = cancellation.Token
+		Task.Run(Function() AcceptLoopAsync(token))
 		RaiseEvent StatusChanged($"SkyPipe listening on {address}:{port}.")
 	End Sub
 

@@ -98,7 +98,7 @@ Friend Class SpectrumScopeControl
         DrawCursor(e.Graphics, graph)
     End Sub
     Private Sub DrawCursor(g As Graphics, graph As Rectangle)
-        If values Is Nothing OrElse Not graph.Contains(cursorPoint) Then Return
+        If values Is Nothing OrElse values.Length = 0 OrElse Not graph.Contains(cursorPoint) Then Return
         Dim ratio = CDbl(cursorPoint.X - graph.Left) / graph.Width, idx = Math.Max(0, Math.Min(values.Length - 1, CInt(ratio * (values.Length - 1))))
         Using p As New Pen(Color.FromArgb(125, 220, 230, 180)) With {.DashStyle = DashStyle.Dot}, b As New SolidBrush(Color.FromArgb(235, 240, 220)), fill As New SolidBrush(Color.FromArgb(205, 8, 18, 20))
             g.DrawLine(p, cursorPoint.X, graph.Top, cursorPoint.X, graph.Bottom)

@@ -22,6 +22,28 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub Bridge_GoesOnAfterListenersDropBeforeTheirPreamble_AndSendsEachThePreambleBeforeSweeps()
+        Using h As New Harness()
+            Dim w = h.Open()
+            ' 256 channels give the most sweeps, so listeners connect while sweeps go out.
+            w.cmbFftSize.SelectedItem = 256
+            Dim port = CInt(w.nudRssPort.Value), reset As New LingerOption(True, 0)
+            ' Listeners that reset at once, most before their preamble is written.
+            For i = 1 To 30
+                Using dropped As New TcpClient("127.0.0.1", port) With {.LingerState = reset}
+                End Using
+            Next
+            For i = 1 To 5000
+                Using client As New TcpClient("127.0.0.1", port) With {.LingerState = reset}
+                    ' Mono keeps no receive timeout here: a preamble that never comes fails the poll.
+                    Assert.True(client.Client.Poll(10000000, SelectMode.SelectRead))
+                    Assert.Equal(AscW("F"c), client.GetStream().ReadByte())
+                End Using
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Retune_ReachesTheStandIn_AndANewFftSizeDropsClientsWhoReconnectToTheNewCount()
         Using h As New Harness()
             Dim w = h.Open()
@@ -65,6 +87,10 @@ Public Class JobTests
             ' Eleven channels each side of the centre and the centre itself, 2 kHz each.
             Assert.Equal(46000.0, w.scope.OmittedCentralBandwidthHz)
             Assert.NotEqual(w.scope.BackColor.ToArgb(), shot().GetPixel(centre + 3, 44).ToArgb())
+            ' An empty line with the mouse over the graph: no readout at the top right.
+            w.scope.SetSpectrum(New UShort() {}, 0, 0, 32767)
+            GetType(Control).GetMethod("OnMouseMove", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(w.scope, {New MouseEventArgs(MouseButtons.None, 0, centre, 100, 0)})
+            Assert.Equal(w.scope.BackColor.ToArgb(), shot().GetPixel(w.scope.Width - 30, 12).ToArgb())
         End Using
     End Sub
 
