@@ -147,7 +147,7 @@ Public NotInheritable Class FsxSerialReceiver
             ConfigureReceiver(options)
             cancellation = New CancellationTokenSource()
             sequence = 0
-            Dim fsxMaximum As Integer = If(options.ReceiverName.Equals("FSX - 10 bit", StringComparison.OrdinalIgnoreCase), 1024, 4095)
+            Dim fsxMaximum As Integer = If(options.ReceiverName.Equals("FSX - 10 bit", StringComparison.OrdinalIgnoreCase), 1023, 4095)
             Dim startHz As Double = CDbl(options.FsxLowerFrequencyMHz) * 1000000.0R
             Dim stopHz As Double = CDbl(options.FsxUpperFrequencyMHz) * 1000000.0R
             RaiseEvent PreambleReceived(New RssPreamble With {
@@ -195,7 +195,7 @@ Public NotInheritable Class FsxSerialReceiver
         Dim frame As Byte() = New Byte(dataBytes + 1) {}
         Try
             While Not token.IsCancellationRequested
-                Await ReadFrameAsync(frame, dataBytes, token)
+                If Not Await ReadFrameAsync(frame, dataBytes, token) Then Continue While
 
                 Dim sweeps = New UShort(receiverCount - 1)() {}
                 For receiver = 0 To receiverCount - 1
@@ -236,8 +236,8 @@ Public NotInheritable Class FsxSerialReceiver
         End Try
     End Function
 
-    Private Async Function ReadFrameAsync(frame As Byte(), dataBytes As Integer, token As CancellationToken) As Task
-        ' A frame is the data bytes followed by FE FE.
+    Private Async Function ReadFrameAsync(frame As Byte(), dataBytes As Integer, token As CancellationToken) As Task(Of Boolean)
+        ' A frame is the data bytes followed by FE FE. False means the frame lost framing and is dropped.
         Dim filled As Integer = 0
 
         While filled < frame.Length
@@ -247,16 +247,18 @@ Public NotInheritable Class FsxSerialReceiver
             filled += count
         End While
 
-        If frame(dataBytes) = &HFE AndAlso frame(dataBytes + 1) = &HFE Then Return
+        If frame(dataBytes) = &HFE AndAlso frame(dataBytes + 1) = &HFE Then Return True
 
         ' Skip bytes until an FE FE pair, then report the lost frame.
         Dim previous As Byte = frame(frame.Length - 1)
         While True
             Dim closing(0) As Byte
             Await port.BaseStream.ReadExactlyAsync(closing, token)
-            ' This exception ends the receive loop, so a lost frame closes the port and raises
-            ' ConnectionClosed.
-            If previous = &HFE AndAlso closing(0) = &HFE Then Throw New InvalidDataException("An FSX sweep lost framing; resynchronized at FE FE.")
+            ' The receive loop goes on with the sweep that follows the pair.
+            If previous = &HFE AndAlso closing(0) = &HFE Then
+                RaiseEvent StatusChanged("An FSX sweep lost framing; resynchronized at FE FE.")
+                Return False
+            End If
             previous = closing(0)
         End While
     End Function

@@ -141,7 +141,7 @@ Public Class SerialJobTests
     End Sub
 
     <Fact>
-    Public Sub FsxSendsItsSettingsLowByteFirstAndEndsTheSessionWhenFramingIsLost()
+    Public Sub FsxSendsItsSettingsLowByteFirstAndGoesOnAfterLostFraming()
         Using rig As New Rig(), form = Rig.OpenWith(New SpectrographOptions With {.ReceiverName = "FSX-12 bit", .SerialComPort = 7, .CalibrationComPort = 8,
                                                      .FsxLowerFrequencyMHz = 10, .FsxUpperFrequencyMHz = 30, .FsxChannelCount = 400, .FsxSweepDelay = 256})
             Dim devicePath = rig.Pair(7)
@@ -155,22 +155,28 @@ Public Class SerialJobTests
                                               received.Add(CByte(input.ReadByte()))
                                               If received.Last() = &H22 Then output.WriteByte(&H22) : output.Flush()
                                           Loop Until received.Last() = &H8A
-                                          ' One whole sweep of 400 readings, then one whose closing FE FE is missing.
+                                          ' One whole sweep of 400 readings, one whose closing FE FE is missing, then a whole one again.
                                           Dim frame(801) As Byte
                                           frame(800) = &HFE : frame(801) = &HFE
                                           output.Write(frame, 0, 802)
                                           frame(801) = 0
                                           output.Write(frame, 0, 802)
                                           output.Write({&HFE, &HFE}, 0, 2)
+                                          frame(801) = &HFE
+                                          output.Write(frame, 0, 802)
                                           output.Flush()
+                                          Do While Not {&H88, -1}.Contains(input.ReadByte())
+                                          Loop
                                       End Using
                                   End Sub)
+            Dim button = Ui.Field(Of Button)(form, "localRadioStartButton")
             Ui.Answering(Sub()
-                             Ui.Field(Of Button)(form, "localRadioStartButton").PerformClick()
-                             Ui.WaitFor(Function() messages.Contains("FSX receive error: An FSX sweep lost framing; resynchronized at FE FE."))
+                             button.PerformClick()
+                             Ui.WaitFor(Function() If(Ui.Field(Of LiveSpsRecorder)(form, "liveRecorder")?.SweepCount, 0) >= 2)
+                             button.PerformClick()
                          End Sub, Sub(window) Ui.Control(Of Button)(window, "No").PerformClick())
-            Ui.WaitFor(Function() Ui.LogText().Contains("Observation ended; 1 sweeps saved"))
-            Assert.Equal("Start", Ui.Field(Of Button)(form, "localRadioStartButton").Text)
+            Ui.WaitFor(Function() Ui.LogText().Contains("Observation ended; 2 sweeps saved"))
+            Assert.Contains("An FSX sweep lost framing; resynchronized at FE FE.", messages)
             ' 400 channels go out as 90 01, the negated 0.05 MHz step word as AA CB ED FF, a delay of 256 as 01 01 (a zero byte is sent as 1), then one receiver.
             Dim sent = String.Join(" ", received.Select(Function(value) value.ToString("X2")))
             Assert.Contains("83 90 01 84 AA CB ED FF", sent)
