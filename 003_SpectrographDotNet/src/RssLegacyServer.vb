@@ -260,7 +260,12 @@ Public NotInheritable Class RssLegacyServer
                 Dim candidate = Await activeListener.AcceptTcpClientAsync()
                 ' Disables send coalescing so small command frames go out without delay.
                 candidate.NoDelay = True
-                Dim endpointText = If(candidate.Client.RemoteEndPoint?.ToString(), "unknown endpoint")
+                Dim endpointText = "unknown endpoint"
+                ' A client that reset before it was accepted has no remote endpoint left to read.
+                Try
+                    endpointText = If(candidate.Client.RemoteEndPoint?.ToString(), endpointText)
+                Catch ex As SocketException
+                End Try
                 Dim rejectClient As Boolean
                 SyncLock gate
                     ' A client over the limit is accepted and then closed right away, instead of
@@ -316,6 +321,8 @@ Public NotInheritable Class RssLegacyServer
         Catch ex As OperationCanceledException When token.IsCancellationRequested
         Catch ex As IOException
         Catch ex As SocketException
+        ' A failed send may have disposed the connection before or during monitoring.
+        Catch ex As ObjectDisposedException
         Finally
             ' This runs on every exit, including cancellation, so the client leaves the list.
             RemoveClient(client)

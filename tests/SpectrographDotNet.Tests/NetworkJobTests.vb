@@ -15,10 +15,14 @@ Public Class NetworkJobTests
     <Fact>
     Public Sub ServerModeServesTheObservationUpToTheClientLimitAndStopsWhenLeft()
         Using source As New RssSource(29711), form = Net.Open(New SpectrographOptions With {
-                .ReceiverName = "Network Stream", .NetworkStreamPort = 29711, .ServerPort = 29712, .MaximumServerClients = 1, .ObservatoryName = "Test Hill"})
+                .ReceiverName = "Network Stream", .NetworkStreamPort = 29711, .ServerPort = 29712, .MaximumServerClients = 1, .ObservatoryName = "Test Hill"}),
+              posted As New ReportingContext()
             Ui.Menu(form, "Mode", "Server")
             Ui.Field(Of Button)(form, "localRadioStartButton").PerformClick()
             Ui.WaitFor(Function() Ui.Field(Of Boolean)(form, "liveConnectionActive"))
+            ' A client that resets at once is dropped, and the next one is served.
+            Using reset As New TcpClient("127.0.0.1", 29712) With {.LingerState = New LingerOption(True, 0)}
+            End Using
             Using first As New TcpClient("127.0.0.1", 29712)
                 Dim text = Net.Receive(first, Function(sofar) sofar.IndexOf(Net.SweepStart, StringComparison.Ordinal) >= 0 AndAlso sofar.Length >= sofar.IndexOf(Net.SweepStart, StringComparison.Ordinal) + 408)
                 For Each command As String In {"2005" & "20", "2006" & "30", "2007" & "200", "1011" & "Test Hill", "2031", "2010"}
@@ -38,6 +42,7 @@ Public Class NetworkJobTests
                                                      Dim refused As New TcpClient("127.0.0.1", 29712)
                                                  End Sub)
             Net.StopLive(form)
+            Assert.Empty(posted.Thrown)
         End Using
     End Sub
 
@@ -252,6 +257,40 @@ Friend NotInheritable Class Net
 
     Private Shared Sub Decline(window As Form)
         If window.Text = "FITS Export" Then Ui.Control(Of Button)(window, "No").PerformClick() Else window.Close()
+    End Sub
+
+End Class
+
+''' <summary>
+''' The window thread's context while it lives, keeping what the work posted to it throws: Windows
+''' reports that as an unhandled exception, Mono's WindowsFormsSynchronizationContext drops it.
+''' </summary>
+Friend NotInheritable Class ReportingContext
+    Inherits SynchronizationContext
+    Implements IDisposable
+
+    Private ReadOnly window As New WindowsFormsSynchronizationContext()
+    Friend ReadOnly Thrown As New List(Of Exception)
+
+    Friend Sub New()
+        ' Else each new control puts Windows Forms' own context back.
+        WindowsFormsSynchronizationContext.AutoInstall = False
+        SetSynchronizationContext(Me)
+    End Sub
+
+    Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
+        window.Post(Sub()
+                        Try
+                            d(state)
+                        Catch ex As Exception
+                            Thrown.Add(ex)
+                        End Try
+                    End Sub, Nothing)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        WindowsFormsSynchronizationContext.AutoInstall = True
+        SetSynchronizationContext(window)
     End Sub
 
 End Class
