@@ -188,7 +188,7 @@ Friend Class SpectrumScopeControl
     End Sub
 
     Private Sub DrawCursorReadout(graphics As Graphics, graph As Rectangle)
-        If values Is Nothing OrElse cursorLocation.X < graph.Left OrElse cursorLocation.X > graph.Right OrElse
+        If values Is Nothing OrElse values.Length = 0 OrElse cursorLocation.X < graph.Left OrElse cursorLocation.X > graph.Right OrElse
            cursorLocation.Y < graph.Top OrElse cursorLocation.Y > graph.Bottom Then
             Return
         End If

@@ -59,4 +59,17 @@ Public Class RuleTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ScopeDrawsAnEmptySpectrumUnderTheCursor()
+        Using scope As New ScopeForm()
+            scope.Show()
+            scope.SetSpectrum(New UShort() {}, 20000000.0, 30000000.0, 4095, "No channels")
+            Dim plot = Ui.Field(Of Control)(scope, "plot")
+            Ui.Invoke(plot, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, plot.Width \ 2, plot.Height \ 2, 0))
+            Using image As New Bitmap(plot.Width, plot.Height)
+                plot.DrawToBitmap(image, New Rectangle(Point.Empty, image.Size))
+            End Using
+        End Using
+    End Sub
+
 End Class
