@@ -103,21 +103,21 @@ Public NotInheritable Class SdrPlayControlForm
         If Not Await EnsureControlAsync() Then Exit Sub
         ' Invariant culture keeps "." as the decimal separator whatever the user's locale,
         ' matching how ReadSettings parses replies.
-        Await RunCommandAsync("SET|ATTEN|" & attenuationBox.Value.ToString(Globalization.CultureInfo.InvariantCulture))
-        Await RunCommandAsync("SET|OFFSET|" & offsetBox.Value.ToString(Globalization.CultureInfo.InvariantCulture))
+        Dim applied As Boolean = Await RunCommandAsync("SET|ATTEN|" & attenuationBox.Value.ToString(Globalization.CultureInfo.InvariantCulture))
+        applied = applied And Await RunCommandAsync("SET|OFFSET|" & offsetBox.Value.ToString(Globalization.CultureInfo.InvariantCulture))
         ' Only the last command refreshes the boxes, so they show the bridge's reply after all
         ' three values were sent.
-        Await RunCommandAsync("SET|GAIN|" & gainBox.Value.ToString(Globalization.CultureInfo.InvariantCulture), True)
-        RaiseEvent LogMessage("SDRPlay receiver settings changed from the manual calibration control panel.")
+        applied = applied And Await RunCommandAsync("SET|GAIN|" & gainBox.Value.ToString(Globalization.CultureInfo.InvariantCulture), True)
+        If applied Then RaiseEvent LogMessage("SDRPlay receiver settings changed from the manual calibration control panel.")
     End Sub
 
     Private Async Sub RestoreClicked(sender As Object, e As EventArgs)
-        Await RunCommandAsync("RESTORE", True)
+        If Not Await RunCommandAsync("RESTORE", True) Then Exit Sub
         RaiseEvent LogMessage("SDRPlay receiver settings restored to their connection-time values.")
     End Sub
 
     Private Async Sub SaveClicked(sender As Object, e As EventArgs)
-        Await RunCommandAsync("SAVE")
+        If Not Await RunCommandAsync("SAVE") Then Exit Sub
         RaiseEvent LogMessage("SDRPlay2RSS was asked to save its current configuration.")
     End Sub
 
@@ -134,17 +134,20 @@ Public NotInheritable Class SdrPlayControlForm
         Return False
     End Function
 
-    Private Async Function RunCommandAsync(command As String, Optional updateFields As Boolean = False) As Task
+    ''' <summary>False when the command was not sent, not answered, or answered with an error.</summary>
+    Private Async Function RunCommandAsync(command As String, Optional updateFields As Boolean = False) As Task(Of Boolean)
         Try
-            If Not Await EnsureControlAsync() Then Exit Function
+            If Not Await EnsureControlAsync() Then Return False
             statusLabel.Text = "Sending " & command.Replace("|", " ") & "…"
             Dim response As String = Await rssClient.SendControlCommandAsync(command, 3000)
             statusLabel.Text = response
             ' An error reply is still shown in the status line but must not overwrite the boxes.
-            If response.Contains("|ERROR|") Then Exit Function
+            If response.Contains("|ERROR|") Then Return False
             If updateFields Then ReadSettings(response)
+            Return True
         Catch ex As Exception
             statusLabel.Text = "Control error: " & ex.Message
+            Return False
         End Try
     End Function
 
