@@ -104,11 +104,17 @@ Partial Public Class RemoteServerDialog
     End Sub
 
     Private Sub LoadPrivateServers()
+        ' The address already in the box stays; an empty box is given the first private entry.
+        Dim typed As String = privateAddress.Text
         privateAddress.Items.Clear()
         For Each server As RemoteServerInfo In PrivateServerList.Load(options)
             privateAddress.Items.Add(server.Address)
         Next
-        If privateAddress.Items.Count > 0 Then privateAddress.SelectedIndex = 0
+        If typed.Trim().Length > 0 Then
+            privateAddress.Text = typed
+        ElseIf privateAddress.Items.Count > 0 Then
+            privateAddress.SelectedIndex = 0
+        End If
     End Sub
 
     Private Sub PublishedSelectionChanged(ByVal sender As Object, ByVal e As EventArgs)
