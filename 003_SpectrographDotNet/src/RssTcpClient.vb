@@ -261,19 +261,17 @@ Public NotInheritable Class RssTcpClient
                     Throw New InvalidDataException("The RSS sweep is too large.")
                 End If
                 Dim dataPacketLength As Integer = CInt(packetBytes)
-                Dim reusedFirstSweepBytes As Boolean = True
+                Dim carried As Byte() = preambleResult.FirstSweepBytes
                 Dim sweepNumber As Long
 
                 While Not token.IsCancellationRequested
                     Dim possibleMagic(ControlMagic.Length - 1) As Byte
-                    Dim magicAlreadyBuffered As Integer = 0
-                    If reusedFirstSweepBytes Then
-                        ' On the first pass, the two read-ahead bytes fill the start of the 8-byte
-                        ' magic window, so only 6 more are read.
-                        magicAlreadyBuffered = Math.Min(possibleMagic.Length, preambleResult.FirstSweepBytes.Length)
-                        Buffer.BlockCopy(preambleResult.FirstSweepBytes, 0, possibleMagic, 0, magicAlreadyBuffered)
-                        reusedFirstSweepBytes = False
-                    End If
+                    ' Bytes already read ahead fill the start of the 8-byte magic window: on the
+                    ' first pass the preamble's two, so only 6 more are read; later those a sweep
+                    ' shorter than the window left over.
+                    Dim magicAlreadyBuffered As Integer = carried.Length
+                    Buffer.BlockCopy(carried, 0, possibleMagic, 0, magicAlreadyBuffered)
+                    carried = Array.Empty(Of Byte)()
                     Await ReadExactlyAsync(stream, possibleMagic, magicAlreadyBuffered, token)
 
                     If possibleMagic.SequenceEqual(ControlMagic) Then
@@ -283,9 +281,11 @@ Public NotInheritable Class RssTcpClient
 
                     Dim possibleDataPacket(dataPacketLength - 1) As Byte
                     ' The 8 bytes already read are the start of the sweep, so only the rest of the
-                    ' packet is read.
-                    Buffer.BlockCopy(possibleMagic, 0, possibleDataPacket, 0, possibleMagic.Length)
-                    Await ReadExactlyAsync(stream, possibleDataPacket, possibleMagic.Length, token)
+                    ' packet is read. Of a sweep shorter than that, they also start the next window.
+                    Dim windowBytes As Integer = Math.Min(possibleMagic.Length, dataPacketLength)
+                    Buffer.BlockCopy(possibleMagic, 0, possibleDataPacket, 0, windowBytes)
+                    carried = possibleMagic.Skip(windowBytes).ToArray()
+                    Await ReadExactlyAsync(stream, possibleDataPacket, windowBytes, token)
                     ' Every sweep must end with 254 254. Otherwise framing is lost and the
                     ' connection is dropped.
                     If possibleDataPacket(possibleDataPacket.Length - 2) <> 254 OrElse
