@@ -72,7 +72,7 @@ Public NotInheritable Class CsvExporter
                                 fields.Add((buffer(offset) * 256 + buffer(offset + 1)).ToString(CultureInfo.InvariantCulture))
                             Next
                         Next
-                        If Not writeLine(String.Join(delimiter, fields)) Then Exit For
+                        If Not writeLine(String.Join(delimiter, fields.Select(Function(text) Quote(text, delimiter)))) Then Exit For
                         sweepsWritten += 1
                         ' Progress is reported on row 0 and then every 500 rows. The value 100 is
                         ' still reported after a limit stops the loop early.

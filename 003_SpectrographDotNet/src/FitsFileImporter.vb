@@ -20,6 +20,7 @@ Public NotInheritable Class FitsFileImporter
     ''' </summary>
     Public Shared Sub ConvertToSps(fitsPath As String, spsPath As String,
                                    progress As IProgress(Of Integer), cancellationToken As Threading.CancellationToken)
+        Dim outputCreated As Boolean
         Try
             ' Random access is used because each sweep seeks between the primary image and the
             ' extension.
@@ -64,6 +65,7 @@ Public NotInheritable Class FitsFileImporter
 
                 Using output As New FileStream(spsPath, FileMode.Create, FileAccess.Write, FileShare.None, 1048576, FileOptions.SequentialScan),
                       writer As New BinaryWriter(output, Encoding.GetEncoding(28591), True)
+                    outputCreated = True
                     WriteSpsHeader(writer, primary, startTime, finishTime, channels, notesBytes.Length, adcMax)
                     writer.Write(notesBytes)
 
@@ -100,7 +102,7 @@ Public NotInheritable Class FitsFileImporter
             progress?.Report(100)
         Catch
             Try
-                If File.Exists(spsPath) Then File.Delete(spsPath)
+                If outputCreated AndAlso File.Exists(spsPath) Then File.Delete(spsPath)
             Catch
             End Try
             Throw
@@ -220,7 +222,7 @@ Public NotInheritable Class FitsFileImporter
     ''' </summary>
     Private Shared Sub WriteSpsHeader(writer As BinaryWriter, header As FitsImage, startTime As Date,
                                       finishTime As Date, channels As Integer, noteLength As Integer, adcMax As Integer)
-        WriteFixed(writer, If(HeaderValue(header, "SPSVERS"), "RSS-FITS"), 10)
+        WriteFixed(writer, If(HeaderValue(header, "SPSVERS").Length > 0, HeaderValue(header, "SPSVERS"), "RSS-FITS"), 10)
         writer.Write(startTime.ToOADate())
         writer.Write(finishTime.ToOADate())
         writer.Write(HeaderDouble(header, "SITELAT"))

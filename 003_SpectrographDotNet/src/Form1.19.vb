@@ -165,6 +165,7 @@ Partial Public Class Form1
         cancellation?.Cancel()
         cancellation?.Dispose()
         cancellation = New Threading.CancellationTokenSource()
+        Dim token = cancellation.Token
         progressBar.Value = 0
         progressBar.Visible = True
         coordinates.Text = $"Reading {IO.Path.GetFileName(filePath)}…"
@@ -173,7 +174,7 @@ Partial Public Class Form1
         ' progress bar already cleared.
         Dim recoveredSourceFile As SpsFile = Nothing
         Try
-            Dim data = Await Task.Run(Function() SpsFileReader.Inspect(filePath), cancellation.Token)
+            Dim data = Await Task.Run(Function() SpsFileReader.Inspect(filePath), token)
             ' An SPS file opened directly keeps an empty original path.
             data.OriginalFilePath = If(originalPath, "")
             ' Preparing renderables and signal data could turn into a long-running
@@ -186,8 +187,8 @@ Partial Public Class Form1
             Dim renderData = Await Task.Run(Function() SpsFileReader.ReadFullViewData(data,
                                                                                       display.ClientSize.Width,
                                                                                       progress:=reportProgress,
-                                                                                      cancellationToken:=cancellation.Token),
-                                            cancellation.Token)
+                                                                                      cancellationToken:=token),
+                                            token)
             ' ReadFullViewData stops its reports at 90; the read is complete here.
             UpdateProgressBar(100)
 

@@ -67,7 +67,7 @@ Public NotInheritable Class JisClient
             {"JUPALT", ("JUP ALT =", "JUPALT")},
             {"JUPAZ", ("JUP AZ =", "JUPAZ")},
             {"SUNALT", ("SUN ALT =", "SUNALT")},
-            {"SUNAZ", ("SUNAZ =", "SUNAZ")},
+            {"SUNAZ", ("SUN AZ =", "SUNAZ")},
             {"JHA", ("JHA =", "JHA")},
             {"SHA", ("SHA =", "SHA")},
             {"CML3", ("CML3 =", "CML3")},

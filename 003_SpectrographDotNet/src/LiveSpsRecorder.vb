@@ -45,10 +45,10 @@ Public NotInheritable Class LiveSpsRecorder
         Dim layout As NotesLayout = BuildNotes(preamble, options, observationNotes, colorGain1, colorOffset1, colorGain2, colorOffset2)
         Dim encodedNotes = Text.Encoding.GetEncoding(28591).GetBytes(layout.Text)
         For Each pair In layout.Fields
-            ' Layout offsets count from the start of the notes text, and 156 is the header size
-            ' before it (10+8+8+8+8+8+8+2+10+20+20+40+2+4). This relies on Latin-1 writing one
-            ' byte per character.
-            Me.mutableMetadata(pair.Key) = New MetadataField With {.FileOffset = 156 + pair.Value.FileOffset, .Width = pair.Value.Width}
+            ' Layout offsets count characters from the start of the notes text, so the Latin-1
+            ' bytes before each one give its place (a surrogate pair may become one byte), and
+            ' 156 is the header size before it (10+8+8+8+8+8+8+2+10+20+20+40+2+4).
+            Me.mutableMetadata(pair.Key) = New MetadataField With {.FileOffset = 156 + Text.Encoding.GetEncoding(28591).GetByteCount(layout.Text.Substring(0, CInt(pair.Value.FileOffset))), .Width = pair.Value.Width}
         Next
         ' CreateNew throws if the file exists, so a recording is never overwritten. FileShare.Read
         ' lets viewers open the file while it grows.
@@ -112,12 +112,15 @@ Public NotInheritable Class LiveSpsRecorder
             If sweep.ReceiverValues.Length <> Me.receiverCount Then Throw New InvalidDataException("The live receiver count changed during recording.")
             ' Channels run from the highest index down. Within each channel there is one 16-bit
             ' big-endian value per receiver, e.g. 0x1234 becomes 0x12, 0x34. Two receivers and 400
-            ' channels give 1600 bytes plus the 0xFE 0xFE terminator.
+            ' channels give 1600 bytes plus the 0xFE 0xFE terminator. Every receiver's length is
+            ' checked before the first byte is written, so a rejected sweep leaves no part record.
+            For receiver = 0 To Me.receiverCount - 1
+                If sweep.ReceiverValues(receiver).Length <> Me.channelCount Then
+                    Throw New InvalidDataException("The live channel count changed during recording.")
+                End If
+            Next
             For channel = Me.channelCount - 1 To 0 Step -1
                 For receiver = 0 To Me.receiverCount - 1
-                    If sweep.ReceiverValues(receiver).Length <> Me.channelCount Then
-                        Throw New InvalidDataException("The live channel count changed during recording.")
-                    End If
                     Dim rawValue = sweep.ReceiverValues(receiver)(channel)
                     Me.writer.Write(CByte(rawValue >> 8))
                     Me.writer.Write(CByte(rawValue And &HFF))

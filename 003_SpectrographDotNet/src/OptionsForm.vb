@@ -1112,10 +1112,13 @@ Public Class OptionsForm
 
         Dim enteredValue As Decimal
         ' The current culture is tried before the invariant culture, so local decimal separators
-        ' work and the invariant form is the fallback. NumberStyles.Number accepts group
-        ' separators, so "1,000,000" is one million where the comma is the group separator.
-        If Not Decimal.TryParse(text, NumberStyles.Number, CultureInfo.CurrentCulture, enteredValue) AndAlso
-           Not Decimal.TryParse(text, NumberStyles.Number, CultureInfo.InvariantCulture, enteredValue) Then
+        ' work and the invariant form is the fallback. The first try takes no group separators,
+        ' so a period is read as a decimal point before it can be a local group separator;
+        ' NumberStyles.Number accepts them, so "1,000,000" is one million where the comma is the
+        ' invariant group separator, and "1.000.000" where the period is the local one.
+        If Not Decimal.TryParse(text, NumberStyles.Number And Not NumberStyles.AllowThousands, CultureInfo.CurrentCulture, enteredValue) AndAlso
+           Not Decimal.TryParse(text, NumberStyles.Number, CultureInfo.InvariantCulture, enteredValue) AndAlso
+           Not Decimal.TryParse(text, NumberStyles.Number, CultureInfo.CurrentCulture, enteredValue) Then
             MessageBox.Show(Me, "Enter the maximum temperature as kelvin, or use a suffix such as 250 MK.", "Calibration Temperature", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             calibrationTemperatureControl.Focus()
             Return False

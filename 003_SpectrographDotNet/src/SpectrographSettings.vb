@@ -55,8 +55,9 @@ Public NotInheritable Class SpectrographSettings
 	End Sub
 
 	Public Shared Function LoadProfile(ByVal filePath As String) As SpectrographOptions
-		' An unreadable profile yields defaults, which then replace the current settings.
-		Dim options As SpectrographOptions = ReadOptions(filePath)
+		' A missing, locked or invalid profile throws to the caller and leaves the current
+		' settings as they are.
+		Dim options As SpectrographOptions = If(JsonSerializer.Deserialize(Of SpectrographOptions)(File.ReadAllText(filePath)), New SpectrographOptions())
 		Save(options)
 		Return options.Copy()
 	End Function

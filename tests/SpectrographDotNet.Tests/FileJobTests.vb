@@ -32,6 +32,9 @@ Public Class FileJobTests
         Dim info = SpsFileReader.Inspect(Ui.WriteSps(2))
         Dim fitsPath = Path.ChangeExtension(info.FilePath, ".fits")
         FitsFileExporter.Export(info, fitsPath, Nothing, CancellationToken.None)
+        ' An input that is no FITS file leaves a file already at the output path alone.
+        Assert.ThrowsAny(Of Exception)(Sub() FitsFileImporter.ConvertToSps(info.FilePath, fitsPath, Nothing, CancellationToken.None))
+        Assert.True(File.Exists(fitsPath))
         ' A machine west of Greenwich must not shift the UTC times of the FITS header.
         Dim zone = Environment.GetEnvironmentVariable("TZ")
         Environment.SetEnvironmentVariable("TZ", "America/New_York") : TimeZoneInfo.ClearCachedData()
@@ -88,16 +91,18 @@ Public Class FileJobTests
             Assert.Equal(401, lines(3).Split(ControlChars.Tab).Length)
             Assert.Matches("^\d{4}-\d\d-\d\dT\d\d:\d\d:\d\d\.\d{3}Z\t4000\t", lines(4))
 
-            ' The zoomed region alone, without headings.
+            ' The zoomed region alone, without headings, spaced, its date-and-time stamp quoted as one field.
             Chart.Drag(Chart.Of(form), 100, 28, 150, 26)
             Dim crop = SpsFileWriter.CalculateCrop(info, Chart.Of(form).CurrentLogicalView())
             lines = Chart.ExportCsv(form, Sub(dialog)
                                               Ui.Field(Of RadioButton)(dialog, "visibleChoice").Checked = True
                                               Ui.Field(Of CheckBox)(dialog, "headingsCheck").Checked = False
                                               Ui.Field(Of CheckBox)(dialog, "metadataCheck").Checked = False
+                                              Ui.Field(Of ComboBox)(dialog, "delimiterChoice").SelectedItem = "Space"
+                                              Ui.Field(Of ComboBox)(dialog, "timestampChoice").SelectedItem = "UTC date and time"
                                           End Sub)
             Assert.Equal(crop.SweepCount, lines.Length)
-            Assert.Equal(1 + 2 * crop.ChannelCount, lines(0).Split(","c).Length)
+            Assert.Matches($"^""\d{{4}}/\d\d/\d\d \d\d:\d\d:\d\d\.\d{{3}}""( \d+){{{2 * crop.ChannelCount}}}$", lines(0))
         End Using
     End Sub
 

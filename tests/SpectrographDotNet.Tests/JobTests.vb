@@ -162,17 +162,26 @@ Public Class JobTests
 
     <Fact>
     Public Sub SettingsApplySavesSettingsJsonAndAppliesIt()
-        Using form = Ui.Open()
-            Dim captions = Ui.Answering(Sub() Ui.Menu(form, "Settings"),
-                                        Sub(window)
-                                            Ui.Control(Of CheckBox)(window, "Display milliseconds with times").Checked = True
-                                            Ui.Control(Of Button)(window, "Apply").PerformClick()
-                                            Assert.Contains("""DisplayMilliseconds"": true", File.ReadAllText(Ui.SettingsFile))
-                                            Ui.Control(Of Button)(window, "Cancel").PerformClick()
-                                        End Sub)
-            Assert.Single(captions)
-            Assert.True(Ui.Field(Of TimeAxisControl)(form, "timeAxis").DisplayMilliseconds)
-        End Using
+        ' A culture whose group separator is the period still reads 2.5 MK as two and a half.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Using form = Ui.Open()
+                Dim captions = Ui.Answering(Sub() Ui.Menu(form, "Settings"),
+                                            Sub(window)
+                                                Ui.Control(Of CheckBox)(window, "Display milliseconds with times").Checked = True
+                                                Ui.Field(Of TextBox)(window, "calibrationTemperatureControl").Text = "2.5 MK"
+                                                Ui.Control(Of Button)(window, "Apply").PerformClick()
+                                                Assert.Contains("""DisplayMilliseconds"": true", File.ReadAllText(Ui.SettingsFile))
+                                                Ui.Control(Of Button)(window, "Cancel").PerformClick()
+                                            End Sub)
+                Assert.Single(captions)
+                Assert.True(Ui.Field(Of TimeAxisControl)(form, "timeAxis").DisplayMilliseconds)
+                Assert.Equal(2500000D, SpectrographSettings.Load().CalibrationUnattenuatedTemperatureK)
+            End Using
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
@@ -189,6 +198,13 @@ Public Class JobTests
             Assert.Equal("Profile Hill", SpectrographSettings.Load().ObservatoryName)
             Assert.Equal("Profile Hill", Ui.Field(Of SpectrographOptions)(form, "appOptions").ObservatoryName)
             Assert.Contains("Settings profile loaded for all RSS windows: profile.json", Ui.LogText())
+            ' A profile that is not JSON is reported and leaves the settings as they were.
+            File.WriteAllText(profile, "{")
+            Dim captions = Ui.Answering(Sub() Ui.Menu(form, "File", "Load Settings Profile"),
+                                        Sub(window) If window.Text = "Load Settings Profile" Then Ui.Dismiss(window) Else Ui.ChooseFile(window, profile),
+                                        windows:=2)
+            Assert.Equal("Load Settings Profile", captions(1))
+            Assert.Equal("Profile Hill", SpectrographSettings.Load().ObservatoryName)
         End Using
     End Sub
 

@@ -367,8 +367,8 @@ Public Class LiveJobTests
 
     <Fact>
     Public Sub JisFilterTakesEachValueUpToFourSpaces()
-        Dim block = "DATE = 2024/03/10" & vbCrLf & "JUP ALT = 23.5    JUP AZ = 180.2" & vbCrLf & "CML3 = 117.8    IO PHASE = 69.5" & vbCrLf & "ACTIVEMODE = non-Io A"
-        Assert.Equal("JUPAZ 180.2    IOPHASE 69.5    ACTIVE MODE non-Io A", JisClient.Filter(block, "jupaz, IOPHASE;ActiveMode UNKNOWN"))
+        Dim block = "DATE = 2024/03/10" & vbCrLf & "JUP ALT = 23.5    JUP AZ = 180.2" & vbCrLf & "SUN ALT = 12.0    SUN AZ = 140.5" & vbCrLf & "CML3 = 117.8    IO PHASE = 69.5" & vbCrLf & "ACTIVEMODE = non-Io A"
+        Assert.Equal("JUPAZ 180.2    SUNAZ 140.5    IOPHASE 69.5    ACTIVE MODE non-Io A", JisClient.Filter(block, "jupaz, sunaz, IOPHASE;ActiveMode UNKNOWN"))
     End Sub
 
 End Class
