@@ -404,14 +404,9 @@ Friend Module Live
 
     ''' <summary>Opens the window with the Network Stream receiver at observatory "Hill", as configure changes it.</summary>
     Friend Function Open(configure As Action(Of SpectrographOptions)) As Form1
-        Dim options As New SpectrographOptions With {.DataDirectory = Path.Combine(Ui.Scratch, "SpecData"), .ObservatoryName = "Hill", .ReceiverName = "Network Stream"}
+        Dim options As New SpectrographOptions With {.ObservatoryName = "Hill", .ReceiverName = "Network Stream"}
         configure(options)
-        SpectrographSettings.Save(options)
-        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-        Dim form As New Form1()
-        form.Show()
-        Application.DoEvents()
-        Return form
+        Return Ui.Open(options)
     End Function
 
     Friend Function StartButton(form As Form1) As Button

@@ -14,7 +14,7 @@ Public Class NetworkJobTests
 
     <Fact>
     Public Sub ServerModeServesTheObservationUpToTheClientLimitAndStopsWhenLeft()
-        Using source As New RssSource(29711), form = Net.Open(New SpectrographOptions With {
+        Using source As New RssSource(29711), form = Ui.Open(New SpectrographOptions With {
                 .ReceiverName = "Network Stream", .NetworkStreamPort = 29711, .ServerPort = 29712, .MaximumServerClients = 1, .ObservatoryName = "Test Hill"}),
               posted As New ReportingContext()
             Ui.Menu(form, "Mode", "Server")
@@ -48,7 +48,7 @@ Public Class NetworkJobTests
 
     <Fact>
     Public Sub ClientModeRecordsTheRemoteObservationKeepsItAndAddsTheTypedServer()
-        Using server As New RssLegacyServer(), form = Net.Open(New SpectrographOptions With {.SaveClientSessions = True})
+        Using server As New RssLegacyServer(), form = Ui.Open(New SpectrographOptions With {.SaveClientSessions = True})
             server.StartAsync(29713).Wait()
             server.SetObservation(New RssPreamble With {.CenterFrequencyHz = 25000000.0, .SpanHz = 10000000.0, .ChannelCount = 200, .ReceiverCount = 1, .MaximumValue = 4095},
                                   New SpectrographOptions With {.ObservatoryName = "Remote Hill", .ReceiverName = "Network Stream"}, "Remote banner one", "Remote banner two")
@@ -70,7 +70,7 @@ Public Class NetworkJobTests
 
     <Fact>
     Public Sub PublishedServerIsListedPickedInANewClientWindowAndLoggedOut()
-        Using directory As New DirectoryStandIn(29714), source As New RssSource(29715), form = Net.Open(New SpectrographOptions With {
+        Using directory As New DirectoryStandIn(29714), source As New RssSource(29715), form = Ui.Open(New SpectrographOptions With {
                 .ReceiverName = "Network Stream", .NetworkStreamPort = 29715, .ServerPort = 29716, .ObservatoryName = "Test Hill", .Location = "Loopback",
                 .MakeServerPublic = True, .ServerPublicAddress = "127.0.0.1", .ServerDirectoryUrl = directory.Url, .SaveClientSessions = False})
             Ui.Menu(form, "Mode", "Server")
@@ -108,7 +108,7 @@ Public Class NetworkJobTests
         Dim listPath = Path.Combine(Ui.Scratch, "SpecData", "private_server_list.txt")
         Directory.CreateDirectory(Path.GetDirectoryName(listPath))
         File.WriteAllLines(listPath, {"My Observatory|127.0.0.1:29717"})
-        Using form = Net.Open(New SpectrographOptions With {.ServerDirectoryUrl = "http://127.0.0.1:29718/cgi-bin/specpipe.cgi"})
+        Using form = Ui.Open(New SpectrographOptions With {.ServerDirectoryUrl = "http://127.0.0.1:29718/cgi-bin/specpipe.cgi"})
             Dim status = "", offered = ""
             Ui.Answering(Sub() Ui.Menu(form, "Mode", "Client"), Sub(dialog)
                                                                    Dim label = Ui.Field(Of Label)(dialog, "statusLabel")
@@ -154,7 +154,7 @@ Public Class NetworkRuleTests
 
     <Fact>
     Public Sub ServerTheDirectoryDroppedLogsInAgainOnItsNextRefresh()
-        Using directory As New DirectoryStandIn(29724, expirySeconds:=1), source As New RssSource(29725), form = Net.Open(New SpectrographOptions With {
+        Using directory As New DirectoryStandIn(29724, expirySeconds:=1), source As New RssSource(29725), form = Ui.Open(New SpectrographOptions With {
                 .ReceiverName = "Network Stream", .NetworkStreamPort = 29725, .ServerPort = 29726, .ObservatoryName = "Test Hill",
                 .MakeServerPublic = True, .ServerPublicAddress = "127.0.0.1", .ServerDirectoryUrl = directory.Url})
             Ui.Menu(form, "Mode", "Server")
@@ -192,20 +192,10 @@ Public Class NetworkRuleTests
 
 End Class
 
-''' <summary>Opens the window on given settings and drives its network jobs.</summary>
+''' <summary>Drives the window's network jobs.</summary>
 Friend NotInheritable Class Net
 
     Friend Shared ReadOnly SweepStart As String = New String(ChrW(&HFE), 2) & New String(ChrW(&HFD), 2)
-
-    Friend Shared Function Open(options As SpectrographOptions) As Form1
-        options.DataDirectory = Path.Combine(Ui.Scratch, "SpecData")
-        SpectrographSettings.Save(options)
-        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-        Dim form As New Form1()
-        form.Show()
-        Application.DoEvents()
-        Return form
-    End Function
 
     ''' <summary>200 channels, channel c at 1000 + c, the lowest at 4095 (0F FF on the wire, next to the FF terminator).</summary>
     Friend Shared Function Sweep() As UShort()

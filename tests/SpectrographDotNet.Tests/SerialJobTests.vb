@@ -11,7 +11,7 @@ Public Class SerialJobTests
 
     <Fact>
     Public Sub FsxSwitchingReceiverShowsAndRecordsBothReceiversUntilStop()
-        Using rig As New Rig(), form = Rig.OpenWith(New SpectrographOptions With {.ReceiverName = "FSX-12 Bit (switching)", .SerialComPort = 7, .CalibrationComPort = 8})
+        Using rig As New Rig(), form = Ui.Open(New SpectrographOptions With {.ReceiverName = "FSX-12 Bit (switching)", .SerialComPort = 7, .CalibrationComPort = 8})
             Dim device = rig.StandIn("FsxReceiver", rig.Pair(7) & " --switching")
             Ui.Field(Of Button)(form, "localRadioStartButton").PerformClick()
             Ui.WaitFor(Function() If(Ui.Field(Of LiveSpsRecorder)(form, "liveRecorder")?.SweepCount, 0) >= 3)
@@ -43,7 +43,7 @@ Public Class SerialJobTests
     Public Sub CalibratorRunsTheManualSequenceSavesCalFileAndTakesCommands()
         Using rig As New Rig()
             Dim calibrator = rig.StandIn("Calibrator", rig.Pair(8))
-            Using form = Rig.OpenWith(New SpectrographOptions With {.ReceiverName = "SDRPlay", .SdrPlayPort = 28808, .SdrPlayConfigFile = rig.SdrPlay()})
+            Using form = Ui.Open(New SpectrographOptions With {.ReceiverName = "SDRPlay", .SdrPlayPort = 28808, .SdrPlayConfigFile = rig.SdrPlay()})
                 ' The calibrator's port is chosen on Settings > Calibration, where COM8 is listed.
                 Ui.Answering(Sub() Ui.Menu(form, "Settings"), Sub(settings)
                                                                    Ui.Field(Of ComboBox)(settings, "calibrationComPortControl").SelectedItem = "COM8"
@@ -85,7 +85,7 @@ Public Class SerialJobTests
         Using rig As New Rig()
             rig.StandIn("Calibrator", rig.Pair(8))
             Dim config = rig.SdrPlay()
-            Using form = Rig.OpenWith(New SpectrographOptions With {.ReceiverName = "SDRPlay", .SdrPlayPort = 28808, .SdrPlayConfigFile = config, .CalibrationComPort = 8, .CalibrationStepDurationSeconds = 1})
+            Using form = Ui.Open(New SpectrographOptions With {.ReceiverName = "SDRPlay", .SdrPlayPort = 28808, .SdrPlayConfigFile = config, .CalibrationComPort = 8, .CalibrationStepDurationSeconds = 1})
                 Dim window = Rig.StartAndOpenCalibrator(form)
                 Dim report = ""
                 Ui.Answering(Sub()
@@ -109,7 +109,7 @@ Public Class SerialJobTests
 
     <Fact>
     Public Sub MistakenPortsAreReportedAndTheWindowsStayUsable()
-        Using rig As New Rig(), form = Rig.OpenWith(New SpectrographOptions With {.ReceiverName = "FSX-12 bit", .SerialComPort = 8, .CalibrationComPort = 8})
+        Using rig As New Rig(), form = Ui.Open(New SpectrographOptions With {.ReceiverName = "FSX-12 bit", .SerialComPort = 8, .CalibrationComPort = 8})
             ' The receiver on the calibrator's port, then on a port with no receiver behind it.
             Dim pty = rig.Pair(7)
             For Each expected In {"COM8 is assigned to both the FSX receiver and calibrator. Select different ports.", "No FSX detection response was received from COM7."}
@@ -142,7 +142,7 @@ Public Class SerialJobTests
 
     <Fact>
     Public Sub FsxSendsItsSettingsLowByteFirstAndGoesOnAfterLostFraming()
-        Using rig As New Rig(), form = Rig.OpenWith(New SpectrographOptions With {.ReceiverName = "FSX-12 bit", .SerialComPort = 7, .CalibrationComPort = 8,
+        Using rig As New Rig(), form = Ui.Open(New SpectrographOptions With {.ReceiverName = "FSX-12 bit", .SerialComPort = 7, .CalibrationComPort = 8,
                                                      .FsxLowerFrequencyMHz = 10, .FsxUpperFrequencyMHz = 30, .FsxChannelCount = 400, .FsxSweepDelay = 256})
             Dim devicePath = rig.Pair(7)
             Dim messages As New List(Of String)
@@ -268,17 +268,6 @@ Friend NotInheritable Class Rig
         SyncLock outputs(child)
             Return outputs(child).ToString()
         End SyncLock
-    End Function
-
-    ''' <summary>Opens the window on the given settings, keeping data in the scratch folder.</summary>
-    Friend Shared Function OpenWith(options As SpectrographOptions) As Form1
-        options.DataDirectory = Path.Combine(Ui.Scratch, "SpecData")
-        SpectrographSettings.Save(options)
-        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-        Dim form As New Form1()
-        form.Show()
-        Application.DoEvents()
-        Return form
     End Function
 
     ''' <summary>Presses Start, waits for the live recording and opens Calibrate > Open Calibrator.</summary>

@@ -27,9 +27,11 @@ Friend Module Ui
         End Get
     End Property
 
-    ''' <summary>Opens the window from default settings, keeping data in the scratch folder.</summary>
-    Friend Function Open() As Form1
-        SpectrographSettings.Save(New SpectrographOptions With {.DataDirectory = Path.Combine(Scratch, "SpecData")})
+    ''' <summary>Opens the window on the given settings, or default ones, keeping data in the scratch folder.</summary>
+    Friend Function Open(Optional options As SpectrographOptions = Nothing) As Form1
+        options = If(options, New SpectrographOptions())
+        options.DataDirectory = Path.Combine(Scratch, "SpecData")
+        SpectrographSettings.Save(options)
         SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         Dim form As New Form1()
         form.Show()
