@@ -625,8 +625,8 @@ Public Class Form1
             ' A 64 MHz sample rate gives a 0 to 32 MHz span. 64000 kHz / 4096 gives a bin width of
             ' 15.625 kHz.
             txtDetails.Text =
-                $"FFT: {4096:N0} points, Hann window{Environment.NewLine}" &
-                $"Frequency span: 0 to 32 MHz; bin width: {64000.0 / 4096:F3} kHz{Environment.NewLine}" &
+                $"FFT: {SingleFft.FftSize:N0} points, Hann window{Environment.NewLine}" &
+                $"Frequency span: 0 to 32 MHz; bin width: {64000.0 / SingleFft.FftSize:F3} kHz{Environment.NewLine}" &
                 $"Strongest non-DC peak: {currentSpectrum.PeakFrequencyMhz:F6} MHz at {currentSpectrum.PeakDb:F1} dBFS"
             picSpectrum.Invalidate()
         Catch ex As Exception
@@ -654,8 +654,8 @@ Public Class Form1
             lblStatus.Text = "16-frame FFT average succeeded"
             lblStatus.ForeColor = Color.DarkGreen
             txtDetails.Text =
-                $"Average: 16 consecutive power spectra; {4096:N0}-point Hann FFT{Environment.NewLine}" &
-                $"Captured interval: {4096 * 16 / 64000.0:F3} ms; bin width: {64000.0 / 4096:F3} kHz{Environment.NewLine}" &
+                $"Average: 16 consecutive power spectra; {SingleFft.FftSize:N0}-point Hann FFT{Environment.NewLine}" &
+                $"Captured interval: {SingleFft.FftSize * 16 / 64000.0:F3} ms; bin width: {64000.0 / SingleFft.FftSize:F3} kHz{Environment.NewLine}" &
                 $"Strongest non-DC peak: {currentSpectrum.PeakFrequencyMhz:F6} MHz at {currentSpectrum.PeakDb:F1} dBFS"
             picSpectrum.Invalidate()
 
@@ -700,7 +700,7 @@ Public Class Form1
 
                     ' Average whole 4096-point segments only; any remaining
                     ' samples are discarded.
-                    Dim segmentCount = samples.Length \ 4096
+                    Dim segmentCount = samples.Length \ SingleFft.FftSize
                     ' Assigned on the UI thread after the await, so Paint never sees a
                     ' half-updated field.
                     currentSpectrum = Await Task.Run(Function() _

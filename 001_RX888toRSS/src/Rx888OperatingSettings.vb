@@ -119,7 +119,7 @@ Friend Module Rx888OperatingSettings
 
     Friend Function CreateExportPlan() As ExportPlan
         ' 64e6 / 4096 = 15625 Hz per bin, so bins 0 to 2048 cover 0 to 32 MHz.
-        Const binWidthHz As Double = SampleRate / 4096.0
+        Const binWidthHz As Double = SampleRate / SingleFft.FftSize
 
         If StopFrequencyMhz <= StartFrequencyMhz Then
             Throw New ArgumentException(
