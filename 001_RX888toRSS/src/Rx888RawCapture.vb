@@ -115,7 +115,7 @@ Friend Module Rx888RawCapture
             SendCommand(device, TunerInitialize, R828ReferenceFrequency)
             ' Attenuation steps are halved and capped at 28. For example, 40 becomes 20, and 63
             ' becomes 31, which is capped to 28.
-            SendArgument(device, R82xxAttenuation, CType(Math.Min(28, CInt(Rx888OperatingSettings.AttenuationSteps \ 2)), UInt16))
+            SendArgument(device, R82xxAttenuation, CType(Math.Min(28, Rx888OperatingSettings.AttenuationSteps \ 2), UInt16))
             SendArgument(device, R82xxVga, CType(Math.Min(15, CInt(Rx888OperatingSettings.VgaSetting)), UInt16))
             ' This is the midpoint of the band in Hz. For example, 100 and 120 MHz give 220 ×
             ' 500,000 = 110,000,000. A negative sum makes CULng throw OverflowException.
@@ -258,7 +258,7 @@ Friend Module Rx888RawCapture
             SyncLock device
                 If disposed Then Throw New ObjectDisposedException("StreamSession")
                 If Rx888OperatingSettings.InputMode = Rx888OperatingSettings.ReceiverInputMode.Tuner Then
-                    SendArgument(device, R82xxAttenuation, CType(Math.Min(28, CInt(Rx888OperatingSettings.AttenuationSteps \ 2)), UInt16))
+                    SendArgument(device, R82xxAttenuation, CType(Math.Min(28, Rx888OperatingSettings.AttenuationSteps \ 2), UInt16))
                 Else
                     SendArgument(device, Dat31Attenuation, Rx888OperatingSettings.AttenuationSteps)
                 End If
