@@ -14,7 +14,7 @@ Friend Module Rx888FirmwareLoader
             Throw New IO.FileNotFoundException("RX888 firmware image was not found.", firmwarePath)
         End If
 
-        Using deviceList As New USBDeviceList(CByte(1))
+        Using deviceList As New USBDeviceList(CyConst.DEVICES_CYUSB)
             For index = 0 To deviceList.Count - 1
                 Dim device = TryCast(deviceList(index), CyFX3Device)
 
