@@ -25,10 +25,10 @@ Partial Friend Module Rx888PipelineTest
         Friend Property LatestSpectrum As SingleFft.SpectrumResult
 
         Public Overrides Function ToString() As String
-            Dim normalBuffers = ReceivedBuffers * BufferSize
+            Dim receivedBytes = ReceivedBuffers * BufferSize
             ' Bytes divided by 2 gives samples. For example, 1000 buffers in 1.024 s is 64 MS/s. A
             ' zero AcquisitionSeconds yields infinity or NaN.
-            Dim megasamplesPerSecond = normalBuffers / 2.0 / AcquisitionSeconds / 1000000.0
+            Dim megasamplesPerSecond = receivedBytes / 2.0 / AcquisitionSeconds / 1000000.0
 
             Return $"Acquisition: {AcquisitionSeconds:F3} s at {megasamplesPerSecond:F3} MS/s{Environment.NewLine}" &
                    $"USB buffers received: {ReceivedBuffers:N0}; failures: {UsbFailures:N0}{Environment.NewLine}" &
