@@ -116,10 +116,10 @@ Public Class Form1
                 ' Tuner input allows 0 to 28 dB in 1 dB steps; direct input allows 0 to 31.5 dB in
                 ' 0.5 dB steps. ControlSettingsResponse reports the same limits and must stay in
                 ' step with them.
-                Dim inputTunerAttenuation = Rx888OperatingSettings.InputMode =
+                Dim tunerMode = Rx888OperatingSettings.InputMode =
                     Rx888OperatingSettings.ReceiverInputMode.Tuner
-                Dim maximumAttenuation = If(inputTunerAttenuation, 28.0, 31.5)
-                Dim attenuationStep = If(inputTunerAttenuation, 1.0, 0.5)
+                Dim maximumAttenuation = If(tunerMode, 28.0, 31.5)
+                Dim attenuationStep = If(tunerMode, 1.0, 0.5)
                 ' The value is snapped to the step, then clamped. For example, 12.3 in direct mode
                 ' gives Round(24.6) = 25, so 12.5 dB. Math.Round rounds halves to even, so 12.25
                 ' gives 24, which is 12.0 dB.
@@ -182,10 +182,10 @@ Public Class Form1
     Private Function ControlSettingsResponse(requestId As String) As String
 
         Dim culture = Globalization.CultureInfo.InvariantCulture
-        Dim inputTunerAttenuation = Rx888OperatingSettings.InputMode =
+        Dim tunerMode = Rx888OperatingSettings.InputMode =
             Rx888OperatingSettings.ReceiverInputMode.Tuner
-        Dim maximumAttenuation = If(inputTunerAttenuation, 28.0, 31.5)
-        Dim attenuationStep = If(inputTunerAttenuation, 1.0, 0.5)
+        Dim maximumAttenuation = If(tunerMode, 28.0, 31.5)
+        Dim attenuationStep = If(tunerMode, 1.0, 0.5)
         ' OFFSET_MIN/MAX are read from the control, which UpdateOutputOffsetRange keeps at
         ' ±MaximumOutputOffset for the current bit depth.
         Return requestId & "|OK|ATTEN=" & nudAttenuation.Value.ToString(culture) &
