@@ -86,14 +86,14 @@ Friend NotInheritable Class RssTestServer
                     Dim endBin As Double = (outputIndex + 1) * CDbl(plan.InputBinCount) / plan.OutputChannelCount
                     Dim firstSourceBin As Integer = CInt(Math.Floor(startBin))
                     Dim lastSourceBin As Integer = CInt(Math.Ceiling(endBin)) - 1
-                    Dim weight As Double = 0.0
+                    Dim weightedPower As Double = 0.0
                     For sourceBin As Integer = firstSourceBin To lastSourceBin
                         Dim overlap As Double = Math.Min(endBin, sourceBin + 1.0) - Math.Max(startBin, sourceBin)
                         ' Power is averaged in linear units, not in dB, so the mean is a true
                         ' power mean.
-                        If overlap > 0.0 Then weight += overlap * 10.0 ^ (spectrum.PowerDb(plan.FirstBin + sourceBin) / 10.0)
+                        If overlap > 0.0 Then weightedPower += overlap * 10.0 ^ (spectrum.PowerDb(plan.FirstBin + sourceBin) / 10.0)
                     Next
-                    sum(channel) += weight / (endBin - startBin)
+                    sum(channel) += weightedPower / (endBin - startBin)
                 Next
 
                 spectrumCount += 1
