@@ -175,8 +175,7 @@ Friend NotInheritable Class SkyPipeServer
 		End If
 		' Only the first four characters are matched, case-insensitively; any trailing text is
 		' ignored.
-		Dim cmd = command.Substring(0, 4).ToUpperInvariant()
-		Select Case cmd
+		Select Case command.Substring(0, 4).ToUpperInvariant()
 			Case "INIT"
 				RaiseEvent StatusChanged("SkyPipe INIT received.")
 			Case "POLL"
