@@ -11,7 +11,7 @@ Friend Class RtlBridgeService
     Public Event ClientCountChanged(count As Integer)
     Public Event OutputPeriodChanged(periodSeconds As Double)
 
-    Private s As BridgeSettings
+    Private bridgeSettings As BridgeSettings
     Private processor As SpectrumProcessor
     Private rtl As TcpClient
     Private listener As TcpListener
@@ -21,35 +21,35 @@ Friend Class RtlBridgeService
     Private ReadOnly outputIntervals As New Queue(Of Double)
     Private lastOutputTimestamp As Long
     Public Sub New(settings As BridgeSettings)
-        s = settings
-        processor = New SpectrumProcessor(s)
+        bridgeSettings = settings
+        processor = New SpectrumProcessor(bridgeSettings)
     End Sub
     Public Sub ApplyReceiverSettings(settings As BridgeSettings)
-        Dim fftChanged = s.FftSize <> settings.FftSize
-        Dim frequencyReceiverChanged = s.CenterFrequencyHz <> settings.CenterFrequencyHz OrElse s.OffsetHz <> settings.OffsetHz OrElse s.SampleRate <> settings.SampleRate OrElse
-                                       s.GainTenthsDb <> settings.GainTenthsDb OrElse s.TunerAgc <> settings.TunerAgc OrElse s.RtlAgc <> settings.RtlAgc
-        s.CenterFrequencyHz = settings.CenterFrequencyHz
-        s.OffsetHz = settings.OffsetHz
-        s.SampleRate = settings.SampleRate
-        s.GainTenthsDb = settings.GainTenthsDb
-        s.TunerAgc = settings.TunerAgc
-        s.RtlAgc = settings.RtlAgc
+        Dim fftChanged = bridgeSettings.FftSize <> settings.FftSize
+        Dim frequencyReceiverChanged = bridgeSettings.CenterFrequencyHz <> settings.CenterFrequencyHz OrElse bridgeSettings.OffsetHz <> settings.OffsetHz OrElse bridgeSettings.SampleRate <> settings.SampleRate OrElse
+                                       bridgeSettings.GainTenthsDb <> settings.GainTenthsDb OrElse bridgeSettings.TunerAgc <> settings.TunerAgc OrElse bridgeSettings.RtlAgc <> settings.RtlAgc
+        bridgeSettings.CenterFrequencyHz = settings.CenterFrequencyHz
+        bridgeSettings.OffsetHz = settings.OffsetHz
+        bridgeSettings.SampleRate = settings.SampleRate
+        bridgeSettings.GainTenthsDb = settings.GainTenthsDb
+        bridgeSettings.TunerAgc = settings.TunerAgc
+        bridgeSettings.RtlAgc = settings.RtlAgc
         ' A new FFT size rebuilds the processor and drops all listeners, because their preamble
-        ' announced the old channel count. The processing fields are copied into s only on this
+        ' announced the old channel count. The processing fields are copied into bridgeSettings only on this
         ' path.
         If fftChanged Then
-            ' The running processor reads s.FftSize, so the swap waits for its current chunk.
-            SyncLock s
-                s.FftSize = settings.FftSize
-                s.Averages = settings.Averages
-                s.RemoveSpikes = settings.RemoveSpikes
-                s.DcBlocker = settings.DcBlocker
-                s.SpikeMultiple = settings.SpikeMultiple
-                s.DataScale = settings.DataScale
-                processor = New SpectrumProcessor(s)
+            ' The running processor reads bridgeSettings.FftSize, so the swap waits for its current chunk.
+            SyncLock bridgeSettings
+                bridgeSettings.FftSize = settings.FftSize
+                bridgeSettings.Averages = settings.Averages
+                bridgeSettings.RemoveSpikes = settings.RemoveSpikes
+                bridgeSettings.DcBlocker = settings.DcBlocker
+                bridgeSettings.SpikeMultiple = settings.SpikeMultiple
+                bridgeSettings.DataScale = settings.DataScale
+                processor = New SpectrumProcessor(bridgeSettings)
             End SyncLock
             DisconnectRssClients()
-            RaiseEvent StatusChanged($"FFT changed to {s.FftSize} channels; RSS clients must reconnect for the new channel count.")
+            RaiseEvent StatusChanged($"FFT changed to {bridgeSettings.FftSize} channels; RSS clients must reconnect for the new channel count.")
         Else
             processor.UpdateProcessing(settings)
         End If
@@ -104,13 +104,13 @@ Friend Class RtlBridgeService
         rtl = New TcpClient With {.NoDelay = True}
         cancel = New CancellationTokenSource()
         Try
-            Await rtl.ConnectAsync(s.RtlHost, s.RtlPort)
+            Await rtl.ConnectAsync(bridgeSettings.RtlHost, bridgeSettings.RtlPort)
             tasks.Add(SendReceiverCommands())
             tasks.Add(ReceiveLoop(cancel.Token))
-            listener = New TcpListener(IPAddress.Any, s.RssPort)
+            listener = New TcpListener(IPAddress.Any, bridgeSettings.RssPort)
             listener.Start()
             tasks.Add(AcceptLoop(cancel.Token))
-            RaiseEvent StatusChanged($"Connected to RTL-TCP at {s.RtlHost}:{s.RtlPort}; RSS output is listening on port {s.RssPort}.")
+            RaiseEvent StatusChanged($"Connected to RTL-TCP at {bridgeSettings.RtlHost}:{bridgeSettings.RtlPort}; RSS output is listening on port {bridgeSettings.RssPort}.")
         Catch ex As SocketException
             RaiseEvent StatusChanged("Connection failed: " + ex.Message)
             Throw
@@ -119,15 +119,15 @@ Friend Class RtlBridgeService
 
     Private Async Function SendReceiverCommands() As Task
         Dim receiverStream As NetworkStream = rtl.GetStream()
-        Await Command(receiverStream, &H2, s.SampleRate)
+        Await Command(receiverStream, &H2, bridgeSettings.SampleRate)
         Await Command(receiverStream, &HA, 1)
-        Await Command(receiverStream, &H1, s.CenterFrequencyHz)
+        Await Command(receiverStream, &H1, bridgeSettings.CenterFrequencyHz)
         ' The flag is inverted on the wire: TunerAgc True sends 0 and False sends 1.
-        Await Command(receiverStream, &H3, If(s.TunerAgc, 0, 1))
+        Await Command(receiverStream, &H3, If(bridgeSettings.TunerAgc, 0, 1))
         ' Negative gain is clamped to 0 because converting a negative Integer to UInt32 throws
         ' OverflowException.
-        Await Command(receiverStream, &H4, Math.Max(0, s.GainTenthsDb))
-        Await Command(receiverStream, &H8, If(s.RtlAgc, 1, 0))
+        Await Command(receiverStream, &H4, Math.Max(0, bridgeSettings.GainTenthsDb))
+        Await Command(receiverStream, &H8, If(bridgeSettings.RtlAgc, 1, 0))
     End Function
 
 
@@ -155,7 +155,7 @@ Friend Class RtlBridgeService
                 ' One read can produce zero or more frames. Each frame is broadcast before the
                 ' next read, so slow listeners delay reception.
                 Dim lines As List(Of UShort())
-                SyncLock s
+                SyncLock bridgeSettings
                     lines = processor.AddSamples(buf, count)
                 End SyncLock
                 For Each item In lines
@@ -197,7 +197,7 @@ Friend Class RtlBridgeService
 
     Private Async Function SendPreamble(stream As NetworkStream, token As CancellationToken) As Task
         ' For example, "F 100000000|S 2048000|O 0|C 1024|".
-        Dim text = $"F {s.CenterFrequencyHz}|S {s.SampleRate}|O {s.OffsetHz}|C {s.FftSize}|"
+        Dim text = $"F {bridgeSettings.CenterFrequencyHz}|S {bridgeSettings.SampleRate}|O {bridgeSettings.OffsetHz}|C {bridgeSettings.FftSize}|"
         Dim bytes = Encoding.ASCII.GetBytes(text)
         Await stream.WriteAsync(bytes, 0, bytes.Length, token)
     End Function
@@ -205,7 +205,7 @@ Friend Class RtlBridgeService
     Private Async Function Broadcast(values As UShort(), token As CancellationToken) As Task
         ' A line finished before an FFT change would reach clients whose preamble announced the
         ' new count.
-        If values.Length <> s.FftSize Then Return
+        If values.Length <> bridgeSettings.FftSize Then Return
         ' The upper bound is values.Length * 2 + 1, so the payload has two bytes per value plus
         ' two terminator bytes. For example, 1024 values give 2050 bytes.
         Dim payload(values.Length * 2 + 1) As Byte

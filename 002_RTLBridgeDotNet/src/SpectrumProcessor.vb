@@ -20,7 +20,7 @@ Friend Class SpectrumProcessor
     ''' at least 1.
     ''' </summary>
     Private previousMean As Double = 1
-    Private ReadOnly s As BridgeSettings
+    Private ReadOnly bridgeSettings As BridgeSettings
 
     ''' <summary>Cached processing parameters (changed from UI thread).</summary>
     Private averages As Integer
@@ -30,8 +30,8 @@ Friend Class SpectrumProcessor
     Private dataScale As Double
 
     Public Sub New(settings As BridgeSettings)
-        s = settings
-        ReDim accumulation(0 To s.FftSize - 1)
+        bridgeSettings = settings
+        ReDim accumulation(0 To bridgeSettings.FftSize - 1)
         averages = settings.Averages
         removeSpikes = settings.RemoveSpikes
         dcBlocker = settings.DcBlocker
@@ -66,13 +66,13 @@ Friend Class SpectrumProcessor
 
     Public ReadOnly Property LowFrequencyHz As Double
         Get
-            Return s.CenterFrequencyHz - s.SampleRate / 2.0
+            Return bridgeSettings.CenterFrequencyHz - bridgeSettings.SampleRate / 2.0
         End Get
     End Property
 
     Public ReadOnly Property HighFrequencyHz As Double
         Get
-            Return s.CenterFrequencyHz + s.SampleRate / 2.0
+            Return bridgeSettings.CenterFrequencyHz + bridgeSettings.SampleRate / 2.0
         End Get
     End Property
 
@@ -96,22 +96,22 @@ Friend Class SpectrumProcessor
             Next
 
             Dim spectra As New List(Of UShort())
-            Dim chunkBytes As Integer = s.FftSize * 2  ' I/Q pairs
+            Dim chunkBytes As Integer = bridgeSettings.FftSize * 2  ' I/Q pairs
 
             While pending.Count >= chunkBytes
                 ' Note: the following instructions are reproducing the
                 ' DSP operation (DC blocker, Hann windowing) for each
                 ' chunk
-                Dim raw(0 To s.FftSize - 1) As Complex
-                Dim filteredI(0 To s.FftSize - 1) As Double
-                Dim filteredQ(0 To s.FftSize - 1) As Double
+                Dim raw(0 To bridgeSettings.FftSize - 1) As Complex
+                Dim filteredI(0 To bridgeSettings.FftSize - 1) As Double
+                Dim filteredQ(0 To bridgeSettings.FftSize - 1) As Double
                 ' One-pole high-pass with its corner near 100 Hz. With SampleRate 2,048,000,
                 ' alpha is about 0.99969.
-                Dim alpha As Double = Math.Exp(-2.0 * Math.PI * 100.0 / s.SampleRate)  ' DC blocker coefficient
+                Dim alpha As Double = Math.Exp(-2.0 * Math.PI * 100.0 / bridgeSettings.SampleRate)  ' DC blocker coefficient
                 Dim meanI As Double = 0.0
                 Dim meanQ As Double = 0.0
                 Dim meanWeight As Double = 0.0
-                For n = 0 To s.FftSize - 1
+                For n = 0 To bridgeSettings.FftSize - 1
                     ' Centres unsigned bytes on zero: 0 becomes -127.5 and 255 becomes +127.5.
                     Dim i As Double = pending(n * 2) - 127.5
                     Dim q As Double = pending(n * 2 + 1) - 127.5
@@ -137,7 +137,7 @@ Friend Class SpectrumProcessor
                     filteredI(n) = outputI
                     filteredQ(n) = outputQ
                     ' Symmetric Hann window, zero at both ends of the chunk.
-                    Dim window As Double = 0.5 - 0.5 * Math.Cos(2.0 * Math.PI * n / (s.FftSize - 1))
+                    Dim window As Double = 0.5 - 0.5 * Math.Cos(2.0 * Math.PI * n / (bridgeSettings.FftSize - 1))
                     meanI += outputI * window
                     meanQ += outputQ * window
                     meanWeight += window
@@ -146,8 +146,8 @@ Friend Class SpectrumProcessor
                 ' 0 comes out zero.
                 meanI /= meanWeight
                 meanQ /= meanWeight
-                For n = 0 To s.FftSize - 1
-                    Dim window As Double = 0.5 - 0.5 * Math.Cos(2.0 * Math.PI * n / (s.FftSize - 1))
+                For n = 0 To bridgeSettings.FftSize - 1
+                    Dim window As Double = 0.5 - 0.5 * Math.Cos(2.0 * Math.PI * n / (bridgeSettings.FftSize - 1))
                     raw(n) = New Complex((filteredI(n) - meanI) * window, (filteredQ(n) - meanQ) * window)
                 Next
 
@@ -158,10 +158,10 @@ Friend Class SpectrumProcessor
                 ManagedFft.Transform(raw)
 
                 ' DC-centre the spectrum
-                For n = 0 To s.FftSize - 1
+                For n = 0 To bridgeSettings.FftSize - 1
                     ' Swaps halves so DC sits at FftSize \ 2. With 1024 bins, bin 0 goes to
                     ' 512, bin 512 to 0 and bin 1023 to 511.
-                    accumulation((n + s.FftSize \ 2) Mod s.FftSize) += raw(n).Magnitude
+                    accumulation((n + bridgeSettings.FftSize \ 2) Mod bridgeSettings.FftSize) += raw(n).Magnitude
                 Next
 
                 ' Lines are emitted inside the loop, so one call may return several lines or
@@ -185,15 +185,15 @@ Friend Class SpectrumProcessor
     Private previousFilteredQ As Double
 
     Private Function FinishSpectrum() As UShort()
-        Dim line As UShort() = New UShort(0 To s.FftSize - 1) {}
+        Dim line As UShort() = New UShort(0 To bridgeSettings.FftSize - 1) {}
         Dim mean As Double = accumulation.Average / sweepCount * dataScale
-        Dim center As Integer = s.FftSize \ 2
+        Dim center As Integer = bridgeSettings.FftSize \ 2
         ' Half-width is the larger of 4 bins or 1% of FftSize, rounded up. With 1024 bins,
         ' ceil(10.24) = 11, so bins 501..523 are replaced.
-        Dim held As Integer = Math.Max(4, CInt(Math.Ceiling(s.FftSize * 0.01)))
+        Dim held As Integer = Math.Max(4, CInt(Math.Ceiling(bridgeSettings.FftSize * 0.01)))
         ' Clamped so the neighbours edge-1 and edge+1 stay inside the array.
         Dim leftEdge As Integer = Math.Max(1, center - held)
-        Dim rightEdge As Integer = Math.Min(s.FftSize - 2, center + held)
+        Dim rightEdge As Integer = Math.Min(bridgeSettings.FftSize - 2, center + held)
         ' Read before the loop, which zeroes accumulation as it goes.
         Dim leftValue As Double = accumulation(leftEdge - 1) / sweepCount * dataScale
         Dim rightValue As Double = accumulation(rightEdge + 1) / sweepCount * dataScale
