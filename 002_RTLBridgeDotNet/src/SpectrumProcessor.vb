@@ -190,10 +190,10 @@ Friend Class SpectrumProcessor
         Dim center As Integer = bridgeSettings.FftSize \ 2
         ' Half-width is the larger of 4 bins or 1% of FftSize, rounded up. With 1024 bins,
         ' ceil(10.24) = 11, so bins 501..523 are replaced.
-        Dim held As Integer = Math.Max(4, CInt(Math.Ceiling(bridgeSettings.FftSize * 0.01)))
+        Dim halfWidth As Integer = Math.Max(4, CInt(Math.Ceiling(bridgeSettings.FftSize * 0.01)))
         ' Clamped so the neighbours edge-1 and edge+1 stay inside the array.
-        Dim leftEdge As Integer = Math.Max(1, center - held)
-        Dim rightEdge As Integer = Math.Min(bridgeSettings.FftSize - 2, center + held)
+        Dim leftEdge As Integer = Math.Max(1, center - halfWidth)
+        Dim rightEdge As Integer = Math.Min(bridgeSettings.FftSize - 2, center + halfWidth)
         ' Read before the loop, which zeroes accumulation as it goes.
         Dim leftValue As Double = accumulation(leftEdge - 1) / sweepCount * dataScale
         Dim rightValue As Double = accumulation(rightEdge + 1) / sweepCount * dataScale
