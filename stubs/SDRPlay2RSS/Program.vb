@@ -1,5 +1,5 @@
 ' Stand-in for the SDRPlay2RSS host program (an SDRplay receiver serving an RSS stream), written
-' from SpectrographDotNet's callers: Form1.15 starts it as "SDRPlay2RSS.exe -run <config>",
+' from SpectrographDotNet's callers: Form1.ReceiverStartup.vb starts it as "SDRPlay2RSS.exe -run <config>",
 ' RssTcpClient reads its stream and SdrPlayControlForm and the automatic tuning send it RSSCTL
 ' commands. It serves one client at a time on 127.0.0.1:<Port>: the 6-field preamble
 ' "F <center>|S <span>|O 0|C <channels>|R 1|A <maximum>|", then sweeps of big-endian readings,

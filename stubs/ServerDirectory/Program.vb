@@ -1,6 +1,6 @@
 ' Stand-in for the server directory web service at SpectrographDotNet's ServerDirectoryUrl. An
 ' HttpListener on 127.0.0.1 answers any path. With ?action=login|refresh|logout&port=&calling_ip=
-' (login also &name=&desc=) it keeps the list of servers that logged in, as Form1.17.vb
+' (login also &name=&desc=) it keeps the list of servers that logged in, as Form1.ServerPublication.vb
 ' PublishServerAsync and UnpublishServer send them: replies hold "registered successfully",
 ' "refreshed successfully" or "not registered", the words that code looks for. Without an action it
 ' returns that list as RemoteServerDirectory.ParsePublishedResponse reads it: "iGETSERVERLIST ="

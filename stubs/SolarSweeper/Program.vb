@@ -1,5 +1,5 @@
 ' Stand-in for SolarSweeper.exe, the RTL-dongle wide-spectrum sweeper that SpectrographDotNet's
-' "RTL Wide Spectrum" receiver starts (Form1.5.vb PrepareAndStartRtlWideSpectrum, from <its folder>/RTLW/
+' "RTL Wide Spectrum" receiver starts (Form1.ScopeAndExternalReceivers.vb PrepareAndStartRtlWideSpectrum, from <its folder>/RTLW/
 ' or RtlWideSpectrumPath). There is no dongle here: it reads the SolarSweeper.ini written beside it,
 ' makes the band's 8-bit I/Q samples (receiver noise, a steady carrier and a downward drifting burst
 ' every 30 s), turns them into a spectrum of the configured channel count and serves it as the
