@@ -1,5 +1,4 @@
 Imports System.IO.Ports
-Imports SpectrographControls
 
 Partial Public Class Form1
     Inherits Form

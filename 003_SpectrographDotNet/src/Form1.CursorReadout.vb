@@ -1,7 +1,6 @@
 Imports System.ComponentModel
 Imports System.Globalization
 Imports System.IO
-Imports SpectrographControls
 Partial Public Class Form1
     Inherits Form
 

@@ -4,7 +4,6 @@ Imports System.Globalization
 Imports System.Net.Sockets
 Imports System.Runtime.InteropServices
 Imports System.Text.Json
-Imports SpectrographDotNet.SpectrographControls.Punch.Components
 
 Partial Public Class Form1
     Inherits Form

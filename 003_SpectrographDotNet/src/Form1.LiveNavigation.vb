@@ -2,7 +2,6 @@ Imports System.Globalization
 Imports System.Net.Sockets
 Imports System.Runtime.InteropServices
 Imports System.Text.Json
-Imports SpectrographControls
 Imports System.IO.Ports
 Imports System.Net.NetworkInformation
 

@@ -1,7 +1,6 @@
 Imports System.ComponentModel
 Imports System.Globalization
 Imports System.IO
-Imports SpectrographControls
 
 #Disable Warning CA1416 ' Windows-specific APIs.
 

@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Collections.Concurrent
 Imports System.Net.Http
-Imports SpectrographControls
 Imports System.Net.Sockets
 Partial Public Class Form1
     Inherits Form

@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.IO.Ports
 Imports System.Threading
-Imports SpectrographControls
 
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form

@@ -4,8 +4,6 @@ Imports System.Drawing.Imaging
 Imports System.Runtime.InteropServices
 Imports System.ComponentModel
 Imports System.IO
-Imports SpectrographControls
-Imports SpectrographDotNet.CaldaTraPipe
 
 Partial Public Class Form1
     Inherits Form

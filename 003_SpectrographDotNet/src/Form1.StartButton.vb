@@ -1,7 +1,6 @@
 Imports System.IO.Ports
 Imports System.Globalization
 Imports System.Net.NetworkInformation
-Imports SpectrographControls
 
 Partial Public Class Form1
     Inherits Form

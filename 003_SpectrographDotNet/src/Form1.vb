@@ -1,5 +1,3 @@
-Imports SpectrographControls
-
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class Form1
     Inherits Form
