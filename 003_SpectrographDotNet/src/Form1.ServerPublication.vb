@@ -1,4 +1,3 @@
-#Region "Imports"
 Imports System.Net.Http
 Imports System.IO
 
@@ -10,7 +9,6 @@ Imports System.Threading
 Imports System.Threading.Channels
 Imports System.IO.Ports
 Imports Microsoft.Win32.SafeHandles
-#End Region
 
 Partial Public Class Form1
     Inherits Form
