@@ -2,8 +2,6 @@ Imports System.ComponentModel
 Imports System.Globalization
 Imports System.IO
 
-#Disable Warning CA1416 ' Windows-specific APIs.
-
 Partial Public Class Form1
     Inherits Form
 
@@ -604,4 +602,3 @@ Partial Public Class Form1
     End Sub
 
 End Class
-#Enable Warning CA1416

@@ -5,8 +5,6 @@ Imports System.Threading
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-#Disable Warning IDE0051 ' Remove unused private member
-#Disable Warning IDE0060 ' Remove unused parameter
     Private Async Sub ShowRemoteServerDirectory()
 
         Try
@@ -44,14 +42,11 @@ Partial Public Class Form1
         End Try
 
     End Sub
-#Enable Warning IDE0060 ' Remove unused parameter
-#Enable Warning IDE0051 ' Remove unused private member
 
     Private Async Sub DisconnectRemoteClient()
         Await remoteClient.DisconnectAsync()
     End Sub
 
-#Disable Warning IDE0060 ' Remove unused parameter
     Private Async Sub ClientDisconnectClicked(sender As Object, e As EventArgs)
         ' Disabled before awaiting so repeated clicks cannot start a second disconnect while one
         ' is pending.
@@ -59,10 +54,7 @@ Partial Public Class Form1
         clientDisconnectButton.Text = "Disconnecting…"
         Await remoteClient.DisconnectAsync()
     End Sub
-#Enable Warning IDE0060 ' Remove unused parameter
 
-#Disable Warning IDE0051 ' Remove unused private member
-#Disable Warning IDE0060 ' Remove unused parameter
     Private Async Sub SaveSelectedSps(ByVal sender As Object, ByVal e As EventArgs)
 
         If currentFile Is Nothing Then
@@ -176,7 +168,5 @@ Partial Public Class Form1
         End Using
 
     End Sub
-#Enable Warning IDE0060 ' Remove unused parameter
-#Enable Warning IDE0051 ' Remove unused private member
 
 End Class
