@@ -36,8 +36,8 @@ Partial Public Class Form1
                     ' Invariant culture, so the file must use '.' as the decimal separator
                     ' whatever the machine's locale.
                     If Single.TryParse(tokens(2).Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, value) Then first(channel - 1) = value
-                    Dim value2 As Single
-                    If tokens.Length >= 4 AndAlso Single.TryParse(tokens(3).Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, value2) Then second(channel - 1) = value2
+                    Dim secondValue As Single
+                    If tokens.Length >= 4 AndAlso Single.TryParse(tokens(3).Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, secondValue) Then second(channel - 1) = secondValue
                 End If
             Next
             ' Corrections are replaced only after the whole file has been read, so a read error
@@ -96,14 +96,14 @@ Partial Public Class Form1
         Dim sweepCount = Math.Max(1L, renderDataSweepCount)
         ' The column is the sweep's fraction of the rendered window scaled to the bitmap width.
         ' For example, first sweep 1000, 500 sweeps, width 250 and x 1100 give column 50.
-        Dim sour = CInt(Math.Floor((logicalX - renderDataFirstSweep) / sweepCount * renderData.Width))
-        sour = Math.Max(0, Math.Min(renderData.Width - 1, sour))
+        Dim column = CInt(Math.Floor((logicalX - renderDataFirstSweep) / sweepCount * renderData.Width))
+        column = Math.Max(0, Math.Min(renderData.Width - 1, column))
         ' Receiver 2 is used only when it is selected and present; otherwise receiver 1.
         Dim source = If(receiverChoice.SelectedIndex = 1 AndAlso renderData.Receiver2 IsNot Nothing,
                                renderData.Receiver2, renderData.Receiver1)
         ' Rows are stored top-down, so channel 0 (lowest frequency) is the last row. For example,
         ' Height 100, Width 200, channel 0 and column 5 give offset 19805.
-        Dim offset = (renderData.Height - 1 - channel) * renderData.Width + sour
+        Dim offset = (renderData.Height - 1 - channel) * renderData.Width + column
         raw = source(offset)
         If activeCalibration IsNot Nothing Then
             Dim computed = activeCalibration.Temperature(channel, raw)

@@ -247,9 +247,9 @@ Partial Public Class Form1
             currentRemoteMetadata = Nothing
             UpdateBannerTemplates(data.Header.StartTime, data.Notes, data.Header.Location,
                                   appOptions.Antenna, appOptions.Polarization1, appOptions.Polarization2)
-            Dim annotationFilePath = If(String.IsNullOrWhiteSpace(originalPath), filePath, originalPath)
-            LoadCompanionAnnotations(annotationFilePath)
-            LoadApplicableCalibration(annotationFilePath)
+            Dim sourcePath = If(String.IsNullOrWhiteSpace(originalPath), filePath, originalPath)
+            LoadCompanionAnnotations(sourcePath)
+            LoadApplicableCalibration(sourcePath)
             If scopeWindow IsNot Nothing AndAlso Not scopeWindow.IsDisposed Then
                 scopeWindow.ConfigureFilePlayback(liveRecorder Is Nothing, ScopeSamplePeriodMilliseconds())
             End If

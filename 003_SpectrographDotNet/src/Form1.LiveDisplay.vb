@@ -562,7 +562,7 @@ Partial Public Class Form1
     End Sub
 
     Private Function BuildLiveNormalization() As Boolean
-        Dim normals As UShort()()()
+        Dim history As UShort()()()
         Dim historyLength = Convert.ToInt32(normalizeSweepCountControl.Value)
         ' The history is copied under the lock and summed outside it, so incoming sweeps wait only
         ' for the copy.
@@ -570,28 +570,28 @@ Partial Public Class Form1
             If liveNormalizationHistory.Count = 0 Then Return False
             ' The latest historyLength sweeps are used. For example, with 1,000 held and 200
             ' requested, 800 are skipped.
-            normals = liveNormalizationHistory.Skip(Math.Max(0, liveNormalizationHistory.Count - historyLength)).ToArray()
+            history = liveNormalizationHistory.Skip(Math.Max(0, liveNormalizationHistory.Count - historyLength)).ToArray()
         End SyncLock
         ' The first index counts receivers, as in DisplayLiveSweep. Every sweep is assumed to have
         ' the same shape as the first.
-        Dim channels = normals(0).Length
-        Dim samples = normals(0)(0).Length
-        Dim totals(channels - 1)() As Double
-        For channel = 0 To channels - 1
-            ReDim totals(channel)(samples - 1)
+        Dim receivers = history(0).Length
+        Dim channels = history(0)(0).Length
+        Dim totals(receivers - 1)() As Double
+        For receiver = 0 To receivers - 1
+            ReDim totals(receiver)(channels - 1)
         Next
-        For Each sweep In normals
-            For channel = 0 To channels - 1
-                For index = 0 To samples - 1
-                    totals(channel)(samples - 1 - index) += sweep(channel)(index)
+        For Each sweep In history
+            For receiver = 0 To receivers - 1
+                For channel = 0 To channels - 1
+                    totals(receiver)(channels - 1 - channel) += sweep(receiver)(channel)
                 Next
             Next
         Next
         ' The values are per-channel averages, as Render subtracts them from each row, and only the
         ' first two receivers are used.
-        normalization1 = totals(0).Select(Function(value) CSng(value / normals.Length)).ToArray()
-        normalization2 = If(channels > 1, totals(1).Select(Function(value) CSng(value / normals.Length)).ToArray(), Nothing)
-        coordinates.Text = $"Normalization established from the latest {normals.Length:N0} live sweep(s)."
+        normalization1 = totals(0).Select(Function(value) CSng(value / history.Length)).ToArray()
+        normalization2 = If(receivers > 1, totals(1).Select(Function(value) CSng(value / history.Length)).ToArray(), Nothing)
+        coordinates.Text = $"Normalization established from the latest {history.Length:N0} live sweep(s)."
         Return True
     End Function
 

@@ -139,9 +139,9 @@ Partial Public Class Form1
             currentRenderFirstSweep = firstSweep
             currentRenderSweepCount = sweepCount
             renderDataFirstSweep = firstSweep : renderDataSweepCount = sweepCount
-            ' Channels are 1-based. A SelectedIndex of -1 falls back to channel 1.
-            Dim channel As Integer = Math.Max(1, receiverChoice.SelectedIndex + 1)
-            Using canvas As Bitmap = SpsFileReader.Render(renderData, channel, Convert.ToDouble(gains(channel - 1)), Convert.ToDouble(offsets(channel - 1)), file.AdcResolution, ActiveCorrection(), ActiveNormalization())
+            ' Receivers are 1-based. A SelectedIndex of -1 falls back to receiver 1.
+            Dim receiver As Integer = Math.Max(1, receiverChoice.SelectedIndex + 1)
+            Using canvas As Bitmap = SpsFileReader.Render(renderData, receiver, Convert.ToDouble(gains(receiver - 1)), Convert.ToDouble(offsets(receiver - 1)), file.AdcResolution, ActiveCorrection(), ActiveNormalization())
                 SetPausedLiveAnnotationContext(file)
                 display.SetCanvas(canvas, False)
             End Using

@@ -81,18 +81,18 @@ Partial Public Class Form1
         Dim count = last - first + 1
         Dim meanT = Enumerable.Range(first, count).Average(Function(i) temperatures(i))
         Dim meanA = Enumerable.Range(first, count).Average(Function(i) adc(i))
-        Dim crossProduct, countSquared, adcSquared As Double
+        Dim crossProduct, temperatureSquared, adcSquared As Double
         For i = first To last
             Dim deltaTemperature = temperatures(i) - meanT
             Dim deltaAdc = adc(i) - meanA
             crossProduct += deltaTemperature * deltaAdc
-            countSquared += deltaTemperature * deltaTemperature
+            temperatureSquared += deltaTemperature * deltaTemperature
             adcSquared += deltaAdc * deltaAdc
         Next
         ' A constant series has no correlation, so 0 is returned instead of dividing by zero.
-        If countSquared <= 0 OrElse adcSquared <= 0 Then Return 0
+        If temperatureSquared <= 0 OrElse adcSquared <= 0 Then Return 0
         ' Clamped to 0 to 1 to absorb floating-point rounding.
-        Return Math.Max(0, Math.Min(1, (crossProduct * crossProduct) / (countSquared * adcSquared)))
+        Return Math.Max(0, Math.Min(1, (crossProduct * crossProduct) / (temperatureSquared * adcSquared)))
     End Function
 
     Private Sub CalibratorSerialLineReceived(line As String)

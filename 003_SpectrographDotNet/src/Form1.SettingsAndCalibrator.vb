@@ -84,8 +84,8 @@ Partial Public Class Form1
         End If
         ' NumericUpDown.Value throws ArgumentOutOfRangeException outside Minimum..Maximum, so the
         ' stored count is clamped first.
-        Dim maxSweep As Decimal = Math.Max(normalizeSweepCountControl.Minimum, Math.Min(normalizeSweepCountControl.Maximum, CDec(appOptions.NormalizeSweepCount)))
-        If normalizeSweepCountControl.Value <> maxSweep Then normalizeSweepCountControl.Value = maxSweep
+        Dim referenceSweepCount As Decimal = Math.Max(normalizeSweepCountControl.Minimum, Math.Min(normalizeSweepCountControl.Maximum, CDec(appOptions.NormalizeSweepCount)))
+        If normalizeSweepCountControl.Value <> referenceSweepCount Then normalizeSweepCountControl.Value = referenceSweepCount
         configuredReceiverMenu.Text = "Receiver: " & appOptions.ReceiverName
         UpdateConfiguredReceiverMenu()
         UpdateNormalizeControlsVisibility()
