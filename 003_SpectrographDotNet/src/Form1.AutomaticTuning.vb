@@ -365,9 +365,9 @@ Partial Public Class Form1
                         ' corrections. Eight changes in total are allowed between compression
                         ' restarts.
                         autoGainCorrections += 1
-                        If autoGainCorrections > 8 Then
+                        If autoGainCorrections > AutoMaximumGainCorrections Then
                             Throw New InvalidOperationException(
-                                $"Lower slope did not converge after {8} gain corrections.")
+                                $"Lower slope did not converge after {AutoMaximumGainCorrections} gain corrections.")
                         End If
 
                         Add2Log(String.Format(
@@ -425,9 +425,9 @@ Partial Public Class Form1
                                   Math.Min(autoGainMaximum, newGain))
 
                         autoGainCorrections += 1
-                        If autoGainCorrections > 8 Then
+                        If autoGainCorrections > AutoMaximumGainCorrections Then
                             Throw New InvalidOperationException(
-                                $"Lower slope did not converge after {8} gain corrections.")
+                                $"Lower slope did not converge after {AutoMaximumGainCorrections} gain corrections.")
                         End If
 
                         ' The history stores the gain this reading was taken at, not newGain, so

@@ -4,7 +4,7 @@ Partial Public Class Form1
     Private Sub BuildInterface()
         Text = "CaldaTra Spectrograph (.NET) — BETA"
         MinimumSize = New Size(650, 360)
-        Size = New Size(1200, 760)
+        Size = originalWindowSize
 
         Dim mainMenu As New MenuStrip()
         Dim fileMenu As New ToolStripMenuItem("&File")
