@@ -103,23 +103,23 @@ Partial Public Class Form1
             ' 1 means the upper range is linear with the lower. Values below 1 show compression.
             Dim compression = If(lowerSlope > 0, Math.Min(compressionCheckSlope, upperSlope) / lowerSlope, 0)
 
-            Dim refDeadNoiseAdc = maximumAdc * 0.05
+            Dim coldTargetAdc = maximumAdc * 0.05
             Dim hotAnchorAdc = maximumAdc * 0.98
             ' Example: temperatures 100/500/2100 and full scale 1000 give a fraction of 0.2, so
             ' the predicted middle is 50 + 0.2 × 930 = 236.
             Dim middleFraction = (noiseTemperatures(middlePointIndex) - noiseTemperatures(lowPointIndex)) / Math.Max(1, noiseTemperatures(highPointIndex) - noiseTemperatures(lowPointIndex))
-            Dim predictedMiddleAdc = refDeadNoiseAdc + middleFraction * (hotAnchorAdc - refDeadNoiseAdc)
-            Dim desiredLowerSlope = (predictedMiddleAdc - refDeadNoiseAdc) / Math.Max(1, noiseTemperatures(middlePointIndex) - noiseTemperatures(lowPointIndex))
+            Dim predictedMiddleAdc = coldTargetAdc + middleFraction * (hotAnchorAdc - coldTargetAdc)
+            Dim desiredLowerSlope = (predictedMiddleAdc - coldTargetAdc) / Math.Max(1, noiseTemperatures(middlePointIndex) - noiseTemperatures(lowPointIndex))
             Dim compressionFractionOfSpan = (noiseTemperatures(compressionCheckPointIndex) - noiseTemperatures(lowPointIndex)) / Math.Max(1, noiseTemperatures(highPointIndex) - noiseTemperatures(lowPointIndex))
-            Dim desiredCompressionCheckAdc = refDeadNoiseAdc + compressionFractionOfSpan * (hotAnchorAdc - refDeadNoiseAdc)
+            Dim desiredCompressionCheckAdc = coldTargetAdc + compressionFractionOfSpan * (hotAnchorAdc - coldTargetAdc)
             Dim score =
-                4.0 * Math.Abs(coldAdc - refDeadNoiseAdc) / maximumAdc +
+                4.0 * Math.Abs(coldAdc - coldTargetAdc) / maximumAdc +
                 0.5 * Math.Abs(middleAdc - predictedMiddleAdc) / maximumAdc +
                 0.75 * Math.Abs(compressionCheckAdc - desiredCompressionCheckAdc) / maximumAdc +
                 1.5 * Math.Abs(hotAdc - hotAnchorAdc) / maximumAdc +
                 0.25 * Math.Max(0, 0.75 - compression) +
                 0.25 * Math.Max(0, hotAdc / maximumAdc - 0.98)
-            Dim coldError = Math.Abs(coldAdc - refDeadNoiseAdc) / maximumAdc
+            Dim coldError = Math.Abs(coldAdc - coldTargetAdc) / maximumAdc
             Dim middleError = Math.Abs(middleAdc - predictedMiddleAdc) / maximumAdc
             ' The error is relative to the target slope and is capped at 10 in the score.
             Dim slopeRatioError = Math.Abs(lowerSlope - desiredLowerSlope) / Math.Max(Double.Epsilon, desiredLowerSlope)
@@ -192,7 +192,7 @@ Partial Public Class Form1
                 ' The offset moves the cold reading onto the 5% target under the new gain. For
                 ' example, with full scale 1000, gain 2→4 and cold 100: offset + 50/4000 −
                 ' 100/2000 = offset − 0.0375.
-                Dim newOffset = autoOffset + refDeadNoiseAdc / (maximumAdc * newGain) - coldAdc / (maximumAdc * autoGain)
+                Dim newOffset = autoOffset + coldTargetAdc / (maximumAdc * newGain) - coldAdc / (maximumAdc * autoGain)
                 autoGain = newGain
                 autoOffset = Math.Max(-100000.0, Math.Min(100000.0, newOffset))
             Else

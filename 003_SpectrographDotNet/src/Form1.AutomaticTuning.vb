@@ -17,8 +17,8 @@ Partial Public Class Form1
         Try
             ' The 1% target for step 1 and the 98% target for the top step. For 32767 they are
             ' 327.67 and 32111.66 counts.
-            Dim zeroToleranceAdc = maximumAdc * 0.01R
-            Dim originTargetTolerance = maximumAdc * 0.98R
+            Dim originTargetAdc = maximumAdc * 0.01R
+            Dim topTargetAdc = maximumAdc * 0.98R
             Dim zeroPeakOrigin = adcReadings(1)
 
             TraceAutomaticCalibrationMeasurement(
@@ -31,7 +31,7 @@ Partial Public Class Form1
                 Case AutomaticTuneStage.OffsetCheck
                     ' This error is only logged. Acceptance uses the wider 0.5%–2% band below.
                     Dim offsetRelativeError =
-                        Math.Abs(zeroPeakOrigin - zeroToleranceAdc) / maximumAdc
+                        Math.Abs(zeroPeakOrigin - originTargetAdc) / maximumAdc
                     Add2Log(String.Format(
                         "Automatic offset check: point 1 = {0:0.0} ADC; origin error {1:P2}.",
                         zeroPeakOrigin, offsetRelativeError))
@@ -226,7 +226,7 @@ Partial Public Class Form1
                             ' with no ADC scale, maximumAdc 32767, gain 1 and step 1 at 1000
                             ' counts, the step is (327.67 − 1000) / 32767 ≈ −0.0205.
                             Dim calculatedStep =
-                                (zeroToleranceAdc - zeroPeakOrigin) /
+                                (originTargetAdc - zeroPeakOrigin) /
                                 (bridgeAdcScale * autoGain)
 
                             ' Steps smaller than one offset count are raised to one count, so the
@@ -310,15 +310,15 @@ Partial Public Class Form1
                     Dim measuredLowerSlope =
                         (octaveFiveAdc - zeroPeakOrigin) / octaveFiveSpan
                     ' The target puts step 8 on a straight line in log10 noise temperature from 1%
-                    ' of full scale at step 1 to 98% at step 15, so the zeroToleranceAdc terms
+                    ' of full scale at step 1 to 98% at step 15, so the originTargetAdc terms
                     ' cancel. For example, with maximumAdc 32767 and step 8 halfway along the log
                     ' span, step 8 should rise 0.5 × 0.97 × 32767 ≈ 15892 counts above step 1.
                     Dim targetOctaveFiveFraction = (logFive - logOne) /
                                                    Math.Max(0.0000001R, logTen - logOne)
-                    Dim targetSlope = (zeroToleranceAdc +
+                    Dim targetSlope = (originTargetAdc +
                                        targetOctaveFiveFraction *
-                                       (originTargetTolerance - zeroToleranceAdc) -
-                                       zeroToleranceAdc) /
+                                       (topTargetAdc - originTargetAdc) -
+                                       originTargetAdc) /
                                       octaveFiveSpan
                     ' Double.Epsilon keeps a zero target from dividing by zero.
                     Dim slopeRatioError =
@@ -513,7 +513,7 @@ Partial Public Class Form1
                     ' A repeating calibrator does not need the entire low band
                     ' re-measured.
                     Dim octaveFiveAdc = adcReadings(8)
-                    Dim octaveTenAdc = adcReadings(12)
+                    Dim stepTwelveAdc = adcReadings(12)
                     Dim logOne = Math.Log10(Math.Max(1R, noiseTemperatures(1)))
                     Dim logFive = Math.Log10(Math.Max(1R, noiseTemperatures(8)))
                     ' This is the step 1 to step 8 slope in ADC counts per log10 unit. Each later
@@ -555,10 +555,10 @@ Partial Public Class Form1
                     ' slope.
                     Dim compressionError =
                         Math.Max(0R, 1R - minimumSlopeRatio)
-                    Dim octaveFourteenAdc = adcReadings(14)
-                    Dim measuredHotSpan = octaveFourteenAdc - zeroPeakOrigin
+                    Dim stepFourteenAdc = adcReadings(14)
+                    Dim measuredHotSpan = stepFourteenAdc - zeroPeakOrigin
                     Dim desiredHotSpan =
-                        originTargetTolerance - zeroToleranceAdc
+                        topTargetAdc - originTargetAdc
                     ' For example, with a desired span of 0.97 × 32767 ≈ 31784 and a measured span
                     ' of 20000, the factor is about 1.589. Spans of 5% of full scale or less give
                     ' infinity, because a ratio taken on them is unreliable.
@@ -569,7 +569,7 @@ Partial Public Class Form1
                     Add2Log(String.Format(
                         "Automatic compression check: step 12 {0:0.0}; " &
                         "minimum slope ratio {1:0.000} in {2}.",
-                        octaveTenAdc, minimumSlopeRatio, kneeInterval))
+                        stepTwelveAdc, minimumSlopeRatio, kneeInterval))
                     ' A pass goes straight to the final calibration, with no range fill.
                     If compressionError <= 0.05R Then
                         BeginFinalAutomaticCalibration(
@@ -611,12 +611,12 @@ Partial Public Class Form1
                             "Upper range is ready for direct filling: step 14 " &
                             "{0:0.0} ADC; gain {1:G6} to {2:G6} (factor " &
                             "{3:0.000}).",
-                            octaveFourteenAdc, autoGain, directGain,
+                            stepFourteenAdc, autoGain, directGain,
                             rangeFillFactor))
                         AppendAutomaticTraceAction(String.Format(
                             "Range fill 1: step 14 {0:G9}; factor {1:G9}; " &
                             "gain {2:G9} to {3:G9}.",
-                            octaveFourteenAdc, rangeFillFactor,
+                            stepFourteenAdc, rangeFillFactor,
                             autoGain, directGain))
                         Await SetAutomaticGainOnly(directGain)
                         If Not Await BeginAnotherAutomaticOffsetCheck(
@@ -632,7 +632,7 @@ Partial Public Class Form1
                         ShowSequentialCalibrationReport(
                             zeroPeakOrigin,
                             octaveFiveAdc,
-                            octaveTenAdc,
+                            stepTwelveAdc,
                             minimumSlopeRatio,
                             False,
                             "Maximum front-end attenuation was reached; remaining " &
@@ -647,7 +647,7 @@ Partial Public Class Form1
                         autoTrialPreviousGain = autoGain
                         autoTrialPreviousWeakAdc = zeroPeakOrigin
                         autoTrialPoint2 = octaveFiveAdc
-                        autoTrialPoint12 = octaveTenAdc
+                        autoTrialPoint12 = stepTwelveAdc
                         autoTrialSlopeRatio = minimumSlopeRatio
                         autoAttenuationTrialActive = True
                         Dim attenuationIncrement = autoAttenuationStep
@@ -688,7 +688,7 @@ Partial Public Class Form1
                         weakFirstRise >= maximumAdc * 0.005R AndAlso
                         weakSecondRise >= maximumAdc * 0.01R
                     Dim hotHeadroomError =
-                        (originTargetTolerance - hotPointAdc) / maximumAdc
+                        (topTargetAdc - hotPointAdc) / maximumAdc
 
                     Add2Log(String.Format(
                         "Range-fill verification: steps 1–3 {0:0.0}, {1:0.0}, " &
@@ -767,7 +767,7 @@ Partial Public Class Form1
                     ' For example, a hot rise of 30000 with a desired span of 31784 gives a factor
                     ' of about 1.059. Each pass is limited to between 0.8 and 1.25.
                     Dim scaleCorrection =
-                        (originTargetTolerance - zeroToleranceAdc) / hotRise
+                        (topTargetAdc - originTargetAdc) / hotRise
                     scaleCorrection = Math.Max(0.8R,
                                       Math.Min(1.25R, scaleCorrection))
                     autoRangeFillCorrections += 1
