@@ -61,7 +61,7 @@ Partial Public Class Form1
         End If
         ' The sweep position is clamped to 0..1 of the file, so the shown time stays between the
         ' header start and finish times.
-        Dim fraction = Math.Max(0.0F, Math.Min(1.0F, CSng(x / currentFile.SweepCount)))
+        Dim fraction = Math.Max(0.0F, Math.Min(1.0F, x / currentFile.SweepCount))
         Dim span = currentFile.Header.FinishTime - currentFile.Header.StartTime
         Dim displayTime = currentFile.Header.StartTime + TimeSpan.FromTicks(CLng(span.Ticks * fraction))
         Dim valueText = CursorValueText(currentFile, currentRenderData, x, y)
@@ -181,8 +181,8 @@ Partial Public Class Form1
     End Function
     Private Sub DisplayViewChanged(viewLeft As Single, viewTop As Single, viewRight As Single, viewBottom As Single)
         If currentFile Is Nothing OrElse currentFile.SweepCount <= 0 Then Return
-        Dim startFraction = Math.Max(0.0F, Math.Min(1.0F, CSng(viewLeft / currentFile.SweepCount)))
-        Dim endFraction = Math.Max(0.0F, Math.Min(1.0F, CSng(viewRight / currentFile.SweepCount)))
+        Dim startFraction = Math.Max(0.0F, Math.Min(1.0F, viewLeft / currentFile.SweepCount))
+        Dim endFraction = Math.Max(0.0F, Math.Min(1.0F, viewRight / currentFile.SweepCount))
         ' Any edge more than 1e-6 away from the file's full extent counts as zoomed.
         Dim rangeChanged = startFraction > 0.000001 OrElse
                           endFraction < 0.999999 OrElse

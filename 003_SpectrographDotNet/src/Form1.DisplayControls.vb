@@ -326,8 +326,7 @@ Partial Public Class Form1
             Return
         End If
 
-        Dim visible = display.CurrentLogicalView()
-        Dim crop = SpsFileWriter.CalculateCrop(currentFile, visible)
+        Dim crop = SpsFileWriter.CalculateCrop(currentFile, display.CurrentLogicalView())
         Dim cropStart = CropStartTime(crop)
         Using dialog As New SaveFileDialog()
             dialog.Title = "Save Visible Spectrogram"
