@@ -64,11 +64,11 @@ Partial Public Class Form1
         gains(1) = Math.Max(0D, Math.Min(20D, appOptions.ColorGain2))
         offsets(0) = Math.Max(0D, Math.Min(65535D, appOptions.ColorOffset1))
         offsets(1) = Math.Max(0D, Math.Min(65535D, appOptions.ColorOffset2))
-        ' SelectedIndex is -1 when nothing is selected; the clamp maps that to channel 0.
-        Dim channel As Integer = Math.Max(0, Math.Min(gains.Length - 1, receiverChoice.SelectedIndex))
+        ' SelectedIndex is -1 when nothing is selected; the clamp maps that to receiver 0.
+        Dim receiver As Integer = Math.Max(0, Math.Min(gains.Length - 1, receiverChoice.SelectedIndex))
         updatingControls = True
-        gainControl.Value = gains(channel)
-        offsetControl.Value = offsets(channel)
+        gainControl.Value = gains(receiver)
+        offsetControl.Value = offsets(receiver)
         updatingControls = False
         Try
             ' A bad color file is only logged so the remaining settings still apply.
