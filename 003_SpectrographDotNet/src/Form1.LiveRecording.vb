@@ -1,9 +1,6 @@
 Imports System.ComponentModel
 Imports System.Globalization
 Imports System.IO
-Imports SpectrographControls
-
-#Disable Warning CA1416 ' Windows-specific APIs.
 
 Partial Public Class Form1
     Inherits Form
@@ -605,4 +602,3 @@ Partial Public Class Form1
     End Sub
 
 End Class
-#Enable Warning CA1416

@@ -4,7 +4,6 @@ Imports System.Globalization
 Imports System.Net.Sockets
 Imports System.Runtime.InteropServices
 Imports System.Text.Json
-Imports SpectrographDotNet.SpectrographControls.Punch.Components
 
 Partial Public Class Form1
     Inherits Form
@@ -327,8 +326,7 @@ Partial Public Class Form1
             Return
         End If
 
-        Dim visible = display.CurrentLogicalView()
-        Dim crop = SpsFileWriter.CalculateCrop(currentFile, visible)
+        Dim crop = SpsFileWriter.CalculateCrop(currentFile, display.CurrentLogicalView())
         Dim cropStart = CropStartTime(crop)
         Using dialog As New SaveFileDialog()
             dialog.Title = "Save Visible Spectrogram"
