@@ -1,5 +1,3 @@
-Imports SpectrographControls
-
 ''' <summary>
 ''' Represents a standalone .sps spectrograph file as a whole.
 ''' Composed of a <see cref="SpsHeader"/> plus user-editable fields
