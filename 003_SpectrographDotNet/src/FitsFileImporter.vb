@@ -185,8 +185,8 @@ Public NotInheritable Class FitsFileImporter
     Private Shared Sub WriteUnsignedFitsWord(writer As BinaryWriter, row As Byte(), offset As Integer, header As FitsImage)
         ' Reads the word big-endian and reinterprets it as signed: bytes 80 00 give -32768, which
         ' is 0 once BZERO 32768 is added.
-        Dim signed = CInt(row(offset)) << 8 Or row(offset + 1)
-        Dim stored = If(signed >= 32768, signed - 65536, signed)
+        Dim word = CInt(row(offset)) << 8 Or row(offset + 1)
+        Dim stored = If(word >= 32768, word - 65536, word)
         Dim physical = CInt(stored * HeaderDouble(header, "BSCALE", 1) + HeaderDouble(header, "BZERO"))
         ' Values outside 0 to 65535 cannot be stored as SPS samples.
         If physical < 0 OrElse physical > 65535 Then
