@@ -187,10 +187,10 @@ Public NotInheritable Class FitsFileExporter
     Private Shared Function StringCard(keyword As String, value As String, Optional comment As String = "") As String
         ' Quotes are doubled as FITS requires. The 66-character limit keeps the quoted value
         ' within 78 columns; a cut through a doubled quote drops its first half.
-        Dim s = (If(value, "")).Replace("'", "''")
-        If s.Length > 66 Then s = s.Substring(0, 66)
-        If (s.Length - s.TrimEnd("'"c).Length) Mod 2 = 1 Then s = s.Substring(0, s.Length - 1)
-        Dim quoted = "'" & s & "'"
+        Dim escaped = (If(value, "")).Replace("'", "''")
+        If escaped.Length > 66 Then escaped = escaped.Substring(0, 66)
+        If (escaped.Length - escaped.TrimEnd("'"c).Length) Mod 2 = 1 Then escaped = escaped.Substring(0, escaped.Length - 1)
+        Dim quoted = "'" & escaped & "'"
         Dim element = keyword.PadRight(8) & "= " & quoted.PadRight(20)
         If comment.Length > 0 Then element &= " / " & comment
         Return element.PadRight(80)
