@@ -56,11 +56,11 @@ Public NotInheritable Class JisClient
     Public Shared Function Filter(rawText As String, selectedFields As String) As String
         ' Selected names are split on space, comma or semicolon, and duplicates collapse
         ' case-insensitively.
-        Dim sel As New HashSet(Of String)(
+        Dim selected As New HashSet(Of String)(
             (If(selectedFields, "")).Split({" "c, ","c, ";"c}, StringSplitOptions.RemoveEmptyEntries),
             StringComparer.OrdinalIgnoreCase)
 
-        Dim extra As New Dictionary(Of String, (Marker As String, Label As String))(StringComparer.OrdinalIgnoreCase) From {
+        Dim knownFields As New Dictionary(Of String, (Marker As String, Label As String))(StringComparer.OrdinalIgnoreCase) From {
             {"DATE", ("DATE =", "DATE")},
             {"TIME", ("TIME =", "TIME")},
             {"LMST", ("LMSTTIME =", "LMST")},
@@ -76,12 +76,12 @@ Public NotInheritable Class JisClient
         }
 
         Dim values As New List(Of String)()
-        For Each field In sel
+        For Each field In selected
             ' Unknown field names are skipped, and fields whose value is empty are left out.
-            If Not extra.ContainsKey(field) Then Continue For
-            Dim spec = extra(field)
-            Dim v = ExtractValue(rawText, spec.Marker)
-            If v.Length > 0 Then values.Add($"{spec.Label} {v}")
+            If Not knownFields.ContainsKey(field) Then Continue For
+            Dim spec = knownFields(field)
+            Dim value = ExtractValue(rawText, spec.Marker)
+            If value.Length > 0 Then values.Add($"{spec.Label} {value}")
         Next
 
         Return String.Join("    ", values)
@@ -91,10 +91,10 @@ Public NotInheritable Class JisClient
     ''' "LMSTTIME" or "JUP ALT" etc. as <paramref name="marker"/>.</summary>
     Public Shared Function NumericValue(rawText As String, marker As String) As Double
         Dim text = ExtractValue(rawText, marker)
-        Dim d As Double
-        ' A failed parse leaves d at 0, so a missing marker and a real 0 return the same value.
-        Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, d)
-        Return d
+        Dim value As Double
+        ' A failed parse leaves value at 0, so a missing marker and a real 0 return the same value.
+        Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, value)
+        Return value
     End Function
 
     Private Shared Function ExtractValue(rawText As String, marker As String) As String
