@@ -65,19 +65,19 @@ Public NotInheritable Class RssDataLayout
     ''' dots, such as "&lt;&gt;", still cleans to an empty segment.
     ''' </summary>
     Private Shared Function CleanSegment(value As String, fallback As String) As String
-        Dim c As String = If(value, "").Trim
+        Dim segment As String = If(value, "").Trim
 
-        If c.Length = 0 Then c = fallback
+        If segment.Length = 0 Then segment = fallback
 
         For Each invalidCharacter As Char In IO.Path.GetInvalidFileNameChars
-            c = c.Replace(invalidCharacter, "_"c)
+            segment = segment.Replace(invalidCharacter, "_"c)
         Next
 
-        c = String.Concat(c.Where(Function(character) Not Char.IsWhiteSpace(character)))
+        segment = String.Concat(segment.Where(Function(character) Not Char.IsWhiteSpace(character)))
 
         ' Trimming dots keeps a segment from becoming "." or "..", which would name the
         ' current or parent folder.
-        Return c.Trim("_"c, "."c, " "c)
+        Return segment.Trim("_"c, "."c, " "c)
     End Function
 
 End Class
