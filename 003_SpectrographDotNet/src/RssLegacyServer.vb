@@ -96,7 +96,7 @@ Public NotInheritable Class RssLegacyServer
         Dim index = 0
         ' Channels go out from the highest index down to 0. Within each channel, the receivers are
         ' interleaved as receiver 0, then receiver 1, and so on.
-        For frequency = preamble.ChannelCount - 1 To 0 Step -1
+        For channel = preamble.ChannelCount - 1 To 0 Step -1
             For receiver = 0 To preamble.ReceiverCount - 1
                 ' This is checked before any send, so a receiver array of the wrong length drops
                 ' the whole sweep rather than sending part of it.
@@ -105,7 +105,7 @@ Public NotInheritable Class RssLegacyServer
                     Return
                 End If
 
-                Dim value = sweep.ReceiverValues(receiver)(frequency)
+                Dim value = sweep.ReceiverValues(receiver)(channel)
                 ' High byte first. For example, 0x1234 is written as 0x12 then 0x34.
                 payload(index) = CByte(value >> 8)
                 payload(index + 1) = CByte(value And &HFF)
