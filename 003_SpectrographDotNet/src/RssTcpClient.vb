@@ -396,23 +396,23 @@ Public NotInheritable Class RssTcpClient
         ' when they do not start such a field, they are the first bytes of
         ' the data and are handed to the main loop.
         Do
-            Dim length(1) As Byte
+            Dim lookahead(1) As Byte
             ' Reads two bytes to test for an uppercase "R " or "A " field start.
-            Await ReadExactlyAsync(stream, length, 0, token)
-            Dim c As Char = ChrW(length(0))
+            Await ReadExactlyAsync(stream, lookahead, 0, token)
+            Dim fieldName As Char = ChrW(lookahead(0))
             ' A second R or A, or any other byte pair, ends the preamble. The two bytes then
             ' belong to the data.
-            If length(1) <> 32 OrElse (c <> "R"c AndAlso c <> "A"c) OrElse seenFields.Contains(c.ToString()) Then
+            If lookahead(1) <> 32 OrElse (fieldName <> "R"c AndAlso fieldName <> "A"c) OrElse seenFields.Contains(fieldName.ToString()) Then
                 Return New PreambleReadResult() With {
                     .Preamble = ParsePreamble(rawPreamble.ToString()),
-                    .FirstSweepBytes = length
+                    .FirstSweepBytes = lookahead
                 }
             End If
             ' Restores the name and space that the two-byte read ahead consumed.
-            rawPreamble.Append(c).Append(" "c)
+            rawPreamble.Append(fieldName).Append(" "c)
             Dim field As String = Await ReadAsciiFieldAsync(stream, token)
             rawPreamble.Append(field).Append("|"c)
-            seenFields.Add(c.ToString())
+            seenFields.Add(fieldName.ToString())
         Loop
     End Function
 
