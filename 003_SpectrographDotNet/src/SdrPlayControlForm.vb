@@ -62,12 +62,12 @@ Public NotInheritable Class SdrPlayControlForm
     End Sub
 
     Private Shared Function MakeButton(caption As String, handler As EventHandler, Optional width As Integer = 82) As Button
-        Dim b As New Button()
-        b.Text = caption
-        b.Width = width
-        b.Height = 28
-        AddHandler b.Click, handler
-        Return b
+        Dim button As New Button()
+        button.Text = caption
+        button.Width = width
+        button.Height = 28
+        AddHandler button.Click, handler
+        Return button
     End Function
 
     Private Sub ReadSettings(response As String)
