@@ -111,7 +111,7 @@ Public NotInheritable Class SpsFileReader
                 If info.ReceiverCount = 2 Then Array.Clear(secondReceiverSums, 0, secondReceiverSums.Length)
                 Dim sweepsInColumn As Integer = CInt(Math.Min(CLng(sweepsPerColumn), info.SweepCount - globalSweep))
                 Dim sampleCount As Integer = 0
-                For verticalSample As Integer = 1 To sweepsInColumn
+                For sample As Integer = 1 To sweepsInColumn
                     cancellationToken.ThrowIfCancellationRequested()
                     Try
                         ReadSweepRecord(stream, info, globalSweep, sweepBuffer)
@@ -141,11 +141,10 @@ Public NotInheritable Class SpsFileReader
                 ' still averaged over the sweeps it got.
                 If sampleCount = 0 Then Exit For
                 For row As Integer = 0 To channels - 1
-                    Dim bottomUpRow As Integer = row
                     ' Rows are channels and lie Width apart, so channel 0 is the first image row.
-                    result.Receiver1(bottomUpRow * renderedWidth + column) = CSng(receiverSums(row) / sampleCount)
+                    result.Receiver1(row * renderedWidth + column) = CSng(receiverSums(row) / sampleCount)
                     If info.ReceiverCount = 2 Then
-                        result.Receiver2(bottomUpRow * renderedWidth + column) = CSng(secondReceiverSums(row) / sampleCount)
+                        result.Receiver2(row * renderedWidth + column) = CSng(secondReceiverSums(row) / sampleCount)
                     End If
                 Next
                 renderedColumns = column + 1
@@ -314,10 +313,9 @@ Public NotInheritable Class SpsFileReader
                             offset += 2
                             ' Only receiver 1 is drawn; the receiver 2 sample is stepped over.
                             If info.ReceiverCount = 2 Then offset += 2
-                            Dim bottomUpRow As Integer = y
                             ' The palette maximum here is the header's MaximumValue, not the ADC
                             ' resolution that Render uses.
-                            pixels(bottomUpRow * width + x) = PaletteArgb(value, info.Header.MaximumValue)
+                            pixels(y * width + x) = PaletteArgb(value, info.Header.MaximumValue)
                         Next
                         If x Mod 50 = 0 AndAlso progress IsNot Nothing Then progress.Report(CInt((x + 1L) * 95 \ width))
                     Next
@@ -555,18 +553,18 @@ Public NotInheritable Class SpsFileReader
         ' The four-character markers are preferred over the three-character ones. The opening and
         ' closing forms are searched independently, so "*[[*" may pair with "]]*".
         Dim startIndex As Integer = notes.IndexOf("*[[*", StringComparison.Ordinal)
-        Dim optionLength As Integer = 4
+        Dim markerLength As Integer = 4
         If startIndex < 0 Then
             startIndex = notes.IndexOf("*[[", StringComparison.Ordinal)
-            optionLength = 3
+            markerLength = 3
         End If
         If startIndex < 0 Then Return ""
-        Dim endIndex As Integer = notes.IndexOf("*]]*", startIndex + optionLength, StringComparison.Ordinal)
+        Dim endIndex As Integer = notes.IndexOf("*]]*", startIndex + markerLength, StringComparison.Ordinal)
         If endIndex < 0 Then
-            endIndex = notes.IndexOf("]]*", startIndex + optionLength, StringComparison.Ordinal)
+            endIndex = notes.IndexOf("]]*", startIndex + markerLength, StringComparison.Ordinal)
         End If
         If endIndex < 0 Then Return ""
-        Return notes.Substring(startIndex + optionLength, endIndex - startIndex - optionLength)
+        Return notes.Substring(startIndex + markerLength, endIndex - startIndex - markerLength)
     End Function
 
     Private Shared Function ReadMetadataValue(metadata As String, key As String) As String
