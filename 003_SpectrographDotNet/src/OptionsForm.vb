@@ -300,9 +300,8 @@ Public Class OptionsForm
         AddField(display, "Receiver 1 banner", bannerText1) : AddField(display, "Receiver 2 banner", bannerText2)
         Dim tokenPanel = New FlowLayoutPanel With {.AutoSize = True, .Dock = DockStyle.Fill, .WrapContents = True}
         For Each token In New String() {"<DATE>", "<ANT>", "<POL1>", "<POL2>", "<LOC>", "<NOTES>", "<JIS>"}
-            Dim token_ = token
             ' The token text is kept in Tag so one shared handler can insert any token.
-            Dim tokenLink = New LinkLabel With {.Text = token_, .AutoSize = True, .Margin = New Padding(3, 4, 10, 4), .Tag = token_}
+            Dim tokenLink = New LinkLabel With {.Text = token, .AutoSize = True, .Margin = New Padding(3, 4, 10, 4), .Tag = token}
             AddHandler tokenLink.LinkClicked, AddressOf BannerTokenClicked
             tokenPanel.Controls.Add(tokenLink)
         Next
@@ -593,8 +592,8 @@ Public Class OptionsForm
     ''' </summary>
     Private Function PlannedPage(title As String, description As String, ParamArray options As String()) As Control
         Dim page = SettingsPage(title, description) : AddPlannedNotice(page, "Planned — these settings are included to establish the new layout.")
-        For Each option_ In options
-            Dim checkBox = New CheckBox With {.Text = option_, .AutoSize = True, .Enabled = False}
+        For Each optionText In options
+            Dim checkBox = New CheckBox With {.Text = optionText, .AutoSize = True, .Enabled = False}
             AddWideControl(page, checkBox)
         Next
         Return page.Parent
