@@ -155,8 +155,7 @@ Friend Class SpectrumScopeControl
             graphics.Restore(state)
 
             If temperatureLookup IsNot Nothing Then
-                Dim temperatureAxisLabel = "Temperature"
-                graphics.DrawString(temperatureAxisLabel, Font, textBrush, graph.Right + 7, 8)
+                graphics.DrawString("Temperature", Font, textBrush, graph.Right + 7, 8)
             End If
         End Using
     End Sub
