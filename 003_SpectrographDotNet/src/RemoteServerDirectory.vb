@@ -15,12 +15,12 @@ Public Class RemoteServerDirectory
     Private Shared ReadOnly client As HttpClient = CreateHttpClient()
 
     Private Shared Function CreateHttpClient() As HttpClient
-        Dim c As New HttpClient() With {.Timeout = TimeSpan.FromSeconds(15)}
+        Dim newClient As New HttpClient() With {.Timeout = TimeSpan.FromSeconds(15)}
 
-        c.DefaultRequestHeaders.UserAgent.ParseAdd("CaldaTra-Spectrograph-DotNet/1.0")
-        c.DefaultRequestHeaders.Accept.ParseAdd("text/html, text/plain;q=0.9, */*;q=0.8")
+        newClient.DefaultRequestHeaders.UserAgent.ParseAdd("CaldaTra-Spectrograph-DotNet/1.0")
+        newClient.DefaultRequestHeaders.Accept.ParseAdd("text/html, text/plain;q=0.9, */*;q=0.8")
 
-        Return c
+        Return newClient
     End Function
 
     ''' <summary>
