@@ -1,94 +1,95 @@
-Imports System.IO
+Imports System.Globalization
+Imports System.Net.Http
 
-Public Class RemoteServerInfo
-    Public Property Name As String = ""
-    Public Property Host As String = ""
-    Public Property Port As Integer
-    Public Property Description As String = ""
-    Public Property Latitude As Double
-    Public Property Longitude As Double
-    Public Property PublishedAtUtc As Date?
-    Public Property IsPrivate As Boolean
+''' <summary>
+''' Fetches the directory of servers that have registered online. A directory
+''' document is a plain-text list of published records, introduced by
+''' <c>iGETSERVERLIST =</c>, the records separated by HTML break tags, each
+''' record <c>unix|host|port|name|description|latitude|longitude</c>.
+''' </summary>
+Public Class RemoteServerDirectory
 
-    Public ReadOnly Property Address As String
-        Get
-            Return $"{Host}:{Port}"
-        End Get
-    End Property
-End Class
+    ''' <summary>
+    ''' One client is shared by all calls so that connections are reused.
+    ''' </summary>
+    Private Shared ReadOnly client As HttpClient = CreateHttpClient()
 
-Public NotInheritable Class PrivateServerList
-    Private Sub New()
-    End Sub
+    Private Shared Function CreateHttpClient() As HttpClient
+        Dim newClient As New HttpClient() With {.Timeout = TimeSpan.FromSeconds(15)}
 
-    Public Shared Function FilePath(ByVal options As SpectrographOptions) As String
-        Return Path.Combine(RssDataLayout.RootDirectory(options), "private_server_list.txt")
+        newClient.DefaultRequestHeaders.UserAgent.ParseAdd("CaldaTra-Spectrograph-DotNet/1.0")
+        newClient.DefaultRequestHeaders.Accept.ParseAdd("text/html, text/plain;q=0.9, */*;q=0.8")
+
+        Return newClient
     End Function
 
-    Public Shared Function Load(ByVal options As SpectrographOptions) As List(Of RemoteServerInfo)
-        Dim listPath As String = FilePath(options)
-        EnsureFile(listPath)
-        Dim servers As New List(Of RemoteServerInfo)
-        For Each raw As String In File.ReadLines(listPath)
-            Dim line As String = raw.Trim
-            If line.Length = 0 OrElse line.StartsWith("#") Then Continue For
-            Dim name As String = "Private server"
-            Dim endpoint As String = line
-            ' Only the first bar splits name from endpoint. Any later bars stay in the endpoint.
-            Dim parts() As String = line.Split({"|"c}, 2)
-            If parts.Length = 2 Then
-                name = parts(0).Trim
-                endpoint = parts(1).Trim
-            End If
-            Dim parsed As RemoteServerInfo = Nothing
-            ' Lines that do not parse are dropped without any message.
-            If TryParseAddress(endpoint, parsed) Then
-                ' An empty name before the bar falls back to the host.
-                parsed.Name = If(name.Length > 0, name, parsed.Host)
-                parsed.IsPrivate = True
-                servers.Add(parsed)
+    ''' <summary>
+    ''' Parses a directory response into the list of distinct servers it
+    ''' lists. Servers are reported once each: the same host and port may
+    ''' publish from several places or over several runs, but the directory
+    ''' offers one entry per server.
+    ''' </summary>
+    Public Shared Function ParsePublishedResponse(response As String) As List(Of RemoteServerInfo)
+        Dim servers As New List(Of RemoteServerInfo)()
+
+        ' Break tags split only in these exact spellings. CRLF is removed first so that a
+        ' record wrapped across lines rejoins.
+        Dim records As String() = Text.RegularExpressions.Regex.Replace(response, Text.RegularExpressions.Regex.Escape("iGETSERVERLIST ="), "", Text.RegularExpressions.RegexOptions.IgnoreCase).Replace(vbCrLf, "").Split(New String() {"<br>", "<br/>", "<br />"}, StringSplitOptions.RemoveEmptyEntries)
+
+        For Each record As String In records
+            Dim parts As String() = record.Trim().Split("|"c)
+            Dim port As Integer
+
+            ' A record with fewer than five fields, or with a port that is not a number from 1
+            ' to 65535, is dropped whole.
+            If parts.Length >= 5 AndAlso Integer.TryParse(parts(2).Trim(), port) AndAlso port >= 1 AndAlso port <= 65535 Then
+                Dim server As New RemoteServerInfo() With {
+                    .Host = parts(1).Trim(),
+                    .Port = port,
+                    .Name = parts(3).Trim(),
+                    .Description = parts(4).Trim()
+                }
+
+                Dim publishedSeconds As Double
+                If Double.TryParse(parts(0).Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, publishedSeconds) Then
+                    Try
+                        ' CLng rounds half to even, so 100.5 becomes 100. An out-of-range
+                        ' value throws, and the time stays unknown.
+                        server.PublishedAtUtc = DateTimeOffset.FromUnixTimeSeconds(CLng(publishedSeconds)).UtcDateTime
+                    Catch
+                        ' an implausible timestamp is simply left unknown
+                    End Try
+                End If
+
+                Dim coordinate As Double
+                ' Latitude and longitude are optional and stay unset when missing or
+                ' unparsable.
+                If parts.Length > 5 AndAlso Double.TryParse(parts(5), NumberStyles.Float, CultureInfo.InvariantCulture, coordinate) Then server.Latitude = coordinate
+                If parts.Length > 6 AndAlso Double.TryParse(parts(6), NumberStyles.Float, CultureInfo.InvariantCulture, coordinate) Then server.Longitude = coordinate
+
+                If server.Host.Length > 0 Then servers.Add(server)
             End If
         Next
-        Return servers
+
+        ' Grouping is by Address, ignoring case. The first record in response order is kept.
+        Return servers.GroupBy(Function(item As RemoteServerInfo) item.Address, StringComparer.OrdinalIgnoreCase).Select(Function(group As IGrouping(Of String, RemoteServerInfo)) group.First()).ToList()
     End Function
 
-    Public Shared Sub Add(ByVal options As SpectrographOptions, ByVal server As RemoteServerInfo)
-        Dim listPath As String = FilePath(options)
-        ' The duplicate test ignores case. Load also creates the file if needed before the append.
-        If Load(options).Any(Function(item) item.Address.Equals(server.Address, StringComparison.OrdinalIgnoreCase)) Then Return
-        Using writer As New StreamWriter(listPath, True)
-            ' Parsed custom servers carry the host as their name, so this usually writes
-            ' "host|host:port".
-            writer.WriteLine($"{If(String.IsNullOrWhiteSpace(server.Name), server.Host, server.Name)}|{server.Address}")
+    ''' <summary>
+    ''' Downloads and parses the directory of published servers at the given
+    ''' address. Throws an exception on any transport or HTTP error so the
+    ''' caller can report the problem.
+    ''' </summary>
+    Public Async Function GetPublishedServersAsync(directoryUrl As String, cancellationToken As Threading.CancellationToken) As Task(Of List(Of RemoteServerInfo))
+        Using response As HttpResponseMessage = Await client.GetAsync(directoryUrl, HttpCompletionOption.ResponseContentRead, cancellationToken)
+            Dim text As String = Await response.Content.ReadAsStringAsync()
+
+            ' A non-success status throws before parsing, so an error body is never read as a
+            ' server list.
+            If Not response.IsSuccessStatusCode Then Throw New HttpRequestException($"Directory request returned HTTP {CInt(response.StatusCode)} ({response.ReasonPhrase}).")
+
+            Return ParsePublishedResponse(text)
         End Using
-    End Sub
-
-    Public Shared Function TryParseAddress(ByVal value As String, ByRef server As RemoteServerInfo) As Boolean
-        server = Nothing
-        Dim endpoint As String = value.Trim
-        If endpoint.StartsWith("tcp://", StringComparison.OrdinalIgnoreCase) Then endpoint = endpoint.Substring(6)
-        ' Only the last colon splits off the port, so earlier colons stay in the host.
-        Dim split As Integer = endpoint.LastIndexOf(":"c)
-        ' Rejects input with no colon, input starting with a colon (":8888") and input ending with
-        ' one ("host:").
-        If split <= 0 OrElse split = endpoint.Length - 1 Then Return False
-        Dim host As String = endpoint.Substring(0, split).Trim
-        Dim portValue As Integer
-        If host.Length = 0 OrElse Not Integer.TryParse(endpoint.Substring(split + 1), portValue) OrElse
-            portValue < 1 OrElse portValue > 65535 Then Return False
-        server = New RemoteServerInfo() With {.Name = host, .Host = host, .Port = portValue, .IsPrivate = True}
-        Return True
     End Function
 
-    Private Shared Sub EnsureFile(ByVal listPath As String)
-        Directory.CreateDirectory(Path.GetDirectoryName(listPath))
-        If Not File.Exists(listPath) Then
-            ' The template is written only when the file is missing, so user edits are never
-            ' overwritten.
-            File.WriteAllLines(listPath,
-                               {"# CaldaTra Spectrograph private servers",
-                                "# One server per line. Use either host:port or Name|host:port.",
-                                "# Examples:", "# rss-server.example:8888", "# My Observatory|192.168.1.20:8888"})
-        End If
-    End Sub
 End Class
