@@ -3,7 +3,7 @@ Imports System.Threading
 Imports SpectrographDotNet
 
 ''' <summary>
-''' The serial jobs of issue 8: FSX/DPS receivers, the noise-source calibrator and Auto Tune, run through
+''' The serial jobs: FSX/DPS receivers, the noise-source calibrator and Auto Tune, run through
 ''' the stand-ins in stubs/ over socat pty pairs. The runner's Mono must have stubs/ptyshim/libptyshim.so
 ''' preloaded (LD_PRELOAD), since Mono's SerialPort.Open fails on a pty without it.
 ''' </summary>
