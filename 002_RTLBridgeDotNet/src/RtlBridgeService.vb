@@ -46,7 +46,7 @@ Friend Class RtlBridgeService
                 bridgeSettings.DcBlocker = settings.DcBlocker
                 bridgeSettings.SpikeMultiple = settings.SpikeMultiple
                 bridgeSettings.DataScale = settings.DataScale
-                processor = New SpectrumProcessor(bridgeSettings)
+                processor = New SpectrumProcessor(bridgeSettings, processor)
             End SyncLock
             DisconnectRssClients()
             RaiseEvent StatusChanged($"FFT changed to {bridgeSettings.FftSize} channels; RSS clients must reconnect for the new channel count.")

@@ -29,8 +29,10 @@ Friend Class SpectrumProcessor
     Private spikeMultiple As Double
     Private dataScale As Double
 
-    Public Sub New(settings As BridgeSettings)
+    Public Sub New(settings As BridgeSettings, Optional replaced As SpectrumProcessor = Nothing)
         bridgeSettings = settings
+        ' Starts on the bytes the replaced processor held back, so each I byte keeps its Q byte.
+        If replaced IsNot Nothing Then pending.AddRange(replaced.pending)
         ReDim accumulation(0 To bridgeSettings.FftSize - 1)
         averages = settings.Averages
         removeSpikes = settings.RemoveSpikes

@@ -71,7 +71,11 @@ Friend Class Harness
 
     ''' <summary>Connects to the RSS port and reads the preamble, up to its fourth "|".</summary>
     Friend Function ConnectRss(ByRef preamble As String) As TcpClient
-        Dim client As New TcpClient("127.0.0.1", CInt(Window.nudRssPort.Value)) With {.ReceiveTimeout = 10000}
+        Return ConnectRss(CInt(Window.nudRssPort.Value), preamble)
+    End Function
+
+    Friend Shared Function ConnectRss(port As Integer, ByRef preamble As String) As TcpClient
+        Dim client As New TcpClient("127.0.0.1", port) With {.ReceiveTimeout = 10000}
         Dim text As New StringBuilder()
         While text.ToString().Count(Function(c) c = "|"c) < 4
             text.Append(ChrW(client.GetStream().ReadByte()))

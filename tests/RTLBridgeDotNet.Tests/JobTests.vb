@@ -51,6 +51,8 @@ Public Class JobTests
             Harness.WaitFor(Function() h.Printed("0x01 set frequency 101000000"))
             Dim preamble As String = Nothing
             Using dropped = h.ConnectRss(preamble)
+                ' Listed only after its preamble: a change before that would miss it.
+                Harness.WaitFor(Function() w.lblOutput.Text.StartsWith("RSS clients: 1"))
                 w.cmbFftSize.SelectedItem = 2048
                 Dim buffer(65535) As Byte
                 While dropped.GetStream().Read(buffer, 0, buffer.Length) > 0
